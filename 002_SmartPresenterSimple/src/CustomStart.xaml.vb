@@ -1,0 +1,3 @@
+'Interaction logic for CustomStart.xaml
+Public Partial Class CustomStart
+End Class

@@ -1,0 +1,5 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Public Class FontEditor
+
+End Class

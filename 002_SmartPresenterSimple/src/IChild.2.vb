@@ -1,0 +1,1 @@
+Imports System.Windows, System.Windows.Media

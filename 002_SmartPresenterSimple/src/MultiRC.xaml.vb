@@ -1,0 +1,6 @@
+''' <summary>
+''' Interaktionslogik für MultiRC.xaml
+''' </summary>
+Partial Public Class MultiRC
+
+End Class

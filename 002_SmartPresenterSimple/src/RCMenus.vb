@@ -1,0 +1,19 @@
+''' <summary>
+''' Holds the editor controller for context menus.
+''' </summary>
+Public Class RCMenus
+
+    Public _Editor As EditorController
+    ''' <summary>
+    ''' The property and the public _Editor field share one value.
+    ''' </summary>
+    Public Property Editor As EditorController
+        Get
+            Return _Editor
+        End Get
+        Set(value As EditorController)
+            _Editor = value
+        End Set
+    End Property
+
+End Class

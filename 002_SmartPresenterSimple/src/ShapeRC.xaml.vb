@@ -1,0 +1,6 @@
+''' <summary>
+''' Interaktionslogik für ShapeRC.xaml
+''' </summary>
+Partial Public Class ShapeRC
+
+End Class
