@@ -22,6 +22,6 @@ Public Class AboutVisual
     End Sub
 
     Private Sub BOnlineAbout_MouseDown(sender As Object, e As MouseButtonEventArgs) Handles BOnlineAbout.MouseDown
-        System.Diagnostics.Process.Start(WebSiteInfo.URL("index.html"))
+        System.Diagnostics.Process.Start(Utility.URL("index.html"))
     End Sub
 End Class

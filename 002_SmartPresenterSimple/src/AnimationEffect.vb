@@ -113,6 +113,20 @@ Public MustInherit Class AnimationEffect
     Public Sub GoToStart()
         Me.Getter.GoToStart(_Target, Me)
     End Sub
+    ''' <summary>
+    ''' Plays the effect from its beginning with its current timing; a running play is aborted
+    ''' first, so its effect leaves the target before it is applied again.
+    ''' </summary>
+    Public Sub StartOrReStart()
+        Abort()
+        AnimationPlayProperties = New AnimationPlayProperties(RepeateBehavior, DesiredFrameRate, AutoReverse, GoReturnRatio, BeginTime, Duration)
+        CurrentTime = 0
+        MustStop = False
+        _OnStartRaised = False
+        _OnFirstCompleteRaised = False
+        Set_State(AnimState.Delay)
+        RaiseEvent OnBegin(Me, Nothing)
+    End Sub
     Friend _State As AnimState = AnimState.Stopped
     ''' <summary>
     ''' Time at which all cycles end, including the begin delay. Example: duration 1000, begin 500,

@@ -10,12 +10,12 @@ Imports System.Windows.Input
 Public Class AnimationPanel
     Public Event Changed As EventHandler
 
-    Friend _Editor As a
-    Public Property Editor() As a
+    Friend _Editor As Editor
+    Public Property Editor() As Editor
         Get
             Return _Editor
         End Get
-        Set(ByVal value As a)
+        Set(ByVal value As Editor)
             ' The target and the right-click menu are created before this setter runs, so they
             ' always receive the editor.
             _Editor = value
@@ -357,7 +357,7 @@ Public Class AnimationPanel
     End Sub
 
     Public Sub ClearSelection()
-        SetSelection(Nothing)
+        SetSelection(CType(Nothing, IEnumerable(Of IAnimationPanelItem)))
     End Sub
 
     Public Function SortItems(ByVal items As IEnumerable(Of IAnimationPanelItem)) As List(Of KeyValuePair(Of Integer, IAnimationPanelItem))

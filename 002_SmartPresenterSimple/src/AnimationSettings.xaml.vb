@@ -15,12 +15,12 @@ Public Class AnimationSettings
         Ts.SetSettings(Me)
     End Sub
 
-    Private WithEvents _Editor As SmartPresenterSimple.EditorWindow
-    Public Property Editor As SmartPresenterSimple.EditorWindow
+    Private WithEvents _Editor As SmartPresenterSimple.Editor
+    Public Property Editor As SmartPresenterSimple.Editor
         Get
             Return _Editor
         End Get
-        Set(value As SmartPresenterSimple.EditorWindow)
+        Set(value As SmartPresenterSimple.Editor)
             _Editor = value
             If _Editor IsNot Nothing Then
                 ' The listener comes from the editor's pane. Because the field is WithEvents, the

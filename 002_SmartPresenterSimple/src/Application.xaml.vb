@@ -1,4 +1,13 @@
 Class Application
+    Inherits System.Windows.Application
+
+    ''' <summary>
+    ''' The shared skin is merged before any window is made, since WinMain.main creates the first
+    ''' window before Run.
+    ''' </summary>
+    Public Sub New()
+        Resources.MergedDictionaries.Add(New ResourceDictionary With {.Source = New Uri("/SmartPresenterSimple;component/Editor_Skin.xaml", UriKind.Relative)})
+    End Sub
 
     ' Application-level events, such as Startup, Exit, and DispatcherUnhandledException
     ' can be handled in this file.

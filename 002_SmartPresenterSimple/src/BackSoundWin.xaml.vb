@@ -3,8 +3,8 @@ Imports System.Windows.Controls
 Imports Microsoft.Win32
 
 Partial Public Class BackSoundWin
-    Private editor As PresentationEditor
-    Public Sub New(editor As PresentationEditor)
+    Private editor As Editor
+    Public Sub New(editor As Editor)
         MyBase.New()
         InitializeComponent()
         Me.editor = editor

@@ -5,7 +5,7 @@ Imports WPFControls
 
 Public Class BackgroundEditor
     Public Event Changed As EventHandler
-    Public editor As EditorWindow
+    Public editor As Editor
 
     Public Sub New()
         InitializeComponent()

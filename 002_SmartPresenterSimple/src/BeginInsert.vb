@@ -6,7 +6,7 @@
 Public Class BeginInsert
     Friend WithEvents VAddInv As VAddInvisible
     Friend WithEvents VAddRect As VAddRect
-    Friend WithEvents VAddText As VAddText
+    Friend WithEvents VAddText As VAddTextArea
     Friend WithEvents VAddCustomShape As VAddCustomShape
     Friend WithEvents VAddPresetShape As VAddPresetShape
     Friend WithEvents VAddLine As VAddLine
@@ -20,7 +20,7 @@ Public Class BeginInsert
         Me.Editor = editor
         VAddInv = New VAddInvisible(Me.Editor)
         VAddRect = New VAddRect(Me.Editor)
-        VAddText = New VAddText(Me.Editor)
+        VAddText = New VAddTextArea(Me.Editor)
         VAddCustomShape = New VAddCustomShape(editor)
         VAddPresetShape = New VAddPresetShape(editor)
         VAddLine = New VAddLine(editor)

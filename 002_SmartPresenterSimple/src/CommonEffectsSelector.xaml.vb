@@ -183,7 +183,7 @@ Public Class CommonEffectsSelector
     Public Sub PreviewAnimation(getter As AnimationEffectGetter)
         Dim datas As New List(Of AnimationEffectData)
 
-        Dim itmes = Editor.Selection.Items.ToArray
+        Dim itmes = Editor.Selection.SelectedItems.ToArray
         ' With a valid target transition, the preview animates only that transition's target, so
         ' one data is built.
         If HasValidTargetTransition() Then itmes = {_targetTransition.Target}
@@ -210,7 +210,7 @@ Public Class CommonEffectsSelector
         If Not LastEditorState.PreviewRendererActive Then
 
 
-            Dim itmes = Editor.Selection.Items.ToArray
+            Dim itmes = Editor.Selection.SelectedItems.ToArray
             If HasValidTargetTransition() Then itmes = {_targetTransition.Target}
 
             ' StartCustomSequence takes the targets as a List(Of Object), so the items are copied
@@ -237,7 +237,7 @@ Public Class CommonEffectsSelector
             SelectAnimation(getter, {getter.GetNewData})
         Else
             Dim datas As New List(Of AnimationEffectData)
-            Dim itmes = Editor.Selection.Items.ToArray
+            Dim itmes = Editor.Selection.SelectedItems.ToArray
             For i = 0 To itmes.Count - 1
                 datas.Add(getter.GetNewData)
                 SetDataProperties(i, datas.Last)
@@ -269,7 +269,7 @@ Public Class CommonEffectsSelector
                 Editor.TransitionEditor.CurrentEffect = getter
             Else
 
-                Dim itmes = Editor.Selection.Items.ToArray
+                Dim itmes = Editor.Selection.SelectedItems.ToArray
                 Dim c = itmes.Count
                 ' With nothing selected the method returns without raising Click and without
                 ' ShowLast.
@@ -326,7 +326,7 @@ Public Class CommonEffectsSelector
     ''' Updated only when the control becomes visible, not on later selection changes.
     ''' </summary>
     Sub UpdateNoSelectionGrid()
-        If RequireSelection AndAlso Editor.Selection.Items.Count = 0 Then
+        If RequireSelection AndAlso Editor.Selection.SelectedItems.Count = 0 Then
             NoSelectionGrid.Visibility = Windows.Visibility.Visible
         Else
             NoSelectionGrid.Visibility = Windows.Visibility.Collapsed

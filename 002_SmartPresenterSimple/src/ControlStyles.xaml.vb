@@ -28,7 +28,7 @@ Public Class ControlStyles
 
     Private Sub SelectImage_Click(sender As Object, e As EventArgs) Handles SelectImage.Click
 
-        Dim res As Boolean = Dlg.ShowDialog(MainWindow.TheMainWindow)
+        Dim res As Boolean = Dlg.ShowDialog(MainWindowManager.Current.Window)
 
         ' Changed is raised only when a file was chosen. Cancelling keeps the previous _Img.
         If res Then

@@ -27,13 +27,13 @@ Public Class EditBackground
         Refresh()
     End Sub
     Friend WithEvents DEditor As RR
-    Friend WithEvents _Editor As a
-    Public ReadOnly Property Editor As a
+    Friend WithEvents _Editor As Editor
+    Public ReadOnly Property Editor As Editor
         Get
             Return _Editor
         End Get
     End Property
-    Public Sub SetEditor(ByVal value As a)
+    Public Sub SetEditor(ByVal value As Editor)
         If Object.ReferenceEquals(_Editor, value) Then
 
         Else

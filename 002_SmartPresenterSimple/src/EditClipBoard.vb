@@ -45,12 +45,12 @@ Public Class EditClipBoard
     End Function
 
     Friend Sub SetDataToClipBoard(ByRef itemIndices As List(Of Integer))
-        If Editor.Selection.firerries.Count > 0 AndAlso Editor.Selection.IsSelectionVisible Then 'Copy to superClipBoard
+        If Editor.Selection.SelectedItems.Count > 0 AndAlso Editor.Selection.IsSelectionVisible Then 'Copy to superClipBoard
 
             Dim AnmDat As IEnumerable(Of IAnimationPanelItem)
             Dim pStream As New MemoryStream
             Dim copyFrinds As New List(Of IChild)
-            copyFrinds.AddRange(Editor.Selection.firerries) ' add all selection object to list
+            copyFrinds.AddRange(Editor.Selection.SelectedItems) ' add all selection object to list
             Dim getF As New List(Of IChild)
             ' getF holds only the selection, so friends found below are not scanned for their own
             ' required friends.
@@ -216,10 +216,10 @@ Public Class EditClipBoard
             type = FileIO.ReadByte(pStream)
             name = FileIO.ReadString(pStream)
             Select Case type
-                Case EffectType.Entrance
+                Case EffectType.Enterance
                     animEffectGetter = Editor.EffectsManager.EnteranceEffects(name)
                     newAnmDat(I) = New VAnimationEffect
-                Case EffectType.Exit
+                Case EffectType.Leave
                     animEffectGetter = Editor.EffectsManager.LeaveEffects(name)
                     newAnmDat(I) = New VAnimationEffect
                 Case EffectType.Emphasis

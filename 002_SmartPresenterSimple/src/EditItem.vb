@@ -224,7 +224,7 @@ Public MustInherit Class EditItem
     Function IsOnlySelected() As Boolean Implements IChild.IsOnlySelected
         ' The editor parent must be set before this is called. The result is true only when the
         ' selection holds exactly one entry and that entry is this instance.
-        Dim cl = GetEditorParent.Editor.Selection.ab
+        Dim cl = GetEditorParent.Editor.Selection.SelectedItems
         Return cl.Count = 1 AndAlso ReferenceEquals(cl(0), Me)
     End Function
 
@@ -322,6 +322,10 @@ Public MustInherit Class EditItem
         If Locked Then Return True
         Return IsAnyParentLocked()
     End Function
+    ''' <summary>
+    ''' Whether a single selection of this item shows the rectangle frame.
+    ''' </summary>
+    Protected Friend MustOverride Function CanShowOnlySelectionRect() As Boolean Implements IChild.CanShowOnlySelectionRect
     Public Function IsFinallyLocked() As Boolean
         Return Locked OrElse IsAnyParentLocked()
     End Function
@@ -342,7 +346,7 @@ Public MustInherit Class EditItem
     ''' <summary>
     ''' returns whether any parent is locked or not
     ''' </summary>
-    Public Function HasLockedParent() As Boolean
+    Public Function HasLockedParent() As Boolean Implements IChild.HasLockedParent
         Dim final As IChild = Nothing
         ' Unlike GetLockedParent, this starts above the item, so the item's own lock is ignored.
         Dim p = ParentFriend
@@ -487,7 +491,7 @@ Public MustInherit Class EditItem
         End If
         If _Selection Is Nothing Then Exit Sub
         If IsSelected = SelectionState.NotSelected AndAlso
-            _Selection.ab.Count > 0 AndAlso IsMouseOver = False Then
+            _Selection.SelectedItems.Count > 0 AndAlso IsMouseOver = False Then
 
             If IsMouseOver Then
                 Opacity = 0.8

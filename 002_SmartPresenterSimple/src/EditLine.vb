@@ -192,6 +192,47 @@ Partial Public Class EditLine
         Return GetPoints(Me.Point1, Me.Point2, Me.ControlPoint, _IsCircular, t)
     End Function
     ''' <summary>
+    ''' The Bezier points of a line from p1 through cp to p2, as GetGeometry draws them: two curves
+    ''' that meet at cp, or for a circular line the arc of the circle through the three points. The
+    ''' shape is worked out where t puts the points, so an arc stays round in a stretched box, and
+    ''' the points are given back in the coordinates of p1, p2 and cp.
+    ''' </summary>
+    Public Shared Function GetPoints(ByVal p1 As Point, ByVal p2 As Point, ByVal cp As Point, ByVal circular As Boolean, ByVal t As System.Windows.Media.Transform) As Point()
+        If t.Inverse Is Nothing Then t = Transform.Identity
+        Dim a As Point = t.Transform(p1), b As Point = t.Transform(p2), c As Point = t.Transform(cp)
+        Dim pts As New List(Of Point)
+        ' Twice the signed area of the triangle; zero when the three points are in one line.
+        Dim d As Double = 2 * ((a.X - c.X) * (b.Y - c.Y) - (b.X - c.X) * (a.Y - c.Y))
+        If circular AndAlso Math.Abs(d) > 0.000001 Then
+            Dim aa As Double = (a - c).LengthSquared, bb As Double = (b - c).LengthSquared
+            Dim o As New Point(c.X + (aa * (b.Y - c.Y) - bb * (a.Y - c.Y)) / d, c.Y + (bb * (a.X - c.X) - aa * (b.X - c.X)) / d)
+            Dim r As Double = (a - o).Length
+            Dim startAngle As Double = Math.Atan2(a.Y - o.Y, a.X - o.X)
+            Dim toB As Double = (Math.Atan2(b.Y - o.Y, b.X - o.X) - startAngle + 4 * Math.PI) Mod (2 * Math.PI)
+            Dim toC As Double = (Math.Atan2(c.Y - o.Y, c.X - o.X) - startAngle + 4 * Math.PI) Mod (2 * Math.PI)
+            ' The arc turns the way that passes cp.
+            Dim sweep As Double = If(toC < toB, toB, toB - 2 * Math.PI)
+            Dim n As Integer = CInt(Math.Ceiling(Math.Abs(sweep) / (Math.PI / 2)))
+            Dim da As Double = sweep / n, k As Double = 4 / 3 * Math.Tan(da / 4) * r
+            pts.Add(a)
+            For i = 0 To n - 1
+                Dim s0 As Double = startAngle + i * da, s1 As Double = s0 + da
+                Dim q0 As New Point(o.X + r * Math.Cos(s0), o.Y + r * Math.Sin(s0))
+                Dim q1 As New Point(o.X + r * Math.Cos(s1), o.Y + r * Math.Sin(s1))
+                pts.Add(q0 + New Vector(-Math.Sin(s0), Math.Cos(s0)) * k)
+                pts.Add(q1 - New Vector(-Math.Sin(s1), Math.Cos(s1)) * k)
+                pts.Add(q1)
+            Next
+            pts(pts.Count - 1) = b
+        Else
+            ' At cp the curve runs parallel to p1-p2.
+            Dim tangent As Vector = (b - a) / 6
+            pts.AddRange({a, a + (c - a) / 3, c - tangent, c, c + tangent, b + (c - b) / 3, b})
+        End If
+        Dim back As GeneralTransform = t.Inverse
+        Return pts.Select(Function(p) back.Transform(p)).ToArray
+    End Function
+    ''' <summary>
     ''' Builds the same geometry as Refresh, expressed in the coordinates of the editor's Back
     ''' element. Returns Nothing when the item has no editor parent.
     ''' </summary>

@@ -19,7 +19,7 @@ Public Class EditToRunData
         ' Chains to the full constructor with Data left as Nothing.
         Me.new(center, size, scale, rotation, parentFriend, friends, Nothing)
     End Sub
-    Public Sub New(ByVal center As Point, ByVal size As Size, ByVal scale As Double, ByVal rotation As Double, ByVal parentFriend As RunItem, ByVal friends() As RunItem, ByVal data() As Object)
+    Public Sub New(ByVal center As Point, ByVal size As Size, ByVal scale As Double, ByVal rotation As Double, ByVal parentFriend As RunItem, ByVal friends() As RunItem, ByVal ParamArray data() As Object)
 
         Me.Center = center
         Me.Size = size

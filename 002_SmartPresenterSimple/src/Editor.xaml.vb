@@ -245,7 +245,7 @@ Partial Public Class Editor
         ChangeManager.ChangeList.Clear()
         ChangeManager.ReDoList.Clear()
         Editor.Indicators.Children.Clear()
-        Selection.ab.Clear()
+        Selection.SelectedItems.Clear()
         Selection.SelectionData.Clear()
         Selection._Rotation = 0
         Editor.SetCurrentFrame(New AnimationFrame(1, 0, 0, 0))
@@ -779,7 +779,7 @@ Partial Public Class Editor
         Dim p = CurrentFileName
         ' The user is asked for a path on Save As, or when the current name is not an existing
         ' file. This includes the empty name left by BeginNew.
-        If saveAs OrElse Not File.Exists(p) Then
+        If saveAs OrElse Not IO.File.Exists(p) Then
             Dim d As New SaveFileDialog
             d.Filter = "notzy|*.notzy"
             If d.ShowDialog() <> True Then Return False
@@ -1104,10 +1104,10 @@ Partial Public Class Editor
                         If Not (Selection.IsSelectionVisible OrElse Editor.VFrame.Child Is Nothing) Then
                             e.Handled = True : Exit Sub
                         End If
-                        If Selection.ab.Count > 0 Then
+                        If Selection.SelectedItems.Count > 0 Then
                             ' The selection is copied first because removing items changes
-                            ' Selection.ab during the loop.
-                            Dim c = Selection.ab.ToArray
+                            ' Selection.SelectedItems during the loop.
+                            Dim c = Selection.SelectedItems.ToArray
                             For i = 0 To c.Count - 1
                                 Editor.Remove(c(i), c(i).Locked, cc)
                             Next

@@ -13,7 +13,7 @@ Public Class EditorChange
 
     End Sub
     Public Sub New(ByVal editor As Editor)
-
+        MyBase.New()
         Me.Editor = editor
 
     End Sub
@@ -78,9 +78,9 @@ Public Class EditorChange
 
             Case "InsertObject"
                 If undo Then
-                    Editor.Editor.Remove(DirectCast(Data("Obj"), UIElement), False)
+                    Editor.Editor.Remove(DirectCast(Data("Obj"), UIElement), False, Nothing)
                 Else
-                    Editor.Editor.Insert(DirectCast(Data("Obj"), UIElement), CInt(Data("Index")))
+                    Editor.Editor.Insert(DirectCast(Data("Obj"), UIElement), CInt(Data("Index")), Nothing)
                 End If
 
             Case "RemoveObject"
@@ -90,48 +90,48 @@ Public Class EditorChange
                 Dim obj = DirectCast(Data("Obj"), IChild)
                 Dim index = CInt(Data("Index"))
                 If undo Then
-                    Editor.Editor.Insert(obj, index)
+                    Editor.Editor.Insert(obj, index, Nothing)
                     For i = 0 To friends.Count - 1
-                        Editor.Editor.AddFriendToParent(friends(i), obj)
+                        Editor.Editor.AddFriendToParent(friends(i), obj, Nothing)
                     Next
                 Else
                     For i = 0 To friends.Count - 1
-                        Editor.Editor.RemoveFriendParent(friends(i))
+                        Editor.Editor.RemoveFriendParent(friends(i), Nothing)
                     Next
-                    Editor.Editor.Remove(obj, False)
+                    Editor.Editor.Remove(obj, False, Nothing)
                 End If
             Case "SetFriendParent"
                 If undo Then
-                    Editor.Editor.RemoveFriendParent(DirectCast(Data("Obj"), IVisual))
+                    Editor.Editor.RemoveFriendParent(DirectCast(Data("Obj"), IVisual), Nothing)
                 Else
-                    Editor.Editor.AddFriendToParent(DirectCast(Data("Obj"), IVisual), DirectCast(Data("Parent"), IVisual))
+                    Editor.Editor.AddFriendToParent(DirectCast(Data("Obj"), IVisual), DirectCast(Data("Parent"), IVisual), Nothing)
                 End If
             Case "RemoveFriendParent"
                 If undo Then
-                    Editor.Editor.AddFriendToParent(DirectCast(Data("Obj"), IVisual), DirectCast(Data("Parent"), IVisual))
+                    Editor.Editor.AddFriendToParent(DirectCast(Data("Obj"), IVisual), DirectCast(Data("Parent"), IVisual), Nothing)
                 Else
-                    Editor.Editor.RemoveFriendParent(DirectCast(Data("Obj"), IVisual))
+                    Editor.Editor.RemoveFriendParent(DirectCast(Data("Obj"), IVisual), Nothing)
                 End If
             Case "Panel_RemoveItems"
                 If undo Then
                     ' "Indices" and "Items" line up by position, so the same index list serves
                     ' both removal and reinsertion.
-                    Editor.APane.Insert(DirectCast(Data("Indices"), List(Of Integer)), DirectCast(Data("Items"), IAnimationPanelItem()))
+                    Editor.APane.Insert(DirectCast(Data("Indices"), List(Of Integer)), DirectCast(Data("Items"), IAnimationPanelItem()), Nothing)
                 Else
-                    Editor.APane.RemoveItems(DirectCast(Data("Indices"), List(Of Integer)))
+                    Editor.APane.RemoveItems(DirectCast(Data("Indices"), List(Of Integer)), Nothing)
                 End If
             Case "Panel_InsertItems"
                 If undo Then
-                    Editor.APane.RemoveItems(DirectCast(Data("Indices"), List(Of Integer)))
+                    Editor.APane.RemoveItems(DirectCast(Data("Indices"), List(Of Integer)), Nothing)
                 Else
-                    Editor.APane.Insert(DirectCast(Data("Indices"), List(Of Integer)), DirectCast(Data("Items"), IAnimationPanelItem()))
+                    Editor.APane.Insert(DirectCast(Data("Indices"), List(Of Integer)), DirectCast(Data("Items"), IAnimationPanelItem()), Nothing)
                 End If
             Case "Panel_ChangeItem"
                 Dim index = CInt(Data("Index"))
                 If undo Then
-                    Editor.APane.ChangeItem(index, DirectCast(Data("Old"), IAnimationPanelItem))
+                    Editor.APane.ChangeItem(index, DirectCast(Data("Old"), IAnimationPanelItem), Nothing)
                 Else
-                    Editor.APane.ChangeItem(index, DirectCast(Data("New"), IAnimationPanelItem))
+                    Editor.APane.ChangeItem(index, DirectCast(Data("New"), IAnimationPanelItem), Nothing)
                 End If
 
             Case "ChangeTransitionTarget"
@@ -157,9 +157,9 @@ Public Class EditorChange
                 Dim oldData = CType(Data("OldData"), BackgroundData)
 
                 If undo Then
-                    Editor.SetBackground(oldData)
+                    Editor.SetBackground(oldData, Nothing)
                 Else
-                    Editor.SetBackground(newData)
+                    Editor.SetBackground(newData, Nothing)
                 End If
             Case "ChangeItemLock"
                 Dim item = DirectCast(Data("Item"), EditItem)
@@ -234,9 +234,9 @@ Public Class EditorChange
                 Dim OldValue = CByte(Data("OldValue"))
                 Dim NewValue = CByte(Data("NewValue"))
                 If undo Then
-                    Editor.Ribbon._Quicks.SetAspect(OldValue)
+                    Editor.Ribbon._Quicks.SetAspect(OldValue, Nothing)
                 Else
-                    Editor.Ribbon._Quicks.SetAspect(NewValue)
+                    Editor.Ribbon._Quicks.SetAspect(NewValue, Nothing)
                 End If
             Case "ChangeStartFrame"
 
@@ -245,9 +245,9 @@ Public Class EditorChange
                 Dim OldValue = Data("OldValue")
                 Dim NewValue = Data("NewValue")
                 If undo Then
-                    Editor.Ribbon._Quicks.SetStartFrame(OldValue)
+                    Editor.Ribbon._Quicks.SetStartFrame(OldValue, Nothing)
                 Else
-                    Editor.Ribbon._Quicks.SetStartFrame(NewValue)
+                    Editor.Ribbon._Quicks.SetStartFrame(NewValue, Nothing)
                 End If
             Case "CompleteEditCustomShape"
                 Dim item = DirectCast(Data("Item"), EditShape)
@@ -368,7 +368,7 @@ Public Class EditorChange
                 ' Carriers are notified with their current data in both directions, so the values
                 ' written above take effect.
                 For i = 0 To carriers.Count - 1
-                    carriers(i).SetDataChanged(carriers(i).Data)
+                    carriers(i).SetDataChanged(carriers(i).Data, Nothing)
                 Next
                 Editor.AnimationSettings.Refresh()
                 Editor.APane.UpdateNumbers()

@@ -15,12 +15,12 @@ Partial Public Class EditorOverView
     Friend WithEvents _Selection As Selection
     Friend WithEvents _PRenderer As PreviewRenderer
     Friend WithEvents _DEditor As RR
-    Friend WithEvents _Editor As a
-    Public Property Editor As a
+    Friend WithEvents _Editor As Editor
+    Public Property Editor As Editor
         Get
             Return _Editor
         End Get
-        Set(ByVal value As a)
+        Set(ByVal value As Editor)
             _Editor = value
 
             If _Editor IsNot Nothing Then
@@ -52,6 +52,12 @@ Partial Public Class EditorOverView
 
         End If
 
+    End Sub
+    ''' <summary>
+    ''' Fits every item into the active view.
+    ''' </summary>
+    Sub GoToOverview()
+        Editor.FitToScreen(Editor.Editor.GetOverViewFrame)
     End Sub
 
     Private Sub _Editor_IsPreviewRendererActiveChanged(sender As Object, e As EventArgs) Handles _Editor.IsPreviewRendererActiveChanged

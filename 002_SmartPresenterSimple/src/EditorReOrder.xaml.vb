@@ -7,7 +7,7 @@ Public Class EditorReOrder
     ''' </summary>
     Public Delegate Sub ClickEventHandler([sneder] As Object, action As Integer)
     Public Event Click As ClickEventHandler
-    Public Editor As a
+    Public Editor As Editor
 
     Private Sub SB_Click(sender As Object, e As EventArgs) Handles SB.Click
         RaiseEvent Click(Me, 1)

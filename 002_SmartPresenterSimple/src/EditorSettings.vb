@@ -114,10 +114,10 @@ Public Structure EditorSettings
         Dim ss As New EditorSettings(CByte(editor.Ribbon.ShapesSelector.BInsertAsContainer.Checked),
                                      CByte(editor.Ribbon.ShapesSelector.BInsertTransition.Checked),
                                CByte(editor.Ribbon.ShapesSelector.BEnableAnimation.Checked),
-                               CByte(editor.IsSidebarOpen), MainWindowManager.Current.Window.WindowState = Windows.WindowState.Maximized,
+                               CByte(editor.IsPanelVisible), MainWindowManager.Current.Window.WindowState = Windows.WindowState.Maximized,
                                MainWindowManager.Current.Window.RestoreBounds,
-                               tb.ADuration.TimeSpan.TotalMilliseconds, tb.ADelay.TimeSpan.TotalMilliseconds,
-                               CBool(tb.AAdditive.Checked), CByte(tb.AStartMode.GetStartMode), CByte(tb.CAllowPreview.Checked))
+                               tb.ADuration.GetDuration.TotalMilliseconds, tb.ADelay.GetDuration.TotalMilliseconds,
+                               CBool(tb.AAdditive.Checked), CByte(tb.AStartMode.AnimationStartMode), CByte(tb.CAllowPreview.Checked))
         Return ss
     End Function
 End Structure

@@ -17,7 +17,7 @@ Public Structure EditorState
         Me.PreviewRendererActive = previewRendererActive
     End Sub
 
-    Public Shared Function GetCurrentState(ByVal editor As SmartPresenterSimple.EditorController) As SmartPresenterSimple.EditorState
+    Public Shared Function GetCurrentState(ByVal editor As SmartPresenterSimple.Editor) As SmartPresenterSimple.EditorState
         Dim tmp As New SmartPresenterSimple.EditorState(editor.GetActiveRenderFrame, editor.IsPreviewRendererActive)
         Return tmp
     End Function

@@ -9,4 +9,11 @@ Public Enum EffectType
     Motion = 4
     PropertySetter = 5
     Action = 6
+    ' Category names read by the effect lists' colour strips.
+    Basic
+    Pizzaz
+    Build
+    Show
+    Text
+    Prepare
 End Enum

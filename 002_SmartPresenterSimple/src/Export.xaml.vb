@@ -6,13 +6,13 @@ Imports System.Windows.Controls
 
 Public Class Export
 
-    Dim editor As EditorWindow
+    Dim editor As Editor
 
     ''' <summary>
     ''' The editor must be set before ShowDialog, because the Loaded handler and every button read
     ''' it.
     ''' </summary>
-    Public Overloads Sub Show(editor As EditorWindow)
+    Public Overloads Sub Show(editor As Editor)
         Me.editor = editor
         ShowDialog()
     End Sub
@@ -159,7 +159,7 @@ Public Class Export
                 Next
             End If
             If saveimages Then
-                IO.Directory.CreateDirectory(path & "/imgs/")
+                System.IO.Directory.CreateDirectory(path & "/imgs/")
             End If
             ' Index -1 is the overview image. It becomes the first PDF page and "overview.png".
             ' Slide PNGs are numbered by their position in slidesToExport, not by their index
@@ -181,7 +181,7 @@ Public Class Export
                 If saveimages Then
                     Dim png As New PngBitmapEncoder()
                     png.Frames.Add(BitmapFrame.Create(image))
-                    Dim s = New System.IO.FileStream(path & "/imgs/" & If(i = -1, "overview", i.ToString) & ".png", IO.FileMode.Create)
+                    Dim s = New System.IO.FileStream(path & "/imgs/" & If(i = -1, "overview", i.ToString) & ".png", System.IO.FileMode.Create)
                     s.SetLength(0)
                     png.Save(s)
                     s.Close()
@@ -220,7 +220,11 @@ Public Class Export
     ''' The bitmap is stretched to the given width and height.
     ''' </summary>
     Private Shared Sub DrawImage(ByVal gfx As XGraphics, ByVal source As BitmapSource, ByVal x As Int32, ByVal y As Int32, ByVal width As Int32, ByVal height As Int32)
-        Dim xsource = XImage.FromBitmapSource(source)
+        Dim png As New PngBitmapEncoder
+        png.Frames.Add(BitmapFrame.Create(source))
+        Dim ms As New System.IO.MemoryStream
+        png.Save(ms)
+        Dim xsource = XImage.FromStream(ms)
         gfx.DrawImage(xsource, x, y, width, height)
     End Sub
 
@@ -239,7 +243,7 @@ Public Class Export
             ' If the folder cannot be created, the failure is ignored. The Bok check then reports
             ' the missing folder.
             Try
-                If Not IO.Directory.Exists(folder) Then IO.Directory.CreateDirectory(folder)
+                If Not System.IO.Directory.Exists(folder) Then System.IO.Directory.CreateDirectory(folder)
             Catch ex As Exception
 
             End Try

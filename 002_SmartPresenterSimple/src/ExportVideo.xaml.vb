@@ -8,7 +8,7 @@ Imports System.Windows.Media
 Imports System.Windows
 
 Public Class ExportVideo
-    Public Editor As MainWindow
+    Public Editor As Editor
     Public filePath As String
     Private aviManager As AviFile.AviManager
     Private aviStream As VideoStream
@@ -22,7 +22,7 @@ Public Class ExportVideo
     ''' comes from the fixed 33 ms animation step, not from this timer.
     ''' </summary>
     Public WithEvents Tim As New DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(1), .IsEnabled = False}
-    Public Sub New(ByVal ownerEditor As MainWindow)
+    Public Sub New(ByVal ownerEditor As Editor)
         Me.Editor = ownerEditor
         InitializeComponent()
         Bwait.Visibility = Visibility.Collapsed
@@ -172,11 +172,11 @@ Public Class ExportVideo
 
         VRenderer.UpdateLayout()
 
-        LoadRunnerBackground(Editor, VRenderer)
+        MainWindowManager.LoadRunnerBackground(Editor, VRenderer)
         VRenderer.Aspect = Editor.Ribbon._Quicks.Aspect
 
         VRenderer.LoadRunnerFromEditor(Editor)
-        VRenderer.StartSequence(GetSequenceFromEditor(Editor), GetTargetsFromPresenter(Editor, VRenderer), -1, True)
+        VRenderer.StartSequence(MainWindowManager.GetSequenceFromEditor(Editor), MainWindowManager.GetTargetsFromPresenter(Editor, VRenderer), -1, True)
     End Sub
 
     Private Sub ExportVideo_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing

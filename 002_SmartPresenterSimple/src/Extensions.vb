@@ -8,6 +8,7 @@ Module Extensions
     ''' Maps the origin and the point (1, 0). Only where the x axis lands counts, so y scale and
     ''' skew do not change either result.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Function GetAngle(transform As GeneralTransform) As Double
         Dim ptMiddle As New Point(0, 0)
         Dim ptEdge As New Point(1, 0)
@@ -16,6 +17,7 @@ Module Extensions
         Return Math2D.GetAngle(ptMiddle, ptEdge)
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Function GetScale(transform As GeneralTransform) As Double
         Dim ptMiddle As New Point(0, 0)
         Dim ptEdge As New Point(1, 0)

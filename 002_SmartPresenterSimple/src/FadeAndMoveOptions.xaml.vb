@@ -50,7 +50,7 @@ Partial Public Class FadeAndMoveOptions
     End Function
     Public Sub UpdateVisuals(ByVal point As Point)
         Dim D As Double = GetDistance(New Point(0, 0), point)
-        Dim A As Double = GetAngle(New Point(0, 0), point)
+        Dim A As Double = Math2D.GetAngle(New Point(0, 0), point)
         ' The slider holds ten times the distance, and GetPoint divides by 10 to undo this. A
         ' distance of 1.5 shows as 15.
         DDistance.Set__Value(D * 10)

@@ -232,10 +232,10 @@ Public MustInherit Class FileZPP
             Dim fname As String = FileIO.ReadString(s)
             Dim g As AnimationEffectGetter
             Select Case typ
-                Case EffectType.Entrance
+                Case EffectType.Enterance
                     g = editor.EffectsManager.EnteranceEffects(fname)
                     effects(i) = New VAnimationEffect
-                Case EffectType.Exit
+                Case EffectType.Leave
                     g = editor.EffectsManager.LeaveEffects(fname)
                     effects(i) = New VAnimationEffect
                 Case EffectType.Emphasis
@@ -385,10 +385,10 @@ Public MustInherit Class FileZPP
             Dim fname As String = FileIO.ReadString(s)
             Dim g As AnimationEffectGetter
             Select Case typ
-                Case EffectType.Entrance
+                Case EffectType.Enterance
                     g = effdata.EnteranceEffects(fname)
 
-                Case EffectType.Exit
+                Case EffectType.Leave
                     g = effdata.LeaveEffects(fname)
                 Case EffectType.Emphasis
                     g = effdata.EmphasisEffects(fname)

@@ -9,7 +9,7 @@ Imports System.Windows.Shapes
 ''' </summary>
 Public Class FontColorEditor
     Inherits UserControl
-    Friend WithEvents Editor As IntraEditor
+    Friend WithEvents Editor As Editor
     ''' <summary>
     ''' Bounds are inclusive, giving 16 columns by 4 rows, indexed (column, row) to match the SS0 to
     ''' SS15 stacks and the 0 to 3 swatch suffixes.

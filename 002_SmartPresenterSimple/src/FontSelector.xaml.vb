@@ -141,4 +141,13 @@ Partial Public Class FontSelector
     Private Sub FontSelector_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
         If e.NewValue = True Then LoadFonts()
     End Sub
+    ''' <summary>
+    ''' The first showing lists the system fonts by name, one more on each timer tick.
+    ''' </summary>
+    Sub LoadFonts()
+        If Fonts IsNot Nothing Then Exit Sub
+        Fonts = (From f In System.Windows.Media.Fonts.SystemFontFamilies Select New KeyValuePair(Of String, FontFamily)(f.Source, f)).ToArray
+        Array.Sort(Fonts, AddressOf compkvp)
+        TimFontloader.Start()
+    End Sub
 End Class

@@ -5,7 +5,7 @@ Imports System.Windows.Documents
 Public Class FontSizeEditor : Inherits System.Windows.Controls.UserControl
     Public Event Changed As EventHandler
 
-    Friend WithEvents Editor As a
+    Friend WithEvents Editor As Editor
 
     Public Sub New()
         InitializeComponent()
@@ -70,7 +70,7 @@ Public Class FontSizeEditor : Inherits System.Windows.Controls.UserControl
 
         LL.SB.StyleIndex = 1
     End Sub
-    Public Sub New(ByVal ownerEditor As a)
+    Public Sub New(ByVal ownerEditor As Editor)
         MyClass.New()
         Me.Editor = ownerEditor
     End Sub

@@ -35,30 +35,30 @@ Public MustInherit Class CapsManager
     ''' Metrics are multiples of the line thickness in the order OutLength, InLength, SideLength.
     ''' Any other cap type yields all zeros.
     ''' </summary>
-    Public Shared Function GetCapMetrics(ByVal cap As Common.CapType) As CapMetrics
+    Public Shared Function GetCapMetrics(ByVal cap As CapType) As CapMetrics
         Select Case cap
-            Case Common.CapType.Arrow
+            Case CapType.Arrow
                 'Der Pfeil wird am Pfeilkopf wiedergegeben. 
                 Return New CapMetrics(2, 0, 1)
-            Case Common.CapType.StealthArrow
+            Case CapType.StealthArrow
                 Return New CapMetrics(2, 0.5, 1.5)
-            Case Common.CapType.OpenArrow
+            Case CapType.OpenArrow
                 Return New CapMetrics(2.5, 0.25, 2)
-            Case Common.CapType.Round
+            Case CapType.Round
                 Return New CapMetrics(2, 0, 1.1)
-            Case Common.CapType.Rectangle
+            Case CapType.Rect
                 Return New CapMetrics(2, 0, 1)
-            Case Common.CapType.Diamond
+            Case CapType.Diamond
                 Return New CapMetrics(2, 0, 1.25)
-            Case Common.CapType.Half
+            Case CapType.HalfCircle
                 Return New CapMetrics(1, 0, 1)
-            Case Common.CapType.Triangle
+            Case CapType.Triangle
                 Return New CapMetrics(1, 0, 1)
             Case Else
                 Return New CapMetrics(0, 0, 0)
         End Select
     End Function
-    Public Shared Function GetCapMetrics(ByVal cap As Common.CapType, ByVal thickness As Double) As CapMetrics
+    Public Shared Function GetCapMetrics(ByVal cap As CapType, ByVal thickness As Double) As CapMetrics
         Dim tr = GetCapMetrics(cap)
         ' For example, OpenArrow at thickness 4 gives 10, 1 and 8.
         Return New CapMetrics(tr.OutLength * thickness, tr.InLength * thickness, tr.SideLength * thickness)
@@ -70,19 +70,19 @@ Public MustInherit Class CapsManager
     ''' Half and Triangle have metrics but no geometry here, so they return Nothing like any other
     ''' unlisted type.
     ''' </summary>
-    Public Shared Function GetCap(ByVal capType As Common.CapType, ByVal pt As Point, ByVal angle As Double, ByVal thickness As Double, ByVal capsize As Double) As StreamGeometry
+    Public Shared Function GetCap(ByVal capType As CapType, ByVal pt As Point, ByVal angle As Double, ByVal thickness As Double, ByVal capsize As Double) As StreamGeometry
         Select Case capType
-            Case Common.CapType.Arrow
+            Case CapType.Arrow
                 Return GetArrow(pt, angle, thickness, capsize)
-            Case Common.CapType.StealthArrow
+            Case CapType.StealthArrow
                 Return GetStealthArrow(pt, angle, thickness, capsize)
-            Case Common.CapType.OpenArrow
+            Case CapType.OpenArrow
                 Return GetOpenArrow(pt, angle, thickness, capsize)
-            Case Common.CapType.Diamond
+            Case CapType.Diamond
                 Return GetDiamond(pt, angle, thickness, capsize)
-            Case Common.CapType.Rectangle
+            Case CapType.Rect
                 Return GetRect(pt, angle, thickness, capsize)
-            Case Common.CapType.Round
+            Case CapType.Round
                 Return GetRound(pt, angle, thickness, capsize)
             Case Else
                 Return Nothing

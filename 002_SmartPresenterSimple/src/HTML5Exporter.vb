@@ -8,7 +8,7 @@ Imports System.Net
 Public Class HTML5Exporter
 
 
-    Public Shared Function WriteHTML5(ByVal editor As MainWindow, ByVal stream As Stream, ByVal embedImages As Boolean, ByVal currnetDir As String)
+    Public Shared Function WriteHTML5(ByVal editor As Editor, ByVal stream As Stream, ByVal embedImages As Boolean, ByVal currnetDir As String)
         ' StreamWriter defaults to UTF-8 without a byte order mark, matching the meta charset.
         Dim writer As New StreamWriter(stream)
         Dim nexttrans As String
@@ -78,7 +78,7 @@ Public Class HTML5Exporter
         writer.Write("<audio id='bga'  autoplay ")
 
         Try
-            If File.Exists(backsound) Then
+            If IO.File.Exists(backsound) Then
                 ' The page refers to a local file by a relative name built from count. For
                 ' example, C:\a\song.mp3 becomes media\0.mp3. If the file isn't found, or Path
                 ' throws on the name, the editor's string is kept as it is.
@@ -249,7 +249,7 @@ Public Class HTML5Exporter
     ''' fill/stroke names and data-index, and matches the numbers pushed into cr.frms.all. Children
     ''' of any type not listed here are skipped.
     ''' </summary>
-    Public Shared Function WriteItems(ByVal editor As MainWindow, ByVal writer As StreamWriter, ByVal embedImages As Boolean, ByVal currentdirectory As String)
+    Public Shared Function WriteItems(ByVal editor As Editor, ByVal writer As StreamWriter, ByVal embedImages As Boolean, ByVal currentdirectory As String)
         Dim item As EditItem
 
         ' Starts at 1 because the background sound takes media name 0. Videos become media\1.ext,
@@ -292,7 +292,7 @@ Public Class HTML5Exporter
         Next
 
     End Function
-    Public Shared Function WriteShape(ByVal editor As MainWindow, ByVal writer As StreamWriter, ByVal item As EditShape, ByVal index As Integer, ByVal embedImages As Boolean, ByVal currentdirectory As String)
+    Public Shared Function WriteShape(ByVal editor As Editor, ByVal writer As StreamWriter, ByVal item As EditShape, ByVal index As Integer, ByVal embedImages As Boolean, ByVal currentdirectory As String)
         Dim CutGeometryStartString As String
         Dim shape As ShapeData
         Dim strokeEndGeometry As Geometry
@@ -466,7 +466,7 @@ Public Class HTML5Exporter
         writer.WriteLine("</svg>")
 
     End Function
-    Public Shared Function WriteLine(ByVal editor As MainWindow, ByVal writer As StreamWriter, ByVal item As EditLine, ByVal index As Integer)
+    Public Shared Function WriteLine(ByVal editor As Editor, ByVal writer As StreamWriter, ByVal item As EditLine, ByVal index As Integer)
         Dim angle As Double
         Dim endPoint As Point
         Dim startPoint As Point
@@ -556,7 +556,7 @@ Public Class HTML5Exporter
         writer.Write("</svg>")
 
     End Function
-    Public Shared Function WriteVideo(ByVal editor As MainWindow, ByVal writer As StreamWriter, ByVal item As EditVideo, ByVal index As Integer, ByVal mindex As Integer, ByVal embedImages As Boolean, ByVal currentdirectory As String)
+    Public Shared Function WriteVideo(ByVal editor As Editor, ByVal writer As StreamWriter, ByVal item As EditVideo, ByVal index As Integer, ByVal mindex As Integer, ByVal embedImages As Boolean, ByVal currentdirectory As String)
         Dim shape As ShapeData = ShapeManager.GetRect
         Dim stringargs As String()
         Dim startargs As String()
@@ -605,7 +605,7 @@ Public Class HTML5Exporter
         Try
             ' Uses the same renaming as the background sound, numbered by mindex. Any exception
             ' keeps item.Uri unchanged.
-            If File.Exists(uri) Then
+            If IO.File.Exists(uri) Then
                 uri = "media\" & mindex & Path.GetExtension(uri)
             End If
 
@@ -636,7 +636,7 @@ Public Class HTML5Exporter
     ''' Writes an empty positioned box with no visible content. It still carries the pelem id, the
     ''' data attributes and the transform.
     ''' </summary>
-    Public Shared Function WriteInvisible(ByVal editor As MainWindow, ByVal writer As StreamWriter, ByVal item As EditInvesible, ByVal index As Integer)
+    Public Shared Function WriteInvisible(ByVal editor As Editor, ByVal writer As StreamWriter, ByVal item As EditInvesible, ByVal index As Integer)
         Dim rotstr As String
         Dim zoomstr As String
 
@@ -661,7 +661,7 @@ Public Class HTML5Exporter
 
         writer.Write("</div>")
     End Function
-    Public Shared Function WriteText(ByVal editor As MainWindow, ByVal writer As StreamWriter, ByVal item As EditText, ByVal index As Integer)
+    Public Shared Function WriteText(ByVal editor As Editor, ByVal writer As StreamWriter, ByVal item As EditText, ByVal index As Integer)
         Dim zoomstr As String
         Dim rotstr As String
         Dim bckColor As Windows.Media.Color

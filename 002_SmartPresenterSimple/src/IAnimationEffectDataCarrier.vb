@@ -16,4 +16,5 @@ Public Interface IAnimationEffectDataCarrier
     ''' </summary>
     ''' <remarks></remarks>
     Sub Refresh()
+    ReadOnly Property Data() As AnimationEffectData
 End Interface

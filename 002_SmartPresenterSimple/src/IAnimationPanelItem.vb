@@ -3,13 +3,14 @@ Imports System.Windows.Controls
 
 Public Interface IAnimationPanelItem
 
-    ReadOnly Property Editor() As IAnimationEffectEditor
+    ReadOnly Property Editor() As Editor
+    ReadOnly Property Data() As AnimationEffectData
     ReadOnly Property Target() As Object
     Sub SetTarget(ByVal target As Object)
     ''' <summary>
     ''' This overload sets the target together with its editor.
     ''' </summary>
-    Sub SetTarget(ByVal target As Object, ByVal editor As IAnimationEffectEditor)
+    Sub SetTarget(ByVal target As Object, ByVal editor As Editor)
 
     Sub SetData(ByVal data As AnimationEffectData)
 

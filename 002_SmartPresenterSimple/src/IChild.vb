@@ -48,6 +48,8 @@ Public Interface IChild
 
     Function CanChangeWidth() As Boolean
     Function CanChangeHeight() As Boolean
+    Function HasLockedParent() As Boolean
+    Function CanShowOnlySelectionRect() As Boolean
 
 
 #Region "Automation Rules"

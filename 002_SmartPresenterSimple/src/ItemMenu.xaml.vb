@@ -46,7 +46,7 @@ Public Class ItemMenu
 
         ' Only the last argument differs from BNewPresent_Click, which passes True for the same
         ' source. If opening fails, the start page is shown again.
-        If Editor.Editor.OpenFile(CurrentItem.Data.Source, MainWindowManager.Current.Editor, False) = True Then
+        If SmartPresenterSimple.Editor.OpenFile(CurrentItem.Data.Source, MainWindowManager.Current.Editor, False) = True Then
             MainWindowManager.Current.Window.Content = MainWindowManager.Current.Editor
         Else
             MainWindowManager.Current.Window.Content = MainWindowManager.Current.StartPage
@@ -60,7 +60,7 @@ Public Class ItemMenu
             Exit Sub
         End If
         MainWindowManager.LoadEditor()
-        If Editor.Editor.OpenFile(CurrentItem.Data.Source, MainWindowManager.Current.Editor, True) = True Then
+        If SmartPresenterSimple.Editor.OpenFile(CurrentItem.Data.Source, MainWindowManager.Current.Editor, True) = True Then
             MainWindowManager.Current.Window.Content = MainWindowManager.Current.Editor
         Else
             MainWindowManager.Current.Window.Content = MainWindowManager.Current.StartPage

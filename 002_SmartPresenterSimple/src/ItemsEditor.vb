@@ -1,5 +1,5 @@
 Public Class ItemsEditor
-    Public Sub New(ByVal editor As EditorController)
+    Public Sub New(ByVal editor As Editor)
         Me.Editor = editor
         Me.TextEditor = New TextEditor(Me.Editor)
         Me.customShapeEditor = New VEditCustomShape(Me.Editor)
@@ -164,5 +164,5 @@ Public Class ItemsEditor
     Friend _Item As SmartPresenterSimple.EditItem
     Public WithEvents customShapeEditor As SmartPresenterSimple.VEditCustomShape
     Public WithEvents TextEditor As SmartPresenterSimple.TextEditor
-    Public WithEvents Editor As SmartPresenterSimple.EditorController
+    Public WithEvents Editor As SmartPresenterSimple.Editor
 End Class

@@ -10,7 +10,7 @@ Public MustInherit Class Math2D
         Return first + (last - first) * rat
     End Function
 
-    Public Shared Function GetRectfromPoints(ByVal nodes As List(Of PathNode)) As Rect
+    Public Overloads Shared Function GetRectfromPoints(ByVal nodes As List(Of PathNode)) As Rect
         Dim points As List(Of Point) = ShapeManager.GetPoints(nodes)
         Return WPFControls.Math2D.GetRectfromPoints(points.ToArray)
     End Function

@@ -101,6 +101,12 @@ Partial Public Class MotionPathAnimation
         _ShapeData = data("ShapeData")
 
     End Sub
+    ''' <summary>
+    ''' The path is flattened when the play starts, before the first ChangeValues.
+    ''' </summary>
+    Private Sub MotionPathAnimation_OnStart(sender As Object, e As EventArgs)
+        _CachedData = New CachedShapeData(_ShapeData)
+    End Sub
 
     Public Overrides Sub ChangeValues()
         ' GET POINT AT CURRENT RATIO

@@ -3,12 +3,12 @@ Imports System.Windows.Input
 Imports System.Windows.Controls.Primitives
 
 Public Class MultiItemToolBar
-	Public _Editor As a
-	Public Property Editor As a
+	Public _Editor As Editor
+	Public Property Editor As Editor
         Get
             Return _Editor
         End Get
-        Set(value As a)
+        Set(value As Editor)
             _Editor = value
             ' ReOrderEditor already exists here, because it is created with the field.
             Me.ReOrderEditor.Editor = _Editor
@@ -59,11 +59,11 @@ Public Class MultiItemToolBar
         Dim changes As New ChangeCollection
         Dim TRemove As New List(Of IChild)
         ' Everything to delete is gathered before the first Remove call.
-        TRemove.AddRange(Me.Editor.Selection.ab)
-        For I = 0 To Me.Editor.Selection.ab.Count - 1
+        TRemove.AddRange(Me.Editor.Selection.SelectedItems)
+        For I = 0 To Me.Editor.Selection.SelectedItems.Count - 1
             ' Only locked items bring in their requiring friends, and Nothing adds none.
-            If CType(Editor.Selection.ab(I), EditItem).Locked = True Then
-                Dim Friends = CType(Editor.Selection.ab(I), EditItem).GetRequiringFriends
+            If CType(Editor.Selection.SelectedItems(I), EditItem).Locked = True Then
+                Dim Friends = CType(Editor.Selection.SelectedItems(I), EditItem).GetRequiringFriends
                 If Not Friends Is Nothing Then TRemove.AddRange(Friends)
             End If
         Next
@@ -85,7 +85,7 @@ Public Class MultiItemToolBar
         Dim changes As New ChangeCollection
         ' This handler acts only when exactly one item is selected.
         If Not Me.Editor.selection.IsOneSelection Then Exit Sub
-        Dim ToRemove As IChild = Me.Editor.Selection.ab(0)
+        Dim ToRemove As IChild = Me.Editor.Selection.SelectedItems(0)
         Me.Editor.Editor.Remove(ToRemove, Not break, changes)
         Me.Editor.Selection.RefreshSelection
         If changes.Count > 0 Then

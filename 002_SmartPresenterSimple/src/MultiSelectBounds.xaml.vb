@@ -10,10 +10,10 @@ Public Class MultiSelectBounds
     ''' bottom-left, 7 left, 8 top-left, 0 none.
     ''' </summary>
     Private TEDirection As Double
-    Friend WithEvents Editor As a
+    Friend WithEvents Editor As Editor
     Friend WithEvents Tim As New System.Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(10)}
 
-    Sub New(editorInstance As a)
+    Sub New(editorInstance As Editor)
 
         ' This call is required by the designer.
         InitializeComponent()

@@ -25,7 +25,7 @@ Partial Public Class PathEditor
     Public WithEvents PointCorner As MenuItem = New MenuItem With {.Header = "Corner", .IsCheckable = True}
     Public WithEvents PointBreak As MenuItem = New MenuItem With {.Header = "Break", .IsCheckable = True}
 
-    Friend WithEvents MEditor As AnimationEditor
+    Friend WithEvents MEditor As Editor
     Friend WithEvents _Editor As RR
     Friend ReadOnly _Points As New List(Of PathNode)
     Public ReadOnly DG As New DrawingGroup
@@ -116,7 +116,7 @@ Partial Public Class PathEditor
         Me.Content = Container
         AddHandler Me.MouseDown, AddressOf PathAnimationVisual_MouseDown
     End Sub
-    Sub New(ByVal editor As AnimationEditor)
+    Sub New(ByVal editor As Editor)
         Me.New()
         Me.Editor = editor.Editor
     End Sub
@@ -817,6 +817,26 @@ Partial Public Class PathEditor
         If Me.IsVisible = False Then Exit Sub
         RefreshVisuals()
         RefreshGeometry()
+    End Sub
+
+    ''' <summary>
+    ''' While editing, a left press on a segment puts a node there; elsewhere it adds a node at the
+    ''' end of an open path, and the drag that follows shapes its handles.
+    ''' </summary>
+    Private Sub PathAnimationVisual_MouseDown(sender As Object, e As MouseButtonEventArgs)
+        If Not Editing OrElse e.ChangedButton <> MouseButton.Left Then Exit Sub
+        Dim pt As Point = e.GetPosition(_Editor.Renderer)
+        Dim index As Integer = IndexOfcontainedStroke(e.GetPosition(Me))
+        If index > -1 Then
+            InsertPoint(index + 1, pt, PathNodeType.SmoothPoint)
+        ElseIf Not IsClosedPath Then
+            AddPoint(pt, PathNodeType.SmoothPoint)
+            Me.CaptureMouse()
+        End If
+        _LastClickTime = Environment.TickCount
+        RefreshVisuals()
+        RefreshGeometry()
+        e.Handled = True
     End Sub
 
     Private Sub PathAnimationVisual_MouseMove(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles Me.MouseMove

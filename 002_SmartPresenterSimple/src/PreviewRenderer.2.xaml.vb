@@ -216,7 +216,7 @@ Public Class RunShape
         Return Math.Max(Math.Max(ecs, scs), th)
     End Function
 
-    Friend Shared Function GetCapExtent(ByVal _cap As Items.CapType, ByVal _size As Double) As Double
+    Friend Shared Function GetCapExtent(ByVal _cap As CapType, ByVal _size As Double) As Double
         Dim m As CapMetrics = CapsManager.GetCapMetrics(_cap, _size)
         Dim l = Math.Max(m.OutLength, m.InLength)
         Return Math.Sqrt(m.SideLength * m.SideLength + l * l)
@@ -324,16 +324,16 @@ Partial Public Class RunLine
 
         ' HalfCircle and Triangle use the pen's own line caps. Any other cap gets a flat pen end,
         ' and its shape is drawn separately below, filled with the pen brush.
-        If StartCap <> Items.CapType.HalfCircle AndAlso StartCap <> Items.CapType.Triangle Then
+        If StartCap <> CapType.HalfCircle AndAlso StartCap <> CapType.Triangle Then
             EditPen.StartLineCap = PenLineCap.Flat
         Else
-            EditPen.StartLineCap = CType(If(StartCap = Items.CapType.Triangle, PenLineCap.Triangle, PenLineCap.Round), PenLineCap)
+            EditPen.StartLineCap = CType(If(StartCap = CapType.Triangle, PenLineCap.Triangle, PenLineCap.Round), PenLineCap)
         End If
 
-        If EndCap <> Items.CapType.HalfCircle AndAlso EndCap <> Items.CapType.Triangle Then
+        If EndCap <> CapType.HalfCircle AndAlso EndCap <> CapType.Triangle Then
             EditPen.EndLineCap = PenLineCap.Flat
         Else
-            EditPen.EndLineCap = CType(If(EndCap = Items.CapType.Triangle, PenLineCap.Triangle, PenLineCap.Round), PenLineCap)
+            EditPen.EndLineCap = CType(If(EndCap = CapType.Triangle, PenLineCap.Triangle, PenLineCap.Round), PenLineCap)
         End If
 
         t = New TransformGroup
@@ -345,7 +345,7 @@ Partial Public Class RunLine
         dc.DrawGeometry(Nothing, EditPen, g)
 
         Dim g1 As StreamGeometry = Nothing
-        If StartCap <> Items.CapType.HalfCircle AndAlso StartCap <> Items.CapType.Triangle Then
+        If StartCap <> CapType.HalfCircle AndAlso StartCap <> CapType.Triangle Then
             Dim p1 As Point = Point1
             Dim p2 = p(1)
             p2 = g.Transform.Transform(p2)
@@ -357,7 +357,7 @@ Partial Public Class RunLine
         End If
 
         Dim g2 As StreamGeometry = Nothing
-        If EndCap <> Items.CapType.HalfCircle AndAlso EndCap <> Items.CapType.Triangle Then
+        If EndCap <> CapType.HalfCircle AndAlso EndCap <> CapType.Triangle Then
             Dim p1 = p(p.Count - 2)
             Dim p2 = Point2
             p2 = g.Transform.Transform(p2)
@@ -397,7 +397,7 @@ Partial Public Class RunLine
 
 
     Public Function GetPoints(ByVal t As Transform) As Point()
-        Return GetPoints(Point1, Point2, ControlPoint, IsCircular, t)
+        Return EditLine.GetPoints(Point1, Point2, ControlPoint, IsCircular, t)
     End Function
 
     Protected Overrides Sub OnRender(ByVal drawingContext As System.Windows.Media.DrawingContext)
@@ -455,7 +455,7 @@ Partial Public Class RunLine
         Return Math.Max(Math.Max(ecs, scs), th)
     End Function
 
-    Friend Shared Function GetCapExtent(ByVal _cap As Items.CapType, ByVal _size As Double) As Double
+    Friend Shared Function GetCapExtent(ByVal _cap As CapType, ByVal _size As Double) As Double
         Dim m As CapMetrics = CapsManager.GetCapMetrics(_cap, _size)
         Dim l = Math.Max(m.OutLength, m.InLength)
         Return Math.Sqrt(m.SideLength * m.SideLength + l * l)

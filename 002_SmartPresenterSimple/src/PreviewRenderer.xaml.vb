@@ -17,17 +17,17 @@ Partial Public Class PreviewRenderer
         LoadGridAndBackAndWhite()
     End Sub
 
-    Public Property Editor As MainEditor
+    Public Property Editor As Editor
         Get
             Return _Editor
         End Get
-        Set(value As MainEditor)
+        Set(value As Editor)
             _Editor = value
             AEditor.Editor = _Editor
         End Set
     End Property
     Public WithEvents BackSoundPlayer As New MediaPlayer
-    Friend WithEvents _Editor As MainEditor
+    Friend WithEvents _Editor As Editor
     Friend _BackSound As String
     ''' <summary>
     ''' Only closes the player; OpenSoundPlayer must be called to hear the new sound.
@@ -669,6 +669,19 @@ Partial Public Class PreviewRenderer
 
     Public Sub AEnded()
         AEditor.TransFormEnded()
+    End Sub
+    ''' <summary>
+    ''' Each move starts from the view shown when the animation starts.
+    ''' </summary>
+    Public Sub AStarted()
+        StartFrame = GetCurrentFrame()
+        animProgress = 0
+    End Sub
+    ''' <summary>
+    ''' Outside an animation the target is the view shown now.
+    ''' </summary>
+    Public Sub UpdateTargetFrame()
+        If Anim.State <> WPFControls.AnimationState.Play Then TargetFrame = GetCurrentFrame()
     End Sub
     Public Function AProg() As Boolean
         If CurrentAnimationMode = 0 Then
@@ -1574,6 +1587,46 @@ Partial Public Class PreviewRenderer
     End Sub
     Public Sub StartSelectedSequenceAnimation()
         StartSequenceAnimation(Editor.GetEditorState, True, False)
+    End Sub
+    ''' <summary>
+    ''' Plays the animation pane's effects, or only its selected ones; fromStart first shows the
+    ''' start frame. state comes back when the play ends.
+    ''' </summary>
+    Public Sub StartSequenceAnimation(ByVal state As EditorState, ByVal selectedOnly As Boolean, ByVal fromStart As Boolean)
+        Dim items As List(Of IAnimationPanelItem) = If(selectedOnly, Editor.APane.GetAllSelection, Editor.APane.Panel.Children.OfType(Of IAnimationPanelItem)().ToList)
+        _LastStartFrame = Editor.Ribbon._Quicks.GetStartFrameAsCustom
+        StartCustomSequence(items.Select(Function(i) i.Data).ToList, items.Select(Function(i) i.Target).ToList, state, False)
+        If fromStart Then SetCurrentFrame(GetCustomFrame(_LastStartFrame))
+    End Sub
+    ''' <summary>
+    ''' Plays data(i) on the preview item of the editor item targets(i), or on the frame it holds.
+    ''' keepPreview leaves the preview shown when the play ends.
+    ''' </summary>
+    Public Sub StartCustomSequence(ByVal data As List(Of AnimationEffectData), ByVal targets As List(Of Object), ByVal state As EditorState, ByVal keepPreview As Boolean)
+        Editor.SetIsPreviewRendererActive(True)
+        SetAsPreview()
+        ResetAnimations()
+        LastEditorState = state
+        KeepPreviewOnComplete = keepPreview
+        AnimationStory.Children.Clear()
+        AnimationStory.Children.Add(AnimationSeq)
+        For i = 0 To data.Count - 1
+            Dim target As Object = targets(i)
+            If Not TypeOf target Is CustomTransitionFrame Then target = Children(Editor.Editor.Children.IndexOf(target))
+            Dim effect As AnimationEffect
+            If data(i).Getter.Type = EffectType.Transition Then
+                effect = data(i).Getter.GetEffect(data(i), False)
+                CType(effect, TransitionAnimation).SetTransitionTarget(Me)
+            Else
+                effect = data(i).Getter.GetEffect(data(i))
+            End If
+            effect.SetTarget(target)
+            AnimationSeq.Children.Add(effect)
+        Next
+        HideItemsWithEnteranceAtFirst()
+        UpdateLayout()
+        AnimationStory.Start()
+        AnimationSeq.Run()
     End Sub
 
     Friend Sub HideItemsWithEnteranceAtFirst()

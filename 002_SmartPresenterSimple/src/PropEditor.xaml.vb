@@ -35,7 +35,7 @@ Public Class PropEditor
         If Not Me.IsVisible Then Return False
         If Editor Is Nothing Then Return False
         If Editor.IsPreviewRendererActive Then Return False
-        If Editor.Selection.ab.Count = 0 Then Return False
+        If Editor.Selection.SelectedItems.Count = 0 Then Return False
         ' The editor frame must hold one of these three selection visuals. Any other child in the
         ' frame turns the panel off.
         If Not (Object.ReferenceEquals(Editor.Editor.VFrame.Child, Editor.Selection.VOnlySelect) _
@@ -144,12 +144,12 @@ Public Class PropEditor
         If _Editor Is Nothing Then Return Nothing
         Dim prop = "Property.Fill"
         Dim ret As New EditPropertyValue
-        For i = 0 To Editor.Selection.ab.Count - 1
-            If Editor.Selection.ab(i).Supports(prop) Then
+        For i = 0 To Editor.Selection.SelectedItems.Count - 1
+            If Editor.Selection.SelectedItems(i).Supports(prop) Then
                 If Not ret.Supported Then
-                    ret = New EditPropertyValue(True, False, Editor.Selection.ab(i).vGet(prop))
+                    ret = New EditPropertyValue(True, False, Editor.Selection.SelectedItems(i).vGet(prop))
                 Else
-                    If Utility.BrushEquals(ret.Value, Editor.Selection.ab(i).vGet(prop)) Then
+                    If Utility.BrushEquals(ret.Value, Editor.Selection.SelectedItems(i).vGet(prop)) Then
                         ret.Value = False
                         ret.MultiValue = True
                     End If
@@ -162,12 +162,12 @@ Public Class PropEditor
         If _Editor Is Nothing Then Return Nothing
         Dim prop = "Property.Stroke"
         Dim ret As New EditPropertyValue
-        For i = 0 To Editor.Selection.ab.Count - 1
-            If Editor.Selection.ab(i).Supports(prop) Then
+        For i = 0 To Editor.Selection.SelectedItems.Count - 1
+            If Editor.Selection.SelectedItems(i).Supports(prop) Then
                 If Not ret.Supported Then
-                    ret = New EditPropertyValue(True, False, Editor.Selection.ab(i).vGet(prop))
+                    ret = New EditPropertyValue(True, False, Editor.Selection.SelectedItems(i).vGet(prop))
                 Else
-                    If Utility.BrushEquals(ret.Value, Editor.Selection.ab(i).vGet(prop)) Then
+                    If Utility.BrushEquals(ret.Value, Editor.Selection.SelectedItems(i).vGet(prop)) Then
                         ret.Value = False
                         ret.MultiValue = True
                     End If
@@ -179,8 +179,8 @@ Public Class PropEditor
     Function GetEditor_StrokeStyleSupported() As Boolean
         If _Editor Is Nothing Then Return False
         Dim prop = "Property.StrokeStyle"
-        For i = 0 To Editor.Selection.ab.Count - 1
-            If Editor.Selection.ab(i).Supports(prop) Then
+        For i = 0 To Editor.Selection.SelectedItems.Count - 1
+            If Editor.Selection.SelectedItems(i).Supports(prop) Then
                 Return True
             End If
         Next
@@ -190,12 +190,12 @@ Public Class PropEditor
     ''' Handles IsPreviewRendererActiveChanged through WithEvents. Selection changes are wired by
     ''' hand in the Editor setter.
     ''' </summary>
-    Friend WithEvents _Editor As a
-    Property Editor() As a
+    Friend WithEvents _Editor As Editor
+    Property Editor() As Editor
         Get
             Return _Editor
         End Get
-        Set(ByVal value As a)
+        Set(ByVal value As Editor)
             ' Setting the same instance does nothing, so the selection handler is never attached
             ' twice.
             If Object.ReferenceEquals(_Editor, value) Then Exit Property
@@ -246,7 +246,7 @@ Public Class PropEditor
         Dim value = CBrushSelector.GetData
         ' Iterates over a snapshot, so a selection change raised while setting values cannot alter
         ' the loop.
-        Dim items() As IChild = Editor.Selection.ab.ToArray()
+        Dim items() As IChild = Editor.Selection.SelectedItems.ToArray()
         Dim prop As String = ""
         If PropEditor = PropEditors.Fill Then
             prop = "Property.Fill"
@@ -275,7 +275,7 @@ Public Class PropEditor
         Select Case prop
             Case "ReversePath"
                 Dim prop1 = "Action.ReversePath"
-                Dim items() As IChild = Editor.Selection.ab.ToArray()
+                Dim items() As IChild = Editor.Selection.SelectedItems.ToArray()
                 For i = 0 To items.Count - 1
                     If items(i).Supports(prop1) Then
                         CType(items(i), IVisual).vSet(prop1, value, changes)
@@ -286,7 +286,7 @@ Public Class PropEditor
                 Next
             Case "IsClosedPath"
                 Dim prop1 = "Property.StrokeStyle.IsClosedPath"
-                Dim items() As IChild = Editor.Selection.ab.ToArray()
+                Dim items() As IChild = Editor.Selection.SelectedItems.ToArray()
                 For i = 0 To items.Count - 1
                     If items(i).Supports(prop1) Then
                         CType(items(i), IVisual).vSet(prop1, value, changes)
@@ -295,7 +295,7 @@ Public Class PropEditor
                 Next
             Case "Thickness"
                 Dim prop1 = "Property.StrokeStyle.Thickness"
-                Dim items() As IChild = Editor.Selection.ab.ToArray()
+                Dim items() As IChild = Editor.Selection.SelectedItems.ToArray()
                 For i = 0 To items.Count - 1
                     If items(i).Supports(prop1) Then
                         ' For Thickness, value is a two-element array: a Double and a Boolean.
@@ -343,7 +343,7 @@ Public Class PropEditor
                 Editor.Selection.RefreshSelection()
             Case "StartCap"
                 Dim prop1 = "Property.StrokeStyle.StartCap"
-                Dim items() As IChild = Editor.Selection.ab.ToArray()
+                Dim items() As IChild = Editor.Selection.SelectedItems.ToArray()
                 For i = 0 To items.Count - 1
                     If items(i).Supports(prop1) Then
                         CType(items(i), IVisual).vSet(prop1, value, changes)
@@ -354,7 +354,7 @@ Public Class PropEditor
             Case "StartCapSize"
                 Dim des = "Property.StrokeStyle.StartCap"
                 Dim prop1 = "Property.StrokeStyle.StartCapSize"
-                Dim items() As IChild = Editor.Selection.ab.ToArray()
+                Dim items() As IChild = Editor.Selection.SelectedItems.ToArray()
                 For i = 0 To items.Count - 1
                     ' Support is checked on the cap property, not the size property. The size is
                     ' written to every item that accepts a cap.
@@ -366,7 +366,7 @@ Public Class PropEditor
                 Editor.Selection.RefreshSelection()
             Case "EndCap"
                 Dim prop1 = "Property.StrokeStyle.EndCap"
-                Dim items() As IChild = Editor.Selection.ab.ToArray()
+                Dim items() As IChild = Editor.Selection.SelectedItems.ToArray()
                 For i = 0 To items.Count - 1
                     If items(i).Supports(prop1) Then
                         CType(items(i), IVisual).vSet(prop1, value, changes)
@@ -377,7 +377,7 @@ Public Class PropEditor
             Case "EndCapSize"
                 Dim des = "Property.StrokeStyle.EndCap"
                 Dim prop1 = "Property.StrokeStyle.EndCapSize"
-                Dim items() As IChild = Editor.Selection.ab.ToArray()
+                Dim items() As IChild = Editor.Selection.SelectedItems.ToArray()
                 For i = 0 To items.Count - 1
                     If items(i).Supports(des) Then
                         CType(items(i), IVisual).vSet(prop1, value, changes)

@@ -13,7 +13,7 @@ Imports System.Windows.Media
 Partial Public Class Quicks
 #Region "PROPERTIES"
     'les properties de cette user control 
-    Friend _Editor As EditorShell
+    Friend _Editor As Editor
     Friend _Aspect As Byte
     Friend _StartFrame As Object 'Balise de start 
 
@@ -29,11 +29,11 @@ Partial Public Class Quicks
     End Sub
 #End Region
 
-    Public Property Editor() As EditorShell
+    Public Property Editor() As Editor
         Get
             Return _Editor
         End Get
-        Set(ByVal value As EditorShell)
+        Set(ByVal value As Editor)
             _Editor = value
             Refresh()
 
@@ -148,6 +148,14 @@ Partial Public Class Quicks
             Return _StartFrame
         End Get
     End Property
+    ''' <summary>
+    ''' The start frame as a frame; no start frame and "Overview" show every item.
+    ''' </summary>
+    Public Function GetStartFrameAsCustom() As CustomTransitionFrame
+        If TypeOf StartFrame Is CustomTransitionFrame Then Return StartFrame
+        If TypeOf StartFrame Is EditItem Then Return Editor.Editor.GetCustomFrameFromItem(StartFrame)
+        Return Editor.Editor.GetOverViewFrame
+    End Function
 
 
     ''' <summary>

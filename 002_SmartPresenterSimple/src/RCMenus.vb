@@ -3,15 +3,15 @@
 ''' </summary>
 Public Class RCMenus
 
-    Public _Editor As EditorController
+    Public _Editor As Editor
     ''' <summary>
     ''' The property and the public _Editor field share one value.
     ''' </summary>
-    Public Property Editor As EditorController
+    Public Property Editor As Editor
         Get
             Return _Editor
         End Get
-        Set(value As EditorController)
+        Set(value As Editor)
             _Editor = value
         End Set
     End Property

@@ -16,8 +16,8 @@ Public Class ReOrderer
 		'get union without repeats. this matters because if original selection only contained stacked items, arrangeditems would 
 		'contain EDGs twice, resulting the deletion of the line after the index of the last occurence. 
 		Dim arrangeItems As New List(Of IChild)
-		For i As Integer = 0 To Editor.Selection.ab.Count - 1
-			If arrangeItems.Contains(Editor.Selection.ab(i)) = False Then arrangeItems.Add(Editor.Selection.ab(i))
+		For i As Integer = 0 To Editor.Selection.SelectedItems.Count - 1
+			If arrangeItems.Contains(Editor.Selection.SelectedItems(i)) = False Then arrangeItems.Add(Editor.Selection.SelectedItems(i))
 		Next
 		Dim AllItems As New List(Of IChild)
 		AllItems.AddRange(arrangeItems)

@@ -26,7 +26,7 @@ Partial Public Class Ribbon
     Friend Sub SetEditor(ByVal value As Editor)
         Editor = value
         _CommonEffectsSelector = New CommonEffectsSelector(Editor)
-        _ShapesSelector = New AddControlBox.ShapesSelector(Editor)
+        _ShapesSelector = New ShapesSelector(Editor)
         _BackgroundEditor = New BackgroundEditor
         ' All three colour pickers share the editor's recent-colours list.
         _BackgroundEditor.BackColorSelector1.Selector.Manager = value._RecentColors
@@ -84,8 +84,8 @@ Partial Public Class Ribbon
     End Sub
 #End Region
 
-    Friend WithEvents _ShapesSelector As AddControlBox.ShapesSelector
-    Public ReadOnly Property ShapesSelector As AddControlBox.ShapesSelector
+    Friend WithEvents _ShapesSelector As ShapesSelector
+    Public ReadOnly Property ShapesSelector As ShapesSelector
         Get
             Return _ShapesSelector
         End Get

@@ -10,7 +10,7 @@ Public Class Rotate3DTransitionEffect
     Inherits AnimationEffectGetter
 
     Sub New()
-        MyBase.New("Rotate 3D", AnimationEffectGetter.EffectType.Transition, False, Nothing, New AnimationSettingsPermissions(False, False, True, True))
+        MyBase.New("Rotate 3D", EffectType.Transition, False, Nothing, New AnimationSettingsPermissions(False, False, True, True))
     End Sub
     Public Overrides Function GetEditor() As System.Windows.FrameworkElement
         Return Nothing

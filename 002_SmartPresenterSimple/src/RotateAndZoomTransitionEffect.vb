@@ -11,7 +11,7 @@ Public Class RotateAndZoomTransitionEffect
     Inherits AnimationEffectGetter
 
     Sub New()
-        MyBase.New("Rotate And Zoom", AnimationEffectGetter.EffectType.Transition, False, Nothing, New AnimationSettingsPermissions(False, False, True, True))
+        MyBase.New("Rotate And Zoom", EffectType.Transition, False, Nothing, New AnimationSettingsPermissions(False, False, True, True))
     End Sub
     Public Overrides Function GetEditor() As System.Windows.FrameworkElement
         Return Nothing

@@ -496,6 +496,19 @@ Partial Public Class RunRenderer
     Public Sub AEnded()
 
     End Sub
+    ''' <summary>
+    ''' Each move starts from the view shown when the animation starts.
+    ''' </summary>
+    Public Sub AStarted()
+        StartFrame = GetCurrentFrame()
+        animProgress = 0
+    End Sub
+    ''' <summary>
+    ''' Outside an animation the target is the view shown now.
+    ''' </summary>
+    Public Sub UpdateTargetFrame()
+        If Anim.State <> WPFControls.AnimationState.Play Then TargetFrame = GetCurrentFrame()
+    End Sub
     Private AnimationMode As Integer = 0
 
     ''' <summary>
@@ -1675,7 +1688,7 @@ Partial Public Class RunRenderer
             Return _LastStartFrame
         End Get
     End Property
-    Public Sub LoadRunnerFromEditor(ByVal editor As a)
+    Public Sub LoadRunnerFromEditor(ByVal editor As Editor)
         Children.Clear()
 
         LoadRunnerBackgroundFromEditor(editor)
@@ -1797,7 +1810,7 @@ Partial Public Class RunRenderer
     End Sub
 
 
-    Public Sub LoadRunnerBackgroundFromEditor(ByVal editor As a)
+    Public Sub LoadRunnerBackgroundFromEditor(ByVal editor As Editor)
         If editor.CurrentBackground Is Nothing Then
             CurrentBackground = Nothing
 
@@ -1928,6 +1941,12 @@ Partial Public Class RunRenderer
         Dim frame = GetOverViewFrame()
         Me.GoToFrame(GetCustomFrame(frame), 7)
     End Sub
+    ''' <summary>
+    ''' The frame that shows every item.
+    ''' </summary>
+    Public Function GetOverViewFrame() As CustomTransitionFrame
+        Return CustomTransitionFrame.Bounds(From item In Children.OfType(Of RunItem)() Select New CustomTransitionFrame(item.EScale, item.ERotation, item.ECenter, item.ESize))
+    End Function
 
     Public Shared Function GetRunItemFromEditByteData(s As Stream) As RunItem
         ' Reads the type key only to choose the item class. The stream position is then restored

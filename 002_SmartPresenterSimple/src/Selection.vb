@@ -7,7 +7,7 @@ Partial Public Class Selection
     Public VSelect As MultiSelectBounds
     Public VOnlySelect As SingleItemSelection
     Public VLineSelection As SingleLineSelection
-    Friend Editor As EditorHost
+    Friend Editor As Editor
     ''' <summary>
     ''' Builds the undo record for a multi-item mouse transform from the snapshots taken when
     ''' the drag began and the items' current state.
@@ -339,7 +339,7 @@ Partial Public Class Selection
         EndTransformOneByMouse(changes)
         RefreshSelection()
     End Sub
-    Public Sub New(editor As EditorHost)
+    Public Sub New(editor As Editor)
         Me.Editor = editor
         VSelect = New MultiSelectBounds(editor)
         VOnlySelect = New SingleItemSelection(editor)
@@ -658,7 +658,7 @@ Partial Public Class Selection
         Return cr
     End Function
     Public Function GetSelectionRect() As CRect
-        Return GetSelectionRect(False)
+        Return GetBackSelectionRect(False)
     End Function
     ''' <summary>
     ''' Brings the frames in line with the current selection: none with no items, the

@@ -11,7 +11,7 @@ Public Class ShapeManager
     ''' <summary>
     ''' Chaining to New() creates the Shapes dictionary before the editor is stored.
     ''' </summary>
-    Public Sub New(ByVal editor As AdvancedXaml)
+    Public Sub New(ByVal editor As Editor)
         Me.New()
         Me.Editor = editor
     End Sub
@@ -28,7 +28,7 @@ Public Class ShapeManager
     ''' </summary>
     Public ReadOnly Shapes As Dictionary(Of String, Shape)
 
-    Public Editor As AdvancedXaml
+    Public Editor As Editor
 
     ''' <summary>
     ''' Dictionary.Add throws on a duplicate Name and leaves the existing entry in place. Names must
@@ -44,7 +44,7 @@ Public Class ShapeManager
     ''' straight edges. A null or empty node list returns an empty StreamGeometry instead of
     ''' throwing.
     ''' </summary>
-    Public Shared Function GetGeometry(ByVal data As InternalShapes.ShapeData) As Geometry
+    Public Shared Function GetGeometry(ByVal data As ShapeData) As Geometry
 
         Dim ret As New StreamGeometry
         If (data.PathNodes Is Nothing OrElse data.PathNodes.Count = 0) Then
@@ -82,9 +82,9 @@ Public Class ShapeManager
     ''' PathNodes must be non-null with at least one node, because node 0 is read for the move
     ''' command. Replacing entries in the new list leaves data.PathNodes unchanged.
     ''' </summary>
-    Public Shared Function GetSVGGeometryString(data As InternalShapes.ShapeData, t As Transform) As String
+    Public Shared Function GetSVGGeometryString(data As ShapeData, t As Transform) As String
         Dim ret As String
-        Dim newData As New InternalShapes.ShapeData(data.IsClosed)
+        Dim newData As New ShapeData(data.IsClosed)
         newData.PathNodes = New List(Of PathNode)
         newData.PathNodes.AddRange(data.PathNodes)
 
@@ -179,10 +179,10 @@ Public Class ShapeManager
     ''' The result is an open shape with no nodes. GetGeometry returns an empty geometry for it, but
     ''' GetSVGGeometryString needs at least one node.
     ''' </summary>
-    Public Shared Function NewCustom() As InternalShapes.ShapeData
+    Public Shared Function NewCustom() As ShapeData
         Dim nodes As New List(Of PathNode)
 
-        Return New InternalShapes.ShapeData With {
+        Return New ShapeData With {
                 .IsClosed = False, .PathNodes = nodes
             }
     End Function
@@ -207,18 +207,18 @@ Public Class ShapeManager
     ''' All four nodes have handles equal to their anchors, so every edge, including the closing
     ''' one, is straight.
     ''' </summary>
-    Public Shared Function GetRect() As InternalShapes.ShapeData
+    Public Shared Function GetRect() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0, 0), New Point(0, 0), New Point(0, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 0), New Point(1, 0), New Point(1, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 1), New Point(1, 1), New Point(1, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                           .PathNodes = nodes
                       }
     End Function
 
-    Public Shared Function GetNewRoundRect() As InternalShapes.ShapeData
+    Public Shared Function GetNewRoundRect() As ShapeData
         Return GetNewRoundRect(1)
     End Function
 
@@ -226,7 +226,7 @@ Public Class ShapeManager
     ''' This builds a rounded rectangle whose corner radius stays the same in absolute units,
     ''' whatever the aspect ratio. NaN, infinity and zero fall back to 1.
     ''' </summary>
-    Public Shared Function GetNewRoundRect(widthToHeight As Double) As InternalShapes.ShapeData
+    Public Shared Function GetNewRoundRect(widthToHeight As Double) As ShapeData
         Dim nodes As New List(Of PathNode)
         If Double.IsNaN(widthToHeight) OrElse Double.IsInfinity(widthToHeight) OrElse widthToHeight = 0 Then widthToHeight = 1
 
@@ -257,7 +257,7 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(0, 1 - 0.1 * yFactor), New Point(0, 1 - 0.05 * yFactor), New Point(0, 1 - 0.15 * yFactor), PathNodeType.SmoothPoint))
         nodes.Add(New PathNode(New Point(0, 0.1 * yFactor), New Point(0, 0.75 * yFactor), New Point(0, 0.05 * yFactor), PathNodeType.SmoothPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                     .PathNodes = nodes
                   }
     End Function
@@ -266,7 +266,7 @@ Public Class ShapeManager
     ''' The top-left corner is cut between (0.1,0) and (0,0.1). That diagonal is the closing edge
     ''' from the last node back to the first.
     ''' </summary>
-    Public Shared Function GetRectSnipSingleCorner() As InternalShapes.ShapeData
+    Public Shared Function GetRectSnipSingleCorner() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0.1, 0), New Point(0.1, 0), New Point(0.1, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 0), New Point(1, 0), New Point(1, 0), PathNodeType.BreakPoint))
@@ -274,12 +274,12 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 0.1), New Point(0, 0.1), New Point(0, 0.1), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                           .PathNodes = nodes
                       }
     End Function
 
-    Public Shared Function GetRectRoundSingleCorner() As InternalShapes.ShapeData
+    Public Shared Function GetRectRoundSingleCorner() As ShapeData
         Return GetRectRoundSingleCorner(1)
     End Function
 
@@ -287,7 +287,7 @@ Public Class ShapeManager
     ''' Only the top-right corner is rounded; the other three corners are sharp BreakPoints. The
     ''' corner size uses the same aspect rule as GetNewRoundRect.
     ''' </summary>
-    Public Shared Function GetRectRoundSingleCorner(widthToHeight As Double) As InternalShapes.ShapeData
+    Public Shared Function GetRectRoundSingleCorner(widthToHeight As Double) As ShapeData
         Dim nodes As New List(Of PathNode)
         If Double.IsNaN(widthToHeight) OrElse Double.IsInfinity(widthToHeight) OrElse widthToHeight = 0 Then widthToHeight = 1
 
@@ -310,18 +310,18 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(1, 1), New Point(1, 1), New Point(1, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                           .PathNodes = nodes
                       }
     End Function
 
-    Public Shared Function GetTrapizoid() As InternalShapes.ShapeData
+    Public Shared Function GetTrapizoid() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0.1, 0), New Point(0.1, 0), New Point(0.1, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.9, 0), New Point(0.9, 0), New Point(0.9, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 1), New Point(1, 1), New Point(1, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                           .PathNodes = nodes
                       }
     End Function
@@ -329,13 +329,13 @@ Public Class ShapeManager
     ''' <summary>
     ''' The top edge slopes from (0,0.2) down to (1,0). The other edges are straight sides.
     ''' </summary>
-    Public Shared Function GetFlowChartData() As InternalShapes.ShapeData
+    Public Shared Function GetFlowChartData() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0, 0.2), New Point(0, 0.2), New Point(0, 0.2), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 0), New Point(1, 0), New Point(1, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 1), New Point(1, 1), New Point(1, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                           .PathNodes = nodes
                       }
     End Function
@@ -344,47 +344,47 @@ Public Class ShapeManager
     ''' The two bottom nodes carry off-anchor handles, so the bottom edge and the closing left edge
     ''' bend into a wave. The top corners stay sharp.
     ''' </summary>
-    Public Shared Function GetDocument() As InternalShapes.ShapeData
+    Public Shared Function GetDocument() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0, 0), New Point(0, 0), New Point(0, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 0), New Point(1, 0), New Point(1, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 0.8), New Point(1, 0.7), New Point(0.5, 0.8), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(0, 0.9), New Point(0.25, 1), New Point(0, 0.9), PathNodeType.Corner))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                   .PathNodes = nodes
                               }
     End Function
 
-    Public Shared Function GetSkewRect() As InternalShapes.ShapeData
+    Public Shared Function GetSkewRect() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0.1, 0), New Point(0.1, 0), New Point(0.1, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 0), New Point(1, 0), New Point(1, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.9, 1), New Point(0.9, 1), New Point(0.9, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                           .PathNodes = nodes
                       }
     End Function
 
-    Public Shared Function GetDiamond() As InternalShapes.ShapeData
+    Public Shared Function GetDiamond() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(1 / 4, 1 / 4), New Point(0, 1 / 2), New Point(1 / 2, 0), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(3 / 4, 1 / 4), New Point(1 / 2, 0), New Point(1, 1 / 2), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(3 / 4, 3 / 4), New Point(1, 1 / 2), New Point(1 / 2, 1), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(1 / 4, 3 / 4), New Point(1 / 2, 1), New Point(0, 1 / 2), PathNodeType.Corner))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                   .PathNodes = nodes
                               }
     End Function
 
-    Public Shared Function GetTriangle() As InternalShapes.ShapeData
+    Public Shared Function GetTriangle() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(1 / 2, 0), New Point(1 / 2, 0), New Point(1 / 2, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 1), New Point(1, 1), New Point(1, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                   .PathNodes = nodes
                               }
     End Function
@@ -393,7 +393,7 @@ Public Class ShapeManager
     ''' This is eleven straight-edged nodes in a zig-zag. The closing edge runs from (0,0.15) back
     ''' to (0.4,0).
     ''' </summary>
-    Public Shared Function GetPower() As InternalShapes.ShapeData
+    Public Shared Function GetPower() As ShapeData
         Dim nodes As New List(Of PathNode)
         Dim p As New Point(0.4, 0) : nodes.Add(New PathNode(p, p, p, PathNodeType.BreakPoint))
         p = New Point(0.6, 0.33) : nodes.Add(New PathNode(p, p, p, PathNodeType.BreakPoint))
@@ -407,7 +407,7 @@ Public Class ShapeManager
         p = New Point(0.3, 0.4) : nodes.Add(New PathNode(p, p, p, PathNodeType.BreakPoint))
         p = New Point(0, 0.15) : nodes.Add(New PathNode(p, p, p, PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
@@ -416,7 +416,7 @@ Public Class ShapeManager
     ''' The body fills the top 0.8 of the box. The pointer leaves the bottom edge between x 0.2 and
     ''' 0.3 and ends at (0.25,1).
     ''' </summary>
-    Public Shared Function GetRectCallout() As InternalShapes.ShapeData
+    Public Shared Function GetRectCallout() As ShapeData
         Dim nodes As New List(Of PathNode)
         Dim p As New Point(0, 0) : nodes.Add(New PathNode(p, p, p, PathNodeType.BreakPoint))
         p = New Point(1, 0) : nodes.Add(New PathNode(p, p, p, PathNodeType.BreakPoint))
@@ -426,7 +426,7 @@ Public Class ShapeManager
         p = New Point(0.2, 0.8) : nodes.Add(New PathNode(p, p, p, PathNodeType.BreakPoint))
         p = New Point(0, 0.8) : nodes.Add(New PathNode(p, p, p, PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
@@ -435,13 +435,13 @@ Public Class ShapeManager
     ''' Handles sit 0.275 from each edge-midpoint node, about 0.55 of the 0.5 radius. That ratio is
     ''' close to the usual constant for approximating a quarter circle with one cubic.
     ''' </summary>
-    Public Shared Function GetEllipse() As InternalShapes.ShapeData
+    Public Shared Function GetEllipse() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(1 / 2, 0), New Point(0.225, 0), New Point(0.775, 0), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(1, 1 / 2), New Point(1, 0.225), New Point(1, 0.775), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(1 / 2, 1), New Point(0.775, 1), New Point(0.225, 1), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(0, 1 / 2), New Point(0, 0.775), New Point(0, 0.225), PathNodeType.Corner))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                   .PathNodes = nodes
                               }
     End Function
@@ -450,11 +450,11 @@ Public Class ShapeManager
     ''' The arch between the two nodes is pulled up by handles at (0,0) and (1,0). The closing
     ''' edge's handles lie on y = 1, so the base is flat.
     ''' </summary>
-    Public Shared Function GetHalfCircle() As InternalShapes.ShapeData
+    Public Shared Function GetHalfCircle() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0, 1), New Point(0.5, 1), New Point(0, 0), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(1, 1), New Point(1, 0), New Point(0.75, 1), PathNodeType.Corner))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                   .PathNodes = nodes
                               }
     End Function
@@ -463,7 +463,7 @@ Public Class ShapeManager
     ''' Each node's handles are not in line with its anchor, so neighbouring bumps meet at visible
     ''' cusps.
     ''' </summary>
-    Public Shared Function GetCloud() As InternalShapes.ShapeData
+    Public Shared Function GetCloud() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0.7, 0.2), New Point(0.7, 0.1), New Point(0.8, 0.2), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.9, 0.3), New Point(0.9, 0.2), New Point(1, 0.35), PathNodeType.BreakPoint))
@@ -473,12 +473,12 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(0.15, 0.55), New Point(0.1, 0.6), New Point(0, 0.5), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.2, 0.3), New Point(0.1, 0.3), New Point(0.25, 0.1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.45, 0.15), New Point(0.35, 0.05), New Point(0.5, 0.1), PathNodeType.BreakPoint))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                           .PathNodes = nodes
                       }
     End Function
 
-    Public Shared Function GetHeart() As InternalShapes.ShapeData
+    Public Shared Function GetHeart() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0.5, 0.4), New Point(0.3, 0), New Point(0.7, 0), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(1, 0.4), New Point(1, 0.15), New Point(1, 0.75), PathNodeType.Corner))
@@ -486,7 +486,7 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(0.5, 1), New Point(0.5, 1), New Point(0.5, 1), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(0, 0.4), New Point(0, 0.75), New Point(0, 0.15), PathNodeType.Corner))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
@@ -495,14 +495,14 @@ Public Class ShapeManager
     ''' The centre node has zero-length handles, so both radii are straight. The three remaining
     ''' segments follow the ellipse handles and leave the top-right quarter open.
     ''' </summary>
-    Public Shared Function GetPie() As InternalShapes.ShapeData
+    Public Shared Function GetPie() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(1 / 2, 0), New Point(0.225, 0), New Point(0.5, 0), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(0.5, 0.5), New Point(0.5, 0.5), New Point(0.5, 0.5), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(1, 0.5), New Point(1, 0.5), New Point(1, 0.775), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(1 / 2, 1), New Point(0.775, 1), New Point(0.225, 1), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(0, 1 / 2), New Point(0, 0.775), New Point(0, 0.225), PathNodeType.Corner))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
@@ -511,16 +511,16 @@ Public Class ShapeManager
     ''' Both nodes lie on x = 1. The inner curve uses handles at x = 0.25 and the closing outer
     ''' curve uses handles at x = 0, which leaves a crescent between them.
     ''' </summary>
-    Public Shared Function GetMoon() As InternalShapes.ShapeData
+    Public Shared Function GetMoon() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(1, 0), New Point(0, 0.25), New Point(0.25, 0.25), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(1, 1), New Point(0.25, 0.75), New Point(0, 0.75), PathNodeType.Corner))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
 
-    Public Shared Function GetWaterDrop() As InternalShapes.ShapeData
+    Public Shared Function GetWaterDrop() As ShapeData
         Dim nodes As New List(Of PathNode)
         ' The top node has zero-length handles, so the drop is pointed at the top and rounded
         ' below.
@@ -529,7 +529,7 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(0.5, 1), New Point(0.8, 1), New Point(0.225, 1), PathNodeType.Corner))
         nodes.Add(New PathNode(New Point(0, 0.6), New Point(0, 0.8), New Point(0, 0.225), PathNodeType.Corner))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
@@ -539,7 +539,7 @@ Public Class ShapeManager
     ''' the head half as long as the box is tall: ratio 4 gives 0.125, which is 50 units on a
     ''' 400x100 box. When width/height is below 1 the head takes half the width.
     ''' </summary>
-    Public Shared Function GetLeftArrow(widthToHeight As Double) As InternalShapes.ShapeData
+    Public Shared Function GetLeftArrow(widthToHeight As Double) As ShapeData
         If Double.IsNaN(widthToHeight) OrElse Double.IsInfinity(widthToHeight) OrElse widthToHeight = 0 Then widthToHeight = 1
 
         Dim arrowSize As Double
@@ -561,12 +561,12 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(arrowSize, 0.75), New Point(arrowSize, 0.75), New Point(arrowSize, 0.75), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(arrowSize, 1), New Point(arrowSize, 1), New Point(arrowSize, 1), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
 
-    Public Shared Function GetRightArrow(widthToHeight As Double) As InternalShapes.ShapeData
+    Public Shared Function GetRightArrow(widthToHeight As Double) As ShapeData
         If Double.IsNaN(widthToHeight) OrElse Double.IsInfinity(widthToHeight) OrElse widthToHeight = 0 Then widthToHeight = 1
 
         Dim arrowSize As Double
@@ -586,7 +586,7 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(1 - arrowSize, 0.75), New Point(1 - arrowSize, 0.75), New Point(1 - arrowSize, 0.75), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 0.75), New Point(0, 0.75), New Point(0, 0.75), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
@@ -596,7 +596,7 @@ Public Class ShapeManager
     ''' head height = 0.5 * ratio, so on a 100x200 box it is 0.25*200 = 50, half the width. A wider
     ''' box caps the head at half the height.
     ''' </summary>
-    Public Shared Function GetDownArrow(widthToHeight As Double) As InternalShapes.ShapeData
+    Public Shared Function GetDownArrow(widthToHeight As Double) As ShapeData
         If Double.IsNaN(widthToHeight) OrElse Double.IsInfinity(widthToHeight) OrElse widthToHeight = 0 Then widthToHeight = 1
 
         Dim arrowSize As Double
@@ -611,7 +611,7 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(0, 1 - arrowSize), New Point(0, 1 - arrowSize), New Point(0, 1 - arrowSize), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.25, 1 - arrowSize), New Point(0.25, 1 - arrowSize), New Point(0.25, 1 - arrowSize), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
@@ -619,7 +619,7 @@ Public Class ShapeManager
     ''' <summary>
     ''' This uses the same head-size rule as GetDownArrow, with the head at the top.
     ''' </summary>
-    Public Shared Function GetUpArrow(widthToHeight As Double) As InternalShapes.ShapeData
+    Public Shared Function GetUpArrow(widthToHeight As Double) As ShapeData
         If Double.IsNaN(widthToHeight) OrElse Double.IsInfinity(widthToHeight) OrElse widthToHeight = 0 Then widthToHeight = 1
 
         Dim arrowSize As Double
@@ -635,7 +635,7 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(0.25, arrowSize), New Point(0.25, arrowSize), New Point(0.25, arrowSize), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, arrowSize), New Point(0, arrowSize), New Point(0, arrowSize), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
@@ -644,7 +644,7 @@ Public Class ShapeManager
     ''' The head is sized as in GetRightArrow. The tail is notched inward by half the head length:
     ''' ratio 2 gives arrowSize 0.25 and notch 0.125.
     ''' </summary>
-    Public Shared Function GetNotchedArrow(widthToHeight As Double) As InternalShapes.ShapeData
+    Public Shared Function GetNotchedArrow(widthToHeight As Double) As ShapeData
         If Double.IsNaN(widthToHeight) OrElse Double.IsInfinity(widthToHeight) OrElse widthToHeight = 0 Then widthToHeight = 1
 
         Dim arrowSize As Double
@@ -668,19 +668,19 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(1 - arrowSize, 0.75), New Point(1 - arrowSize, 0.75), New Point(1 - arrowSize, 0.75), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 0.75), New Point(0, 0.75), New Point(0, 0.75), PathNodeType.BreakPoint))
 
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                           .PathNodes = nodes
                                       }
     End Function
 
-    Public Shared Function GetPentagon() As InternalShapes.ShapeData
+    Public Shared Function GetPentagon() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0, 0), New Point(0, 0), New Point(0, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.8, 0), New Point(0.8, 0), New Point(0.8, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(1, 0.5), New Point(1, 0.5), New Point(1, 0.5), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.8, 1), New Point(0.8, 1), New Point(0.8, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                                   .PathNodes = nodes
                                               }
     End Function
@@ -689,7 +689,7 @@ Public Class ShapeManager
     ''' This is the pentagon plus an inset node at (0.2,0.5). The tail notch is as deep as the head,
     ''' which is 0.2.
     ''' </summary>
-    Public Shared Function GetChevron() As InternalShapes.ShapeData
+    Public Shared Function GetChevron() As ShapeData
         Dim nodes As New List(Of PathNode)
         nodes.Add(New PathNode(New Point(0, 0), New Point(0, 0), New Point(0, 0), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.8, 0), New Point(0.8, 0), New Point(0.8, 0), PathNodeType.BreakPoint))
@@ -697,7 +697,7 @@ Public Class ShapeManager
         nodes.Add(New PathNode(New Point(0.8, 1), New Point(0.8, 1), New Point(0.8, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0, 1), New Point(0, 1), New Point(0, 1), PathNodeType.BreakPoint))
         nodes.Add(New PathNode(New Point(0.2, 0.5), New Point(0.2, 0.5), New Point(0.2, 0.5), PathNodeType.BreakPoint))
-        Return New InternalShapes.ShapeData(True) With {
+        Return New ShapeData(True) With {
                                                   .PathNodes = nodes
                                               }
     End Function
@@ -706,7 +706,7 @@ Public Class ShapeManager
     ''' Indexes 1 to 7 map to the ratio-aware shapes. Any other index returns Nothing, so callers
     ''' must check the result before using it.
     ''' </summary>
-    Public Shared Function GetSpecialShape(index As Integer, widthToHeight As Double) As InternalShapes.ShapeData
+    Public Shared Function GetSpecialShape(index As Integer, widthToHeight As Double) As ShapeData
         Select Case index
 
             Case 1

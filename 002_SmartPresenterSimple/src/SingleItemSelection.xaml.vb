@@ -143,8 +143,8 @@ Public Class SingleItemSelection
         VRect.Width = rect.Size.Width
         VRect.Height = rect.Size.Height
 
-        ' Selection.ab must hold at least one item here.
-        EditorFunctions.SetChild(Editor.Selection.ab(0))
+        ' Selection.SelectedItems must hold at least one item here.
+        EditorFunctions.SetChild(Editor.Selection.SelectedItems(0))
         EditorFunctions.UpdateLayout()
 
         SetToolBarPosition()
@@ -340,7 +340,7 @@ Public Class SingleItemSelection
         ' the whole drag. The handles and toolbar are hidden so they do not cover the item while
         ' it moves.
         If e.NewValue Then
-            If Editor.Selection.ab.Count > 0 Then Editor.Editor.CacheGeometries(Editor.Selection.First)
+            If Editor.Selection.SelectedItems.Count > 0 Then Editor.Editor.CacheGeometries(Editor.Selection.First)
             CaptureP = Mouse.GetPosition(Me)
             RelativeP = Mouse.GetPosition(VRect)
             RelativeP.X /= VRect.ActualWidth
@@ -355,7 +355,7 @@ Public Class SingleItemSelection
 
             Editor.Selection.EndTransOneByMouse(cc)
 
-            Dim it = Editor.Selection.ab(0)
+            Dim it = Editor.Selection.SelectedItems(0)
             If Editor.Editor.CanChangeParent(it) AndAlso Editor.Editor.IsValidFriendParentValue(_LastAvailableFriend) Then Editor.Editor.AddFriendToParent(it, _LastAvailableFriend, cc)
 
             ORect.Opacity = 1
@@ -380,8 +380,8 @@ Public Class SingleItemSelection
             CParent.Data = Editor.Editor.GetBoundGeometry(Editor.Selection.First.ParentFriend)
             _LastAvailableFriend = Editor.Selection.First.ParentFriend
         Else
-            Dim cp = Editor.Selection.ab(0).GetCenter
-            Dim availableFriend As Visual = Editor.Editor.GetAvailableFriendAt(Editor.Selection.ab(0), cache)
+            Dim cp = Editor.Selection.SelectedItems(0).GetCenter
+            Dim availableFriend As Visual = Editor.Editor.GetAvailableFriendAt(Editor.Selection.SelectedItems(0), cache)
             _LastAvailableFriend = availableFriend
 
             Dim geo = Editor.Editor.GetBoundGeometry(availableFriend)

@@ -7,7 +7,7 @@ Imports System.Windows.Controls.Primitives
 ''' clicked, because every handler reads it.
 ''' </summary>
 Public Class SingleItemToolBar
-    Public _Editor As Controls.Editor.EditorManagerClass
+    Public _Editor As Editor
     Private RS As New WPFControls.Controls.RectShadow
     Friend WithEvents ColorSelector As New Color_Select
     Public WithEvents ReOrderEditor As New EditorReOrder
@@ -22,11 +22,11 @@ Public Class SingleItemToolBar
         AddHandler ColorSelector.VPallette.BrushChanged, AddressOf ColorSelector_PalletteClicked
     End Sub
 
-    Public Property Editor As SmartPresenterSimple.Controls.Editor.EditorManagerClass
+    Public Property Editor As SmartPresenterSimple.Editor
         Get
             Return _Editor
         End Get
-        Set(value As SmartPresenterSimple.Controls.Editor.EditorManagerClass)
+        Set(value As SmartPresenterSimple.Editor)
             _Editor = value
             ReOrderEditor.Editor = _Editor
             ' The colour picker shares the editor's recent-colour list.
@@ -44,15 +44,15 @@ Public Class SingleItemToolBar
             Me.Margin = New Thickness(value.X, value.Y, 0, 0)
         End Set
     End Property
-    Public Sub SetChild(child As Selection.IChild)
+    Public Sub SetChild(child As IChild)
         SetVisibleButtons(child)
     End Sub
     ''' <summary>
     ''' A line shows only order, remove, style and circular. An unknown or null child collapses
     ''' every button.
     ''' </summary>
-    Public Sub SetVisibleButtons(child As Selection.IChild)
-        If TypeOf child Is Selection.EditRect Then
+    Public Sub SetVisibleButtons(child As IChild)
+        If TypeOf child Is EditRect Then
             VOrder.Visibility = Visibility.Visible
             VRemove.Visibility = Visibility.Visible
             VStyle.Visibility = Visibility.Visible
@@ -60,7 +60,7 @@ Public Class SingleItemToolBar
             VFit.Visibility = Visibility.Visible
             Vcircle.Visibility = Visibility.Collapsed
             VLock.Visibility = Visibility.Visible
-        ElseIf TypeOf child Is Selection.EditInvesible Then
+        ElseIf TypeOf child Is EditInvesible Then
             VOrder.Visibility = Visibility.Visible
             VRemove.Visibility = Visibility.Visible
             VStyle.Visibility = Visibility.Visible
@@ -68,7 +68,7 @@ Public Class SingleItemToolBar
             VFit.Visibility = Visibility.Visible
             Vcircle.Visibility = Visibility.Collapsed
             VLock.Visibility = Visibility.Visible
-        ElseIf TypeOf child Is Selection.EditText Then
+        ElseIf TypeOf child Is EditText Then
             VOrder.Visibility = Visibility.Visible
             VRemove.Visibility = Visibility.Visible
             VStyle.Visibility = Visibility.Visible
@@ -76,7 +76,7 @@ Public Class SingleItemToolBar
             VFit.Visibility = Visibility.Visible
             Vcircle.Visibility = Visibility.Collapsed
             VLock.Visibility = Visibility.Visible
-        ElseIf TypeOf child Is Selection.EditShape Then
+        ElseIf TypeOf child Is EditShape Then
             VOrder.Visibility = Visibility.Visible
             VRemove.Visibility = Visibility.Visible
             VStyle.Visibility = Visibility.Visible
@@ -84,7 +84,7 @@ Public Class SingleItemToolBar
             VFit.Visibility = Visibility.Visible
             Vcircle.Visibility = Visibility.Collapsed
             VLock.Visibility = Visibility.Visible
-        ElseIf TypeOf child Is Selection.EditLine Then
+        ElseIf TypeOf child Is EditLine Then
             VOrder.Visibility = Visibility.Visible
             VRemove.Visibility = Visibility.Visible
             VStyle.Visibility = Visibility.Visible
@@ -92,7 +92,7 @@ Public Class SingleItemToolBar
             VFit.Visibility = Visibility.Collapsed
             Vcircle.Visibility = Visibility.Visible
             VLock.Visibility = Visibility.Collapsed
-        ElseIf TypeOf child Is Selection.EditVideo Then
+        ElseIf TypeOf child Is EditVideo Then
             VOrder.Visibility = Visibility.Visible
             VRemove.Visibility = Visibility.Visible
             VStyle.Visibility = Visibility.Visible
@@ -122,7 +122,7 @@ Public Class SingleItemToolBar
         Dim Changes As New ChangeCollection
         ' The colour popup is opened only from VStyle_Click when the first selected item is an
         ' EditText, so this cast matches.
-        Dim tb As SmartPresenterSimple.Selection.EditText = Editor.Selection.First
+        Dim tb As EditText = Editor.Selection.First
         Dim Ocolor As Color = tb.BackColor
         ' A change is recorded only when the colour really differs, so picking the same colour
         ' adds no undo step. Ocolor is read before the assignment so the undo entry keeps the old
@@ -139,11 +139,11 @@ Public Class SingleItemToolBar
 
     Private Sub VStyle_Click(sender As Object, e As System.EventArgs) Handles VStyle.Click
         ' This guard stops an empty selection before First is read.
-        If Editor.Selection.ab.Count = 0 Then
+        If Editor.Selection.SelectedItems.Count = 0 Then
             Return
         End If
-        If TypeOf Editor.Selection.First Is SmartPresenterSimple.Selection.EditText Then
-            ColorSelector.SetColor((CType(Editor.Selection.ab(0), SmartPresenterSimple.Selection.EditText)).BackColor)
+        If TypeOf Editor.Selection.First Is EditText Then
+            ColorSelector.SetColor((CType(Editor.Selection.SelectedItems(0), EditText)).BackColor)
 
             ' The vertical offset grows with the button's ActualHeight, so the colour popup always
             ' clears the button above it.
@@ -154,7 +154,7 @@ Public Class SingleItemToolBar
     End Sub
     Private Sub ReOrderEditor_Click(sneder As Object, action As Integer) Handles ReOrderEditor.Click
         If Not Editor.Selection.IsOneSelection Then Return
-        Dim tb As Selection.IChild = Editor.Selection.ab.Item(0)
+        Dim tb As IChild = Editor.Selection.SelectedItems.Item(0)
         Dim Changes As New ChangeCollection
         Select Case action
             Case 0
@@ -179,7 +179,7 @@ Public Class SingleItemToolBar
 
     Private Sub VRemove_Click(sender As Object, e As System.EventArgs) Handles VRemove.Click
         Dim Changes As New ChangeCollection
-        Dim List As List(Of Selection.IChild) = CType(Editor.Selection.First, SmartPresenterSimple.Selection.EditItem).GetRequiringFriends
+        Dim List As List(Of IChild) = CType(Editor.Selection.First, EditItem).GetRequiringFriends
         ' If other items depend on this one, the Remover popup asks first and Remover_click does
         ' the removal. Otherwise the item is removed at once.
         If List.Count > 0 Then
@@ -187,7 +187,7 @@ Public Class SingleItemToolBar
         ElseIf Not Editor.Selection.IsOneSelection Then
             Return
         Else
-            Dim tb As Selection.IChild = Editor.Selection.ab.Item(0)
+            Dim tb As IChild = Editor.Selection.SelectedItems.Item(0)
             Editor.Editor.Remove(tb, False, Changes)
             Editor.Selection.RefreshSelection()
             If Changes.Count > 0 Then Editor.ChangeManager.AddDone(Changes)
@@ -198,7 +198,7 @@ Public Class SingleItemToolBar
         If Not Editor.Selection.IsOneSelection Then
             Return
         End If
-        Dim tb As Selection.IChild = Editor.Selection.ab.Item(0)
+        Dim tb As IChild = Editor.Selection.SelectedItems.Item(0)
         ' The second argument is the negation of break. A break of True matches the direct removal
         ' in VRemove_Click.
         Editor.Editor.Remove(tb, Not break, Changes)
@@ -211,9 +211,9 @@ Public Class SingleItemToolBar
         Dim Changes As New ChangeCollection
         ' The lock is toggled before the change is built, so NewValue holds the state after the
         ' click.
-        Editor.Selection.ab.Item(0).Locked = Not Editor.Selection.ab.Item(0).Locked
+        Editor.Selection.SelectedItems.Item(0).Locked = Not Editor.Selection.SelectedItems.Item(0).Locked
         Editor.Selection.RefreshSelection()
-        Changes.Add(New EditorChange(Editor, "Action", "ChangeItemLock", "Item", Editor.Selection.First, "NewValue", Editor.Selection.ab.First.Locked))
+        Changes.Add(New EditorChange(Editor, "Action", "ChangeItemLock", "Item", Editor.Selection.First, "NewValue", Editor.Selection.SelectedItems.First.Locked))
         If Changes.Count > 0 Then Editor.ChangeManager.AddDone(Changes)
     End Sub
 
@@ -243,7 +243,7 @@ Public Class SingleItemToolBar
 
     Private Sub VEdit_Click(sender As System.Object, e As System.EventArgs) Handles VEdit.Click
         ' Videos are edited through a VideoOpen window. Every other kind goes to ItemsEditor.
-        If TypeOf Editor.Selection.First Is SmartPresenterSimple.Selection.EditVideo Then
+        If TypeOf Editor.Selection.First Is EditVideo Then
             Dim tb As New SmartPresenterSimple.VideoOpen(Editor)
             tb.ShowEdit(Editor.Selection.First)
         Else
@@ -252,8 +252,8 @@ Public Class SingleItemToolBar
     End Sub
     Private Sub Vcircle_Click(sender As Object, e As System.EventArgs) Handles Vcircle.Click
         Dim Changes As New ChangeCollection
-        If TypeOf Editor.Selection.First Is SmartPresenterSimple.Selection.EditLine Then
-            Dim tb As SmartPresenterSimple.Selection.EditLine = Editor.Selection.First
+        If TypeOf Editor.Selection.First Is EditLine Then
+            Dim tb As EditLine = Editor.Selection.First
             tb.IsCircular = Not tb.IsCircular
             Changes.Add(New EditorChange(Editor, "Action", "ChangeLineCircular", "NewValue", tb.IsCircular, "Item", tb))
         Else

@@ -72,7 +72,7 @@ Public Class SingleLineSelection
     Private Sub VP1_IsMouseCapturedChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles VP1.IsMouseCapturedChanged, VP2.IsMouseCapturedChanged, VPC.IsMouseCapturedChanged
         If e.NewValue = True Then
             ' Cache Geometries
-            If Me.Editor.Selection.ab.Count > 0 Then
+            If Me.Editor.Selection.SelectedItems.Count > 0 Then
                 Editor.Editor.CacheGeometries(Me.Editor.Selection.First)
             End If
         Else
@@ -225,7 +225,7 @@ Public Class SingleLineSelection
         Dim ch As New ChangeCollection
         If e.NewValue = True Then
             ' Cache Geometries
-            If Me.Editor.Selection.ab.Count > 0 Then
+            If Me.Editor.Selection.SelectedItems.Count > 0 Then
                 Editor.Editor.CacheGeometries(Me.Editor.Selection.First)
             End If
 

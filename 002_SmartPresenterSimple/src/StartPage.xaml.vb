@@ -118,7 +118,7 @@ Class StartPage
     ''' </summary>
     Function LoadFile(ByVal file As String, ByVal template As Boolean) As Boolean
         MainWindowManager.LoadEditor()
-        Dim a As Boolean = EditorControl.OpenFile(file, MainWindowManager.Current.Editor, template)
+        Dim a As Boolean = Editor.OpenFile(file, MainWindowManager.Current.Editor, template)
         If a Then
             MainWindowManager.Current.Window.Content = MainWindowManager.Current.Editor
             Return True

@@ -5,7 +5,7 @@ Imports WPFControls
 Imports System.Windows.Media
 
 Partial Public Class StrokeStyleSelector
-    Friend WithEvents _Editor As EditorCanvas
+    Friend WithEvents _Editor As Editor
     Friend _LastChange As String
     Friend _Lastata As StrokeStyleData
 
@@ -26,11 +26,11 @@ Partial Public Class StrokeStyleSelector
         BUD.Interval = 200
 
     End Sub
-    Public Property Editor As EditorCanvas
+    Public Property Editor As Editor
         Get
             Return Me._Editor
         End Get
-        Set(ByVal value As EditorCanvas)
+        Set(ByVal value As Editor)
             ' Assigning the same editor again does nothing. Because the field is WithEvents, a new
             ' editor rebinds its handlers.
             If Object.ReferenceEquals(Me._Editor, value) Then Exit Property
@@ -139,11 +139,36 @@ Partial Public Class StrokeStyleSelector
     Function GetEditor_IsClosedPath() As EditPropertyValue
         Dim p = "Property.StrokeStyle.IsClosedPath"
         Dim v As New EditPropertyValue
-        For i = 0 To Me.Editor.Selection.Items.Count - 1
-            If Me.Editor.Selection.Items(i).Supports(p) Then
-                If v.Supported = False Then : v = New EditPropertyValue(True, False, Me.Editor.Selection.Items(i).vGet(p))
-                ElseIf (CBool(v.Value) <> Me.Editor.Selection.Items(i).vGet(p)) Then
+        For i = 0 To Me.Editor.Selection.SelectedItems.Count - 1
+            If Me.Editor.Selection.SelectedItems(i).Supports(p) Then
+                If v.Supported = False Then : v = New EditPropertyValue(True, False, Me.Editor.Selection.SelectedItems(i).vGet(p))
+                ElseIf (CBool(v.Value) <> Me.Editor.Selection.SelectedItems(i).vGet(p)) Then
                     v.Value = False
+                    v.MultiValue = True
+                End If
+            End If
+        Next
+        Return v
+    End Function
+    ''' <summary>
+    ''' The start cap and its size over the selection, each combined like GetEditor_Value.
+    ''' </summary>
+    Function GetEditor_StartCap() As EditPropertyValue()
+        Return {GetEditor_Value("Property.StrokeStyle.StartCap"), GetEditor_Value("Property.StrokeStyle.StartCapSize")}
+    End Function
+    Function GetEditor_EndCap() As EditPropertyValue()
+        Return {GetEditor_Value("Property.StrokeStyle.EndCap"), GetEditor_Value("Property.StrokeStyle.EndCapSize")}
+    End Function
+    ''' <summary>
+    ''' The first supporting item sets the value; any later item that differs makes it mixed.
+    ''' </summary>
+    Function GetEditor_Value(p As String) As EditPropertyValue
+        Dim v As New EditPropertyValue
+        For Each item In Me.Editor.Selection.SelectedItems
+            If item.Supports(p) Then
+                If v.Supported = False Then
+                    v = New EditPropertyValue(True, False, item.vGet(p))
+                ElseIf Not Equals(v.Value, item.vGet(p)) Then
                     v.MultiValue = True
                 End If
             End If
@@ -213,8 +238,8 @@ Partial Public Class StrokeStyleSelector
     Public Function CheckEditor_SupportReversePath() As Boolean
         Dim p = "Action.ReversePath"
         Dim v As New EditPropertyValue
-        For i = 0 To Me.Editor.Selection.Items.Count - 1
-            If Me.Editor.Selection.Items(i).Supports(p) Then
+        For i = 0 To Me.Editor.Selection.SelectedItems.Count - 1
+            If Me.Editor.Selection.SelectedItems(i).Supports(p) Then
                 Return True
             End If
         Next

@@ -6,12 +6,12 @@ Public Partial Class TextEditor
     Inherits UserControl
 
 
-    Public WithEvents _Editor As IntraEditor
-    Public Property editor As IntraEditor
+    Public WithEvents _Editor As Editor
+    Public Property editor As Editor
         Get
             Return _Editor
         End Get
-        Set(ByVal value As IntraEditor)
+        Set(ByVal value As Editor)
             _Editor = value
             ' Setting through this property keeps the toolbar pointing at the same editor as
             ' _Editor.
@@ -20,7 +20,7 @@ Public Partial Class TextEditor
     End Property
 
 
-    Public Sub New(ByVal editor As IntraEditor)
+    Public Sub New(ByVal editor As Editor)
         InitializeComponent()
 
         ' Me is needed because the parameter shadows the property.

@@ -4,8 +4,8 @@ Imports System.Windows
 Imports PdfSharp
 Public Class ThumbnailManager
     Public Event Changed As EventHandler
-    Friend Editor As EditTab
-    Sub New(ByVal editor As EditTab)
+    Friend Editor As Editor
+    Sub New(ByVal editor As Editor)
         Me.Editor = editor
         Me.ItemImageCapturer.Visual = Me.Editor.Editor.Renderer
     End Sub

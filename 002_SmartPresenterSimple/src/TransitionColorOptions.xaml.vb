@@ -1,6 +1,5 @@
 Imports System.Windows
 Imports System.Windows.Media
-Imports SmartPresenterSimple.IAnimationEffectEditor
 
 Public Class TransitionColorOptions
     Implements IAnimationEffectEditor

@@ -110,17 +110,17 @@ Public Class Utility
         Return True
     End Function
 
-    Public Shared Function BitmapSourceToBitmap(ByVal src As BitmapSource) As Drawing.Bitmap
+    Public Shared Function BitmapSourceToBitmap(ByVal src As BitmapSource) As System.Drawing.Bitmap
         ' The new bitmap takes its size from Width and Height, which equal pixels at 96 DPI.
-        Return BitmapSourceToBitmap(src, New Drawing.Bitmap(CInt(src.Width), CInt(src.Height)))
+        Return BitmapSourceToBitmap(src, New System.Drawing.Bitmap(CInt(src.Width), CInt(src.Height)))
     End Function
 
-    Public Shared Function BitmapSourceToBitmap(ByVal src As BitmapSource, ByVal bitmap As Drawing.Bitmap) _
-        As Drawing.Bitmap
+    Public Shared Function BitmapSourceToBitmap(ByVal src As BitmapSource, ByVal bitmap As System.Drawing.Bitmap) _
+        As System.Drawing.Bitmap
         ' The target must be at least the source's width and height, and is locked as 32-bit ARGB.
-        Dim data As Drawing.Imaging.BitmapData = bitmap.LockBits(New Drawing.Rectangle(0, 0, bitmap.Width, bitmap.Height),
-                                                                Drawing.Imaging.ImageLockMode.ReadWrite,
-                                                                Drawing.Imaging.PixelFormat.Format32bppArgb)
+        Dim data As System.Drawing.Imaging.BitmapData = bitmap.LockBits(New System.Drawing.Rectangle(0, 0, bitmap.Width, bitmap.Height),
+                                                                System.Drawing.Imaging.ImageLockMode.ReadWrite,
+                                                                System.Drawing.Imaging.PixelFormat.Format32bppArgb)
         ' The buffer is Width*Height*4 bytes with Width*4 per row, so 200x100 gives 80000 and 800.
         src.CopyPixels(New Int32Rect(0, 0, CInt(src.Width), CInt(src.Height)), data.Scan0, CInt(src.Width * src.Height * 4), CInt(src.Width * 4))
         bitmap.UnlockBits(data)

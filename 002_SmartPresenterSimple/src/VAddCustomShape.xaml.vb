@@ -2,12 +2,12 @@ Imports System.Windows.Controls
 Imports System.Windows.Media
 
 Public Class VAddCustomShape : Inherits UserControl : Implements IAdd
-    Friend WithEvents _Editor As EditorHost
-    Public Property Editor As EditorHost
+    Friend WithEvents _Editor As Editor
+    Public Property Editor As Editor
         Get
             Return _Editor
         End Get
-        Set(value As EditorHost)
+        Set(value As Editor)
             ' Also hands the inner editor to PE1; Nothing clears PE1's editor as well.
             _Editor = value
             If _Editor IsNot Nothing Then
@@ -20,7 +20,7 @@ Public Class VAddCustomShape : Inherits UserControl : Implements IAdd
     Public Sub New()
         InitializeComponent()
     End Sub
-    Public Sub New(ByVal Editor As EditorHost)
+    Public Sub New(ByVal Editor As Editor)
         ' Runs InitializeComponent first, so PE1 exists before the Editor setter assigns to it.
         MyClass.New()
         Me.Editor = Editor

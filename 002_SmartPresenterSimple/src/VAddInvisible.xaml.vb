@@ -4,7 +4,7 @@ Imports System.Windows.Input
 Imports System.Windows.Media
 
 Partial Public Class VAddInvisible : Inherits UserControl : Implements IAdd
-    Friend WithEvents Editor As EditorHost
+    Friend WithEvents Editor As Editor
     Private Dg As New DrawingGroup
     Private p As Point
     Private bb As SolidColorBrush = New SolidColorBrush(Color.FromArgb(100, 255, 255, 255))
@@ -13,7 +13,7 @@ Partial Public Class VAddInvisible : Inherits UserControl : Implements IAdd
     Public Event OnAddItem As EventHandler Implements IAdd.OnAddItem
     Public Event OnTransform As IAdd.OnTransformEventHandler Implements IAdd.OnTransform
     Friend lastGeometry As Geometry
-    Public Sub New(ByVal editor As EditorHost)
+    Public Sub New(ByVal editor As Editor)
         Me.Editor = editor
         InitializeComponent()
         Path.Fill = New SolidColorBrush(Color.FromArgb(200, 0, 0, 0))

@@ -12,7 +12,7 @@ Imports System.Windows.Media.Effects
 Public Class VAddLine
     Implements IAdd
 #Region "New, fields, startup"
-    Friend WithEvents Editor As a
+    Friend WithEvents Editor As Editor
     Private Dg As New DrawingGroup
     Public _Pen As New Pen(Brushes.Red, 10)
     Public _StartCap As CapType
@@ -23,7 +23,7 @@ Public Class VAddLine
     Public Point2 As Point
 
 
-    Sub New(ByVal parentEditor As a)
+    Sub New(ByVal parentEditor As Editor)
         Me.Editor = parentEditor
         ' This call is required by the designer.
         InitializeComponent()

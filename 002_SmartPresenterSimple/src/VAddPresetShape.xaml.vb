@@ -9,7 +9,7 @@ Imports System.Windows.Media
 Public Class VAddPresetShape
     Implements IAdd
 #Region "New, fields, startup"
-    Friend WithEvents Editor As a
+    Friend WithEvents Editor As Editor
     Friend _IsStroke, _IsFill As Boolean
     Private Dg As New DrawingGroup
     Private p As Point, r As Rect
@@ -34,7 +34,7 @@ Public Class VAddPresetShape
         _IsStroke = True
     End Function
 
-    Sub New(ByVal parentEditor As a)
+    Sub New(ByVal parentEditor As Editor)
         ' This call is required by the designer.
         Me.Editor = parentEditor
         InitializeComponent()

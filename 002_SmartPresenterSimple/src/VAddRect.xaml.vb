@@ -6,14 +6,14 @@ Imports System.Windows.Input
 Imports System.Windows.Media
 
 Public Class VAddRect : Inherits UserControl : Implements IAdd
-	Friend WithEvents Editor As EditorHost
+	Friend WithEvents Editor As Editor
 
 	'so that i can remove the temp item every draw
 	Dim Dg As New DrawingGroup
 	Dim p As Point
 	Dim r As Rect
 
-	Public Sub New(ByVal editorView As EditorHost)
+	Public Sub New(ByVal editorView As Editor)
 		Me.Editor = editorView
 
 		' This call is required by the designer.

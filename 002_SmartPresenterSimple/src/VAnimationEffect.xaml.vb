@@ -10,7 +10,7 @@ Public Class VAnimationEffect
     Implements IAnimationPanelItem
     Implements IAnimationEffectDataCarrier
 
-    Friend _Editor As a
+    Friend _Editor As Editor
     Friend _Target As Object
     Friend _Data As AnimationEffectData
 
@@ -32,9 +32,9 @@ Public Class VAnimationEffect
                 Return New SolidColorBrush(Colors.Violet)
             Case effecttype.Emphasis
                 Return New SolidColorBrush(Colors.Yellow)
-            Case effecttype.Entrance
+            Case effecttype.Enterance
                 Return New SolidColorBrush(Colors.Green)
-            Case effecttype.Exit
+            Case effecttype.Leave
                 Return New SolidColorBrush(Colors.Red)
             Case effecttype.Motion
                 Return New SolidColorBrush(Colors.Blue)
@@ -56,7 +56,7 @@ Public Class VAnimationEffect
     Private Sub IAnimationEffectDataCarrier_Refresh() Implements IAnimationEffectDataCarrier.Refresh
         Update()
     End Sub
-    Public ReadOnly Property Editor As a Implements IAnimationPanelItem.Editor
+    Public ReadOnly Property Editor As Editor Implements IAnimationPanelItem.Editor
         Get
             Return _Editor
         End Get
@@ -66,7 +66,7 @@ Public Class VAnimationEffect
             Return _Target
         End Get
     End Property
-    Public ReadOnly Property Data As AnimationEffectData
+    Public ReadOnly Property Data As AnimationEffectData Implements IAnimationPanelItem.Data, IAnimationEffectDataCarrier.Data
         Get
             Return _Data
         End Get
@@ -94,7 +94,7 @@ Public Class VAnimationEffect
         If HasShapeData() = False Then Return
         _Data("ShapeData") = data
     End Sub
-    Public Sub SetTarget(ByVal target As Object, ByVal editor As a) Implements IAnimationPanelItem.SetTarget
+    Public Sub SetTarget(ByVal target As Object, ByVal editor As Editor) Implements IAnimationPanelItem.SetTarget
         _Target = target
         _Editor = editor
         ' EditorName is resolved late-bound on Object. A target without that member throws at

@@ -3,13 +3,13 @@ Imports System.Windows.Media
 
 Public Class VEditCustomShape
 
-    Friend WithEvents _Editor As [VFrameContainer]
+    Friend WithEvents _Editor As Editor
 
-    Public Property Editor As [VFrameContainer]
+    Public Property Editor As Editor
         Get
             Return _Editor
         End Get
-        Set(ByVal value As [VFrameContainer])
+        Set(ByVal value As Editor)
             _Editor = value
             If Not _Editor Is Nothing Then
                 PE.Editor = _Editor.Editor
@@ -23,7 +23,7 @@ Public Class VEditCustomShape
         InitializeComponent()
     End Sub
 
-    Public Sub New(ByVal frameContainer As [VFrameContainer])
+    Public Sub New(ByVal frameContainer As Editor)
         Me.New()
         Me.Editor = frameContainer
     End Sub

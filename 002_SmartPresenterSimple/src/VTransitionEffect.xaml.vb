@@ -39,7 +39,7 @@ Public Class VTransitionEffect : Implements IAnimationEffectDataCarrier, IAnimat
     ''' </summary>
     Public Shared Function GetTypeBrush(type As EffectType)
         Select Case type
-            Case EffectType.Exit
+            Case EffectType.Leave
                 Return New SolidColorBrush(Colors.Violet)
             Case EffectType.Build
                 Return New SolidColorBrush(Colors.Yellow)
@@ -47,7 +47,7 @@ Public Class VTransitionEffect : Implements IAnimationEffectDataCarrier, IAnimat
                 Return New SolidColorBrush(Colors.Green)
             Case EffectType.Text
                 Return New SolidColorBrush(Colors.Red)
-            Case EffectType.Emphasize
+            Case EffectType.Emphasis
                 Return New SolidColorBrush(Colors.Blue)
             Case EffectType.Prepare
                 Return New SolidColorBrush(Colors.Black)
@@ -57,14 +57,14 @@ Public Class VTransitionEffect : Implements IAnimationEffectDataCarrier, IAnimat
     End Function
 
 
-    Friend _Editor As a
+    Friend _Editor As Editor
     Friend _Target As Object
     ''' <summary>
     ''' The indicator keeps a back-reference to this item, and SetNumber keeps its Number in step.
     ''' </summary>
     Friend _Indicator As New IndexIndicator With {.Transition = Me}
 
-    Public ReadOnly Property Editor As a Implements IAnimationPanelItem.Editor
+    Public ReadOnly Property Editor As Editor Implements IAnimationPanelItem.Editor
         Get
             Return _Editor
         End Get
@@ -82,7 +82,7 @@ Public Class VTransitionEffect : Implements IAnimationEffectDataCarrier, IAnimat
 
 
     Friend _Data As AnimationEffectData
-    Public ReadOnly Property Data As AnimationEffectData
+    Public ReadOnly Property Data As AnimationEffectData Implements IAnimationPanelItem.Data, IAnimationEffectDataCarrier.Data
         Get
             Return _Data
         End Get
@@ -123,11 +123,11 @@ Public Class VTransitionEffect : Implements IAnimationEffectDataCarrier, IAnimat
         VStart.Source = GetImage(Data.StartMode)
 
     End Sub
-    Public Sub SetTarget(newTarget As Object) Implements IAnimationPanelItem.SetTarget
+    Public Overloads Sub SetTarget(newTarget As Object) Implements IAnimationPanelItem.SetTarget
         _Target = newTarget
         UpdateImage()
     End Sub
-    Public Overloads Sub SetTarget(newTarget As Object, newEditor As a) Implements IAnimationPanelItem.SetTarget
+    Public Overloads Sub SetTarget(newTarget As Object, newEditor As Editor) Implements IAnimationPanelItem.SetTarget
         _Target = newTarget
         _Editor = newEditor
         UpdateImage()

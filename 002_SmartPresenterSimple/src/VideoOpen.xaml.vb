@@ -11,7 +11,7 @@ Public Class VideoOpen
 
 #Region " Constructors "
 
-    Public Sub New(ByVal editor As EditorWindow)
+    Public Sub New(ByVal editor As Editor)
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -25,12 +25,12 @@ Public Class VideoOpen
 
 #Region " Properties "
 
-    Public ReadOnly Property Editor As EditorWindow
+    Public ReadOnly Property Editor As Editor
         Get
             Return _Editor
         End Get
     End Property
-    Friend _Editor As EditorWindow
+    Friend _Editor As Editor
 
     Public ReadOnly Property IsAdd As Boolean
         Get

@@ -10,12 +10,12 @@ Partial Public Class RR
 
     Friend WithEvents APane As AnimationPanel
     Friend WithEvents _Editor_Selection As Selection
-    Friend _Editor As a
-    Public Property Editor As a
+    Friend _Editor As Editor
+    Public Property Editor As Editor
         Get
             Return _Editor
         End Get
-        Set(value As a)
+        Set(value As Editor)
             _Editor = value
             ' Setting Editor rewires the WithEvents fields, so selection changes reach
             ' UpdateMouseSense.
@@ -272,7 +272,7 @@ Partial Public Class RR
             Dim Item As EditItem = TryCast(Children(i), EditItem)
             Dim p1, p2, p3, p4 As Point
             If Not Item Is Nothing Then
-                If Not Editor.Selection.ab.Contains(Item) Then
+                If Not Editor.Selection.SelectedItems.Contains(Item) Then
                     Dim t = DirectCast(Item.TransformToVisual(Back), Transform)
                     p1 = t.Transform(New Point(0, 0))
                     p2 = t.Transform(New Point(Item.ActualWidth, 0))
@@ -555,10 +555,10 @@ Partial Public Class RR
             p4 = .BottomRight
         End With
 
-        P1 = WPFControls.Math2D.GetPointAt(C, P1, -Rotate)
-        P2 = WPFControls.Math2D.GetPointAt(C, P2, -Rotate)
-        P3 = WPFControls.Math2D.GetPointAt(C, P3, -Rotate)
-        p4 = WPFControls.Math2D.GetPointAt(C, p4, -Rotate)
+        P1 = WPFControls.Math2D.GetPointAt(C, P1, -Rotate, 1)
+        P2 = WPFControls.Math2D.GetPointAt(C, P2, -Rotate, 1)
+        P3 = WPFControls.Math2D.GetPointAt(C, P3, -Rotate, 1)
+        p4 = WPFControls.Math2D.GetPointAt(C, p4, -Rotate, 1)
 
         Dim RL = New Rect(P1, P2)
         Dim RR = New Rect(P3, p4)
@@ -584,6 +584,19 @@ Partial Public Class RR
     }
     Dim AnimationMode As Integer = 0
     Public Sub AEnded()
+    End Sub
+    ''' <summary>
+    ''' Each move starts from the view shown when the animation starts.
+    ''' </summary>
+    Public Sub AStarted()
+        StartFrame = GetCurrentFrame()
+        animProgress = 0
+    End Sub
+    ''' <summary>
+    ''' Outside an animation the target is the view shown now.
+    ''' </summary>
+    Public Sub UpdateTargetFrame()
+        If Anim.State <> WPFControls.AnimationState.Play Then TargetFrame = GetCurrentFrame()
     End Sub
     Public Function AProg() As Boolean
         ' Returns True to keep running. A mode outside 0–7 returns the default False and ends the
@@ -677,10 +690,10 @@ Partial Public Class RR
 
 
         Dim PA, PB, st, ta As Point
-        PA = WPFControls.Math2D.GetPointAt(New Point(), New Point(StartFrame.TransX, StartFrame.TransY), -StartFrame.Rotation)
-        PB = WPFControls.Math2D.GetPointAt(New Point(), New Point(TargetFrame.TransX, TargetFrame.TransY), -TargetFrame.Rotation)
+        PA = WPFControls.Math2D.GetPointAt(New Point(), New Point(StartFrame.TransX, StartFrame.TransY), -StartFrame.Rotation, 1)
+        PB = WPFControls.Math2D.GetPointAt(New Point(), New Point(TargetFrame.TransX, TargetFrame.TransY), -TargetFrame.Rotation, 1)
         Dim mpa As New Point(PA.X + (PB.X - PA.X) * zoomProgress, PA.Y + (PB.Y - PA.Y) * zoomProgress)
-        mpa = WPFControls.Math2D.GetPointAt(New Point(), mpa, f.Rotation)
+        mpa = WPFControls.Math2D.GetPointAt(New Point(), mpa, f.Rotation, 1)
         f.TransX = mpa.X
         f.TransY = mpa.Y
 
@@ -1206,6 +1219,12 @@ Partial Public Class RR
         f.Size = it.GetSize()
         Return f
     End Function
+    ''' <summary>
+    ''' The frame that shows every item.
+    ''' </summary>
+    Public Function GetOverViewFrame() As CustomTransitionFrame
+        Return CustomTransitionFrame.Bounds(From item In Children.OfType(Of EditItem)() Select GetCustomFrameFromItem(item))
+    End Function
     Public Function GetCustomFrameFromAnimationFrame(item As AnimationFrame) As CustomTransitionFrame
         ' Inverse of the fit: the size is the view in canvas units. Example: 800 px wide at scale
         ' 2 gives 400.
@@ -1268,7 +1287,7 @@ Partial Public Class RR
             ' Negates and scales the center, then rotates it, so the item's center lands at the
             ' view center.
             itCenter = New Point(-itCenter.X * f.Scale, -itCenter.Y * f.Scale)
-            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -item.GetRotation())
+            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -item.GetRotation(), 1)
             f.TransX = itCenter.X
             f.TransY = itCenter.Y
         Else
@@ -1277,7 +1296,7 @@ Partial Public Class RR
             If f.Scale < 0.004 Then f.Scale = 0.004
             If f.Scale > 250 Then f.Scale = 250
             itCenter = New Point(-itCenter.X * f.Scale, -itCenter.Y * f.Scale)
-            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -item.GetRotation())
+            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -item.GetRotation(), 1)
             f.TransX = itCenter.X
             f.TransY = itCenter.Y
         End If
@@ -1595,7 +1614,7 @@ Partial Public Class RR
             If f.Scale < 0.004 Then f.Scale = 0.004
             If f.Scale > 250 Then f.Scale = 250
             itCenter = New Point(-itCenter.X * f.Scale, -itCenter.Y * f.Scale)
-            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -frame.Rotation)
+            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -frame.Rotation, 1)
             f.TransX = itCenter.X
             f.TransY = itCenter.Y
         Else
@@ -1604,7 +1623,7 @@ Partial Public Class RR
             If f.Scale < 0.004 Then f.Scale = 0.004
             If f.Scale > 250 Then f.Scale = 250
             itCenter = New Point(-itCenter.X * f.Scale, -itCenter.Y * f.Scale)
-            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -frame.Rotation)
+            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -frame.Rotation, 1)
             f.TransX = itCenter.X
             f.TransY = itCenter.Y
         End If
@@ -1629,7 +1648,7 @@ Partial Public Class RR
             If f.Scale < 0.004 Then f.Scale = 0.004
             If f.Scale > 250 Then f.Scale = 250
             itCenter = New Point(-itCenter.X * f.Scale, -itCenter.Y * f.Scale)
-            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -item.GetRotation())
+            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -item.GetRotation(), 1)
             f.TransX = itCenter.X
             f.TransY = itCenter.Y
         Else
@@ -1638,7 +1657,7 @@ Partial Public Class RR
             If f.Scale < 0.004 Then f.Scale = 0.004
             If f.Scale > 250 Then f.Scale = 250
             itCenter = New Point(-itCenter.X * f.Scale, -itCenter.Y * f.Scale)
-            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -item.GetRotation())
+            itCenter = WPFControls.Math2D.GetPointAt(New Point(0, 0), itCenter, -item.GetRotation(), 1)
             f.TransX = itCenter.X
             f.TransY = itCenter.Y
         End If

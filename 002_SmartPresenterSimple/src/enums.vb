@@ -24,3 +24,24 @@ Public Enum SelectionDirection
     First
     Last
 End Enum
+''' <summary>
+''' The ratio-aware preset shapes, numbered as ShapeManager.GetSpecialShape maps them.
+''' </summary>
+Public Enum ShapeEitherFrame
+    frame = 1
+    frameonscreen
+    sentence
+    sentenceonscreen
+    title
+    titleonscreen
+    subtitle
+End Enum
+Public Enum SpeicalShapes
+    None
+End Enum
+''' <summary>
+''' Why a renderer moves to a frame; the value is the renderer's animation mode.
+''' </summary>
+Public Enum GoToFrameSource
+    ClickBack
+End Enum

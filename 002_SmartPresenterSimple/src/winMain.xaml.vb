@@ -36,7 +36,7 @@ Partial Public Class Window2
 End Class
 
 Partial Public Class Window8
-    Public WithEvents Editor As EditorControl
+    Public WithEvents Editor As Editor
 
     Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Button4.Click
         ListBox1.Items.Clear()

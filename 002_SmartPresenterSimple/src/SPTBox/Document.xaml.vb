@@ -907,7 +907,7 @@ Namespace SPTBox
                 If e.Data.GetDataPresent("SP_Internal_FormattedText") Then
                     ' The internal format carries Object(){text, TextFormatting}, as built in
                     ' Document_MouseMove.
-                    Dim data() = e.Data.GetData("SP_Internal_FormattedText")
+                    Dim data() As Object = e.Data.GetData("SP_Internal_FormattedText")
                     Dim text As String = CStr(data(0))
                     Dim fmt As TextFormatting = DirectCast(data(1), TextFormatting)
 

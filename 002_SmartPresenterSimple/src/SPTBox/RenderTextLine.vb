@@ -10,6 +10,18 @@ Partial Public Class RenderTextLine
     Public Sub New()
         Me.New(SmartPresenterSimple.SPTBox.TextFormatting.GetDefaultFormatting())
     End Sub
+    ''' <summary>
+    ''' An empty line whose text starts in the given format; the bullet area and the text overlap
+    ''' in the grid and are placed by their margins.
+    ''' </summary>
+    Public Sub New(ByVal formatting As CharFormat)
+        PtRenderer = New RenderObject With {.HorizontalAlignment = HorizontalAlignment.Left}
+        TextRenderer = New Controls.TextBlock With {.HorizontalAlignment = HorizontalAlignment.Left}
+        _Text = ""
+        TextFormatting = New TextFormatting(formatting, 0)
+        Children.Add(PtRenderer)
+        Children.Add(TextRenderer)
+    End Sub
 
 #End Region
 

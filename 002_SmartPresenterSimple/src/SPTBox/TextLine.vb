@@ -22,6 +22,19 @@ Namespace SPTBox
         Public Sub New()
             Me.New(TextFormatting.GetDefaultFormatting())
         End Sub
+        ''' <summary>
+        ''' An empty line whose text starts in the given format, bullet area first.
+        ''' </summary>
+        Public Sub New(ByVal formatting As CharFormat)
+            PtRenderer = New RenderObject
+            TextRenderer = New RenderObject
+            FTdg = New DrawingGroup
+            _Text = ""
+            TextFormatting = New TextFormatting(formatting, 0)
+            Orientation = Orientation.Horizontal
+            Children.Add(PtRenderer)
+            Children.Add(TextRenderer)
+        End Sub
 
         Friend _Properties As LineProperties
         Public ReadOnly Property Properties() As LineProperties

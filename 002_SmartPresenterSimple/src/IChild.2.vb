@@ -1,1 +1,0 @@
-Imports System.Windows, System.Windows.Media
