@@ -206,7 +206,8 @@ Public Class EditInvesible
         ' Field order must stay the same as in ReadEditData: tag, name, scale, rotation, size,
         ' point, locked byte. Location comes after size here, unlike in GetEditData.
         FileIO.WriteString(s, "OBJ_EditInv")
-        FileIO.WriteString(s, DirectCast(Me, FrameworkElement).Name)
+        ' The item name, which ReadEditData reads back into Name.
+        FileIO.WriteString(s, Name)
         FileIO.WriteDouble(s, Me.Scale)
         FileIO.WriteDouble(s, Me.Rotation)
         FileIO.WriteSize(s, GetSize)

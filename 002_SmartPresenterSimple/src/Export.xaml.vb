@@ -224,6 +224,8 @@ Public Class Export
         png.Frames.Add(BitmapFrame.Create(source))
         Dim ms As New System.IO.MemoryStream
         png.Save(ms)
+        ' Rewound, as the image is read from the stream's position.
+        ms.Position = 0
         Dim xsource = XImage.FromStream(ms)
         gfx.DrawImage(xsource, x, y, width, height)
     End Sub

@@ -669,6 +669,7 @@ Public Class FileIO
         startFormat.Italic = ReadBool(stream) 'Bool
         startFormat.Underline = ReadBool(stream) 'Bool
         startFormat.Foreground = BrushDataHelper.GetBrush(ReadEditBrushData(stream)) 'Brush value
+        value.SetStartFromat(startFormat)
 
         ' The comparison delegates are not stored in the file. They are supplied again on every
         ' read, one per value type.

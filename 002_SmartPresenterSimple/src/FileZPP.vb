@@ -297,9 +297,9 @@ Public MustInherit Class FileZPP
         ' D:\show\a.zpp gives D:\show\media\0.mp3.
         If export Then
             mBackSound = IO.Path.Combine(IO.Path.GetDirectoryName(fileName), mBackSound)
-        Else
-            presenter.BackSound = mBackSound
         End If
+        ' Both forms are handed to the presenter.
+        presenter.BackSound = mBackSound
         Dim count = FileIO.ReadInt32(s)
         Dim runObjects As New List(Of RunItem)
         Dim mruDatas As New List(Of EditToRunData)
