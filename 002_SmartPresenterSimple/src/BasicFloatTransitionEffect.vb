@@ -23,6 +23,8 @@ Public Class BasicFloatTransitionEffect : Inherits AnimationEffectGetter
         R.Add("EnableAnimation", True)
         ' Direction is saved as a single byte, so stored values must fit 0 to 255.
         R.Add("Direction", 0)
+        ' BasicOptions reads the type from here; float is 0.
+        R.Add("Type", 0)
         Return R
     End Function
     Public Overrides Function GetNewEffect() As AnimationEffect

@@ -26,6 +26,8 @@ Public Class BasicPushTransitionEffect : Inherits AnimationEffectGetter
         ' Saved as one byte, so it must stay within 0 to 255. CByte throws an OverflowException
         ' outside that range.
         data.Add("Direction", CInt(0))
+        ' BasicOptions reads the type from here; push is 1.
+        data.Add("Type", 1)
         Return data
     End Function
     Public Overrides Function GetNewEffect() As AnimationEffect

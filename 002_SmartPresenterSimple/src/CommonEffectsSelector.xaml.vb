@@ -669,7 +669,7 @@ Public Class CommonEffectsSelector
          EEllipse.MouseLeave, EFadeAndMove.MouseLeave, EWipe.MouseLeave,
          FGrowShrink.MouseLeave, FRotate.MouseLeave, FFade.MouseLeave, FTeeter.MouseLeave, FBlink.MouseLeave,
          PRects.MouseLeave, PFade.MouseLeave, PShrinkAndTurn.MouseLeave, PSplit.MouseLeave, PRandomLines.MouseLeave, PDisappear.MouseLeave,
-         PEllipse.MouseLeave, PFadeAndMove.MouseLeave, PWipe.MouseLeave, TGrayScale.MouseLeave, TZoom.MouseLeave, TFadeRotateZoom.MouseLeave
+         PEllipse.MouseLeave, PFadeAndMove.MouseLeave, PWipe.MouseLeave, TGrayScale.MouseLeave, TZoom.MouseLeave, TFadeRotateZoom.MouseLeave, TFadeZoom.MouseLeave
 
         StopPreview()
     End Sub

@@ -17,6 +17,8 @@ Public Class EditClipBoard
         SetDataToClipBoard(itemIndices)
         Editor.Selection.ClearSelection()
         If itemIndices IsNot Nothing Then
+            ' Ascending, so removing from the end never shifts an index still to come.
+            itemIndices.Sort()
             ' Removal runs backwards through the list of indices gathered before anything was
             ' removed, so later removals use positions recorded up front.
             For i As Integer = itemIndices.Count - 1 To 0 Step -1

@@ -166,6 +166,8 @@ Partial Public Class Editor
         _Defaults = New Defaults(Me)
         _BeginInsert = New BeginInsert(Me)
         _Selection = New Selection(Me)
+        ' RR got the editor before Selection existed; it hears selection changes from here on.
+        Editor._Editor_Selection = _Selection
         _DropDown = New DropDown(Me)
         ' This must run after _DropDown is created, because the Manager setter writes
         ' _DropDown.Window.

@@ -1596,7 +1596,11 @@ Partial Public Class PreviewRenderer
         Dim items As List(Of IAnimationPanelItem) = If(selectedOnly, Editor.APane.GetAllSelection, Editor.APane.Panel.Children.OfType(Of IAnimationPanelItem)().ToList)
         _LastStartFrame = Editor.Ribbon._Quicks.GetStartFrameAsCustom
         StartCustomSequence(items.Select(Function(i) i.Data).ToList, items.Select(Function(i) i.Target).ToList, state, False)
-        If fromStart Then SetCurrentFrame(GetCustomFrame(_LastStartFrame))
+        If fromStart Then
+            SetCurrentFrame(GetCustomFrame(_LastStartFrame))
+            ' A play from the start has the back sound, as in the player.
+            OpenSoundPlayer(True)
+        End If
     End Sub
     ''' <summary>
     ''' Plays data(i) on the preview item of the editor item targets(i), or on the frame it holds.
@@ -1611,6 +1615,8 @@ Partial Public Class PreviewRenderer
         AnimationStory.Children.Clear()
         AnimationStory.Children.Add(AnimationSeq)
         For i = 0 To data.Count - 1
+            ' As in the player, a transition whose camera move is off is left out.
+            If data(i).Getter.Type = EffectType.Transition AndAlso data(i)("EnableAnimation") = False Then Continue For
             Dim target As Object = targets(i)
             If Not TypeOf target Is CustomTransitionFrame Then target = Children(Editor.Editor.Children.IndexOf(target))
             Dim effect As AnimationEffect

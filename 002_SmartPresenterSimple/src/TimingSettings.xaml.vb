@@ -203,7 +203,7 @@ Public Class TimingSettings
     End Sub
 
     Private Sub CRepeat_RepeatChanged(sender As Object, e As EventArgs) Handles CRepeat.RepeatChanged
-        Me.ChangeProperty("Repeat")
+        Me.ChangeProperty("RepeatMode")
     End Sub
 
     Private Sub BAddDelay_CheckedChanged(sender As Object, e As EventArgs) Handles BAddDelay.CheckedChanged
@@ -272,7 +272,7 @@ Public Class TimingSettings
                 NewValues.Add(Data(I).Duration)
             Next
 
-        Else If prop = "Repeat" Then
+        Else If prop = "RepeatMode" Then
             Dim Value As Object = Me.CRepeat.Repeat
             For I As Integer = 0 To Me.Settings.ChangeListener.Data.Count - 1
                 OldValues.Add(Data(I).RepeatMode)

@@ -591,6 +591,8 @@ Partial Public Class RR
     Public Sub AStarted()
         StartFrame = GetCurrentFrame()
         animProgress = 0
+        ' Play0 counts elapsed time from here.
+        _StartTime = Environment.TickCount
     End Sub
     ''' <summary>
     ''' Outside an animation the target is the view shown now.
@@ -1931,6 +1933,7 @@ Partial Public Class RR
 
                 BAddSelection.Visibility = Windows.Visibility.Visible
                 BsP1 = e.GetPosition(Me)
+                BsP2 = BsP1
                 BAddSelection.CaptureMouse()
                 e.Handled = True
             End If
