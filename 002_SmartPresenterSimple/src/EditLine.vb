@@ -273,6 +273,7 @@ Partial Public Class EditLine
         _StartCapSize = d("StartCapSize")
         _EndCapSize = d("EndCapSize")
         _Pen.Thickness = d("Thickness")
+        _IsCircular = d("IsCircular")
         Dim s As Size = d("Size")
         Me.Width = s.Width : Me.Height = s.Height
 

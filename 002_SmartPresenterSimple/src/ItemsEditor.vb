@@ -148,6 +148,9 @@ Public Class ItemsEditor
             collection.Add(shape.ShapeData)
             collection.Add(shape.SpecialShape)
             Me.Editor.ChangeManager.AddDone(New EditorChange(Me.Editor, New Object() {"Action", "CompleteEditCustomShape", "OldData", collection2, "NewData", collection, "Item", shape}))
+        Else
+            ' The refused edit leaves the shape as it was, drawn again as after an abort.
+            customShapeEditor_OnAbort(sender, e)
         End If
     End Sub
 

@@ -149,7 +149,7 @@ Public Class PropEditor
                 If Not ret.Supported Then
                     ret = New EditPropertyValue(True, False, Editor.Selection.SelectedItems(i).vGet(prop))
                 Else
-                    If Utility.BrushEquals(ret.Value, Editor.Selection.SelectedItems(i).vGet(prop)) Then
+                    If Not Utility.BrushEquals(ret.Value, Editor.Selection.SelectedItems(i).vGet(prop)) Then
                         ret.Value = False
                         ret.MultiValue = True
                     End If
@@ -167,7 +167,7 @@ Public Class PropEditor
                 If Not ret.Supported Then
                     ret = New EditPropertyValue(True, False, Editor.Selection.SelectedItems(i).vGet(prop))
                 Else
-                    If Utility.BrushEquals(ret.Value, Editor.Selection.SelectedItems(i).vGet(prop)) Then
+                    If Not Utility.BrushEquals(ret.Value, Editor.Selection.SelectedItems(i).vGet(prop)) Then
                         ret.Value = False
                         ret.MultiValue = True
                     End If

@@ -28,6 +28,34 @@ Namespace SPTBox
         Private WithEvents caretTicker As System.Windows.Threading.DispatcherTimer
 
         ''' <summary>
+        ''' Builds the surface in code: the lines stack in CLines, and SLayer lies over them and
+        ''' draws the selection, the caret and the drag caret in this control's coordinates.
+        ''' </summary>
+        Public Sub New()
+            _Lines = New Collection(Of TextLine)()
+            Container = New Grid
+            CLines = New StackPanel With {.VerticalAlignment = VerticalAlignment.Top}
+            SLayer = New RenderObject With {.IsHitTestVisible = False}
+            CaretPen = New Pen(Brushes.Black, 1)
+            CaretPointer = New LineGeometry
+            DragCaretPointer = New LineGeometry
+            SelectionDrawing = New GeometryDrawing(New SolidColorBrush(Color.FromArgb(100, 51, 153, 255)), Nothing, Nothing)
+            SLayer.DG.Children.Add(SelectionDrawing)
+            SLayer.DG.Children.Add(New GeometryDrawing(Nothing, CaretPen, CaretPointer))
+            SLayer.DG.Children.Add(New GeometryDrawing(Nothing, CaretPen, DragCaretPointer))
+            caretTicker = New System.Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(500)}
+            DblClickTimer = New System.Windows.Threading.DispatcherTimer With {.Interval = TimeSpan.FromMilliseconds(500)}
+            Container.Children.Add(CLines)
+            Container.Children.Add(SLayer)
+            Content = Container
+            ' Focusable and a background let it take keys, text input and presses anywhere.
+            Focusable = True
+            Background = Brushes.Transparent
+            AllowDrop = True
+            Cursor = Cursors.IBeam
+        End Sub
+
+        ''' <summary>
         ''' The blink timer runs only while keyboard focus is inside the control or a drag is over
         ''' it. When stopped, the pen keeps its last color.
         ''' </summary>

@@ -22,7 +22,8 @@ Public Class TextFormatting
     Public Bold As RangeCollection(Of Boolean)
     Public Italic As RangeCollection(Of Boolean)
     Public UnderLine As RangeCollection(Of Boolean)
-    Public Shared ReadOnly DefaultFormatting As CharFormat
+    ' Text with no format of its own: the font, colour and size the toolbar starts from.
+    Public Shared ReadOnly DefaultFormatting As New CharFormat("Arial", Brushes.Black, 20, False, False, False)
 
     Public Shared Function GetDefaultFormatting() As CharFormat
         Return DefaultFormatting
