@@ -26,6 +26,9 @@ Partial Public Class BackSoundWin
         Media.Play()
     End Sub
     Private Sub tUrl_TextChanged(sender As Object, e As TextChangedEventArgs) Handles TextBox1.TextChanged
+        ' The Text set in XAML raises this while InitializeComponent is still running, before Media
+        ' is set; the constructor sets the text again once it is.
+        If Media Is Nothing Then Return
         If TextBox1.Text = "" Then
             Media.Stop()
             Media.Source = Nothing
