@@ -119,6 +119,9 @@ Public MustInherit Class AnimationEffect
     ''' </summary>
     Public Sub StartOrReStart()
         Abort()
+        ' Effects that take their frames and duration from the renderer fix them here, before the
+        ' play properties are copied.
+        PreLock()
         AnimationPlayProperties = New AnimationPlayProperties(RepeateBehavior, DesiredFrameRate, AutoReverse, GoReturnRatio, BeginTime, Duration)
         CurrentTime = 0
         MustStop = False

@@ -16,7 +16,6 @@ Public Class AnimationStartModeSelector
         Set(value As AnimationStartMode)
             ' SetAnimationStartMode runs first and always clears _MultiValue.
             If SetAnimationStartMode(value) OrElse _MultiValue Then
-            Else
                 RaiseEvent Changed(Me, Nothing)
             End If
         End Set

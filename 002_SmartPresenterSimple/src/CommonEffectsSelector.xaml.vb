@@ -267,6 +267,9 @@ Public Class CommonEffectsSelector
             If LastEditorState.PreviewRendererActive Then
                 Editor.PRenderer.SetAsEditingPath()
                 Editor.TransitionEditor.CurrentEffect = getter
+            ElseIf Editor.TransitionEditor.IsVisible Then
+                ' The transition editor's own button: the choice is the effect it adds next.
+                Editor.TransitionEditor.CurrentEffect = getter
             Else
 
                 Dim itmes = Editor.Selection.SelectedItems.ToArray

@@ -83,6 +83,14 @@ Public MustInherit Class EditItem
             RaiseEvent NameChanged(Me, old)
         End Set
     End Property
+    ''' <summary>
+    ''' The item's name as the animation pane shows it for an effect's target.
+    ''' </summary>
+    Public ReadOnly Property EditorName As String
+        Get
+            Return Name
+        End Get
+    End Property
 
     'size
     Public Sub SetSize(value As System.Windows.Size)

@@ -97,8 +97,7 @@ Public Class VAnimationEffect
     Public Sub SetTarget(ByVal target As Object, ByVal editor As Editor) Implements IAnimationPanelItem.SetTarget
         _Target = target
         _Editor = editor
-        ' EditorName is resolved late-bound on Object. A target without that member throws at
-        ' runtime.
+        ' EditorName is resolved late-bound on Object; the targets are the editor's items.
         VTarget.Content = _Target.EditorName
     End Sub
     ''' <summary>

@@ -88,6 +88,25 @@ Public Class AnimationTimingTests
         Assert.Equal(stops, CBool(GetType(AnimationEffect).GetField("MustStop", Hidden).GetValue(e)))
     End Sub
 
+    ''' <summary>
+    ''' Like the camera zoom transition, it fixes its duration from the renderer only as it starts.
+    ''' </summary>
+    Private Class LockingEffect
+        Inherits PlainEffect
+        Public Overrides Sub PreLock()
+            Duration = TimeSpan.FromMilliseconds(2000)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub AStartedGroupPlaysTheDurationEachEffectFixesAsItStarts()
+        Dim e As New LockingEffect
+        Dim group As New AnimationGroup From {e}
+        group.Start()
+        Assert.Equal(AnimState.Delay, e.State)
+        Assert.Equal(2000, e.AnimationPlayProperties.DurationTicks)
+    End Sub
+
     <Fact>
     Public Sub NewEffectSettingsGiveAOneSecondSinglePlay()
         Dim data As New AnimationEffectData(Nothing)
