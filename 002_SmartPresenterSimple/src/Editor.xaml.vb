@@ -783,7 +783,7 @@ Partial Public Class Editor
         ' file. This includes the empty name left by BeginNew.
         If saveAs OrElse Not IO.File.Exists(p) Then
             Dim d As New SaveFileDialog
-            d.Filter = "notzy|*.notzy"
+            d.Filter = "branonor|*.branonor"
             If d.ShowDialog() <> True Then Return False
             p = d.FileName()
         End If

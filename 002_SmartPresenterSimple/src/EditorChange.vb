@@ -374,6 +374,18 @@ Public Class EditorChange
                 Editor.APane.UpdateNumbers()
 
             Case "ShapevSet"
+                If TypeOf Data("Item") Is EditVideo Then
+                    ' A video records only its size, location, pen thickness and stroke.
+                    Dim video = DirectCast(Data("Item"), EditVideo)
+                    Dim p = If(undo, "o", "n")
+                    video.SetSize(CType(Data(p & "Size"), Size))
+                    video.Location = CType(Data(p & "Location"), Point)
+                    video._Pen.Thickness = CDbl(Data(p & "PenThickness"))
+                    video.EditorStroke = Data(p & "Stroke")
+                    video.Refresh()
+                    If video.IsSelected <> SelectionState.NotSelected AndAlso Editor.PropertiesEditor.IsVisible Then Editor.PropertiesEditor.Refresh()
+                    Exit Select
+                End If
                 Dim item = DirectCast(Data("Item"), EditShape)
                 If undo Then
                     item.SetSize(CType(Data("oSize"), Size))

@@ -26,7 +26,7 @@ Public Partial Class File
     Private Sub BOpen_Click(sender As Object, e As EventArgs) Handles BOpen.Click
         Editor.DropDown.Hide()
         Dim d As New System.Windows.Forms.OpenFileDialog
-        d.Filter = "notzy|*.notzy"
+        d.Filter = "branonor|*.branonor"
         ' The file is chosen before the save prompt, so cancelling the dialog never asks about
         ' unsaved changes.
         If d.ShowDialog <> System.Windows.Forms.DialogResult.OK Then Return

@@ -85,7 +85,7 @@ Public Class ItemMenu
         End If
 
         Dim D As New Microsoft.Win32.SaveFileDialog
-        D.Filter = "notzy|*.notzy"
+        D.Filter = "branonor|*.branonor"
         D.FileName = System.IO.Path.GetFileName(CurrentItem.Data.Source)
 
         If D.ShowDialog = False Then

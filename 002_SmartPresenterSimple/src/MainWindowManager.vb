@@ -234,6 +234,8 @@ Public Class MainWindowManager
             _Presenter = New RunLayout
             _Presenter.LastWindowContent = _Window.Content
             _Window.Content = _Presenter
+            _Presenter.UpdateLayout()
+            _Presenter.Focus()
             If _Editor IsNot Nothing Then
 
                 LoadRunnerBackground(_Editor, Presenter.RRenderer)

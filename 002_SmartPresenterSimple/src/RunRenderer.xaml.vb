@@ -1932,7 +1932,9 @@ Partial Public Class RunRenderer
     End Property
 
     Private Sub RunRenderer_SizeChanged(ByVal sender As System.Object, ByVal e As System.Windows.SizeChangedEventArgs) Handles Me.SizeChanged
-
+        ' A file played before the window was laid out had its start frame fitted to a zero size,
+        ' so it is fitted again when the renderer first gets a size.
+        If e.PreviousSize.Width = 0 OrElse e.PreviousSize.Height = 0 Then SetCurrentFrame(GetCustomFrame(_LastStartFrame))
     End Sub
 
     Private w As New Window1()

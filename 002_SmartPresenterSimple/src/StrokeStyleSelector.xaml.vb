@@ -186,15 +186,15 @@ Partial Public Class StrokeStyleSelector
             Me.BSCapSize.IsEnabled = True
             ' The slider holds ten times the size, so a size of 1.5 shows as 15. The change
             ' handlers divide by 10 again.
-            Me.BSCapSize.Value = CInt(value.Value * 10)
+            Me.BSCapSize.Set__Value(CInt(value.Value * 10))
         End If
         Return True
     End Function
     Friend Function SetStartCapValue(value As EditPropertyValue, raiseChanged As Boolean) As Boolean
         Me.BSCap.MultiValue = value.MultiValue
         ' The cap is copied even when the value is mixed or unsupported, and only the enabled
-        ' state differs by case.
-        Me.BSCap.Cap = CInt(value.Value)
+        ' state differs by case. It is set through the selector, which raises no CapChanged.
+        If Me.BSCap.Selector.SetCap(CInt(value.Value)) Then Me.BSCap.RefImage()
         If value.Supported = False Then
             Me.BSCap.IsEnabled = False
         ElseIf value.MultiValue Then
@@ -212,13 +212,13 @@ Partial Public Class StrokeStyleSelector
             Me.BECapSize.IsEnabled = True
         Else
             Me.BECapSize.IsEnabled = True
-            Me.BECapSize.Value = CInt(value.Value * 10)
+            Me.BECapSize.Set__Value(CInt(value.Value * 10))
         End If
         Return True
     End Function
     Friend Function SetEndCapValue(value As EditPropertyValue, raiseChanged As Boolean) As Boolean
         Me.BECap.MultiValue = value.MultiValue
-        Me.BECap.Cap = CInt(value.Value)
+        If Me.BECap.Selector.SetCap(CInt(value.Value)) Then Me.BECap.RefImage()
         If value.Supported = False Then
             Me.BECap.IsEnabled = False
         ElseIf value.MultiValue Then
