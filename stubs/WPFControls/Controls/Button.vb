@@ -16,8 +16,9 @@ Namespace Controls
     End Enum
 
     ' A MetroUI that raises Click when pressed and released on it. It shows an image (Image, Source
-    ' or Glyph) or a built-in Icon beside its Text (Lab), under its Children. StyleIndex 0 gives a
-    ' shaded face, 1 a flat one; hover and press tint the face.
+    ' or Glyph) or a built-in Icon beside its Text (Lab), under its Children. ButtonOptions.ImageOnly
+    ' shows the image or icon alone, hiding Text and Content. StyleIndex 0 gives a shaded face, 1 a
+    ' flat one; hover and press tint the face.
     Public Class Button
         Inherits MetroUI
 
@@ -165,6 +166,7 @@ Namespace Controls
         Protected Sub Refresh()
             Dim hasText = Not String.IsNullOrEmpty(_Text) AndAlso _Options <> ButtonOptions.ImageOnly
             _Lab.Visibility = If(hasText, Visibility.Visible, Visibility.Collapsed)
+            Host.Visibility = If(_Options = ButtonOptions.ImageOnly, Visibility.Collapsed, Visibility.Visible)
             Img.Visibility = If(_Image Is Nothing, Visibility.Collapsed, Visibility.Visible)
             IconPath.Visibility = If(_Icon = ButtonIcon.None, Visibility.Collapsed, Visibility.Visible)
             Grid.SetColumnSpan(Img, If(hasText, 1, 2))
@@ -221,8 +223,10 @@ Namespace Controls
 
     End Class
 
-    ' A Button that toggles Checked on each click (before Click) and raises CheckedChanged.
-    ' SetChecked changes the state silently. Checked shows as a tinted face.
+    ' A Button that toggles Checked on each click (before Click) and raises CheckedChanged, except
+    ' that a click leaves checked the only checked one of several CheckButtons side by side in a
+    ' panel (a radio row or a row of tabs), so the row keeps its choice. SetChecked changes the
+    ' state silently. Checked shows as a tinted face.
     Public Class CheckButton
         Inherits Button
 
@@ -267,7 +271,8 @@ Namespace Controls
         End Function
 
         Protected Overrides Sub OnClick()
-            Checked = Not _Checked
+            Dim row = If(TryCast(Parent, Panel)?.Children.OfType(Of CheckButton)(), Enumerable.Empty(Of CheckButton)())
+            If Not (_Checked AndAlso row.Count() > 1 AndAlso row.Count(Function(b) b.Checked) = 1) Then Checked = Not _Checked
             MyBase.OnClick()
         End Sub
 

@@ -3,11 +3,15 @@ Namespace Controls
 
     ' A Border that raises Click when pressed and released on it, and takes its Background,
     ' BorderBrush and BorderThickness from the Fill/Outline/Thickness set for its state (disabled,
-    ' normal, pointed at, pressed); unset values leave the current ones.
+    ' normal, pointed at, pressed); unset values leave the current ones. A Background or BorderBrush
+    ' set on the border itself is its normal look, in place of the normal Fill and Outline. The
+    ' press is left unhandled, so the border's container sees it too.
     Public Class ClickBorder
         Inherits Border
 
         Private _Pressed As Boolean
+        ' The border's own Background and BorderBrush, read before Refresh first sets them.
+        Private _OwnFill As Brush, _OwnOutline As Brush, _OwnRead As Boolean
         Public Event Click As RoutedEventHandler
 
         Public Property FillDisabled As Brush
@@ -39,6 +43,7 @@ Namespace Controls
         End Sub
 
         Private Sub Refresh()
+            If Not _OwnRead Then _OwnFill = Background : _OwnOutline = BorderBrush : _OwnRead = True
             Dim f As Brush, o As Brush, t As Thickness?
             If Not IsEnabled Then
                 f = FillDisabled : o = OutlineDisabled : t = ThicknessDisabled
@@ -47,7 +52,7 @@ Namespace Controls
             ElseIf IsMouseOver Then
                 f = FillInputNotChecked : o = OutlineInputNotChecked : t = ThicknessInputNotChecked
             Else
-                f = FillNormalNotChecked : o = OutlineNormalNotChecked : t = ThicknessNormalNotChecked
+                f = If(_OwnFill, FillNormalNotChecked) : o = If(_OwnOutline, OutlineNormalNotChecked) : t = ThicknessNormalNotChecked
             End If
             If f IsNot Nothing Then Background = f
             If o IsNot Nothing Then BorderBrush = o
@@ -63,7 +68,6 @@ Namespace Controls
             MyBase.OnMouseLeftButtonDown(e)
             _Pressed = CaptureMouse()
             Refresh()
-            e.Handled = True
         End Sub
 
         Protected Overrides Sub OnMouseLeftButtonUp(e As MouseButtonEventArgs)

@@ -13,7 +13,7 @@ Namespace Controls
 
         Protected ReadOnly Root As New Border
         Protected ReadOnly Layer As New Grid
-        Private ReadOnly Host As New Grid
+        Protected ReadOnly Host As New Grid
         Private _Content As Object
 
         Public Event LayoutRectChanged As EventHandler
