@@ -1,8 +1,10 @@
 // The frames: the page pushes, in order, the item index (id pelemN) of each transition's target.
-// Index i -1 is the overview of all items. held is true while the view rests on frame i.
+// Index i -1 is the overview of all items. held is true while the view rests on frame i. was is
+// i before the last single click on the slide, which a double click on an item goes back to.
 cr.frms = {
   all: [],
   i: -1,
+  was: -1,
   held: true,
   el: function (k) { return k >= 0 && k < cr.frms.all.length ? cr.u.$('pelem' + cr.frms.all[k]) : null; },
   view: function (k) {

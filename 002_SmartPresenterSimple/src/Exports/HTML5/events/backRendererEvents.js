@@ -4,6 +4,7 @@ cr.bnd.br = {
   init: function () {
     var bk = cr.u.$('bk'), free = function (f) { cr.frms.held = false; cr.za.stop(); cr.vt.set(f); };
     cr.u.on(bk, 'click', function (e) {
+      if (e.detail < 2) cr.frms.was = cr.frms.i;
       if (e.button || e.detail > 1 || cr.cap.moved || cr.ev.ui(e.target)) return;
       cr.frms.nxt();
     });
@@ -14,6 +15,7 @@ cr.bnd.br = {
     });
     cr.u.on(bk, 'mousedown', function (e) {
       if (e.button || cr.ev.ui(e.target)) return;
+      e.preventDefault(); // no browser drag of the background image or selection of text
       cr.cap.start(e, function (dx, dy) {
         var f = cr.vt.get(), p = cr.vth.back(f, { x: dx, y: dy });
         f.x -= p.x; f.y -= p.y;

@@ -5,6 +5,7 @@ cr.in.it = {
     var video = el.getAttribute('data-type') == 'video';
     if (n == 1 && video) cr.in.it.sv(el.getAttribute('data-src'));
     else if (n == 2 && !video) {
+      cr.frms.i = cr.frms.was; // the double click's first click went forward: take that back
       cr.frms.held = false;
       cr.za.go(cr.vth.fit(cr.tr(el)));
     }
