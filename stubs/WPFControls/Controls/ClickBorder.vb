@@ -4,8 +4,7 @@ Namespace Controls
     ' A Border that raises Click when pressed and released on it, and takes its Background,
     ' BorderBrush and BorderThickness from the Fill/Outline/Thickness set for its state (disabled,
     ' normal, pointed at, pressed); unset values leave the current ones. A Background or BorderBrush
-    ' set on the border itself is its normal look, in place of the normal Fill and Outline. The
-    ' press is left unhandled, so the border's container sees it too.
+    ' set on the border itself is its normal look, in place of the normal Fill and Outline.
     Public Class ClickBorder
         Inherits Border
 
@@ -68,6 +67,7 @@ Namespace Controls
             MyBase.OnMouseLeftButtonDown(e)
             _Pressed = CaptureMouse()
             Refresh()
+            e.Handled = True
         End Sub
 
         Protected Overrides Sub OnMouseLeftButtonUp(e As MouseButtonEventArgs)
