@@ -28,6 +28,12 @@ Partial Public Class VAddInvisible : Implements IAdd
         End If
     End Sub
 
+    Private Sub UserControl1_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles UserControl1.Unloaded
+        If Me.Editor IsNot Nothing Then
+            RemoveHandler Me.Editor.Editor.Transformed, AddressOf ME_EditorTransformed
+        End If
+    End Sub
+
     Public Sub ME_EditorTransformed(ByVal sender As Object, ByVal e As EventArgs)
 
         ' lastGeometry stays Nothing until the first SetRect, and GetFriend clones it, so there is
@@ -51,6 +57,7 @@ Partial Public Class VAddInvisible : Implements IAdd
     Public Sub PrepareToNewAdd()
 
         lastfriend = Nothing
+        lastGeometry = Nothing
         p = New Point
         Me.Path.Data = Nothing
         Me.lastfriend = Nothing
