@@ -179,9 +179,9 @@ Public Class APaneRC
                 Else
                     dataList(i).StartMode = value
                 End If
-                If cancel Then Beep()
                 tempNewValues.Add((dataList(i).StartMode))
             Next
+            If cancel Then Beep()
         Else
 
             For i = 0 To carriers.Count - 1 'FIRST STEP IS DONE BY THE PANE HANDLER
