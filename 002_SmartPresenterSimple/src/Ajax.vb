@@ -19,15 +19,17 @@ Public Class Ajax
     ''' </summary>
     Private Sub GetResponseCallback(ByVal asynchronousResult As IAsyncResult)
         Try
-            Dim responce As WebResponse = Request.EndGetResponse(asynchronousResult)
-            Dim response = CType(responce, HttpWebResponse)
-            Dim datastream As Stream = response.GetResponseStream()
-            Dim reader As New StreamReader(datastream)
-            Result = reader.ReadToEnd()
-            Complete = True
-            datastream.Close()
-            reader.Close()
-            response.Close()
+            Using responce As WebResponse = Request.EndGetResponse(asynchronousResult)
+                Dim response = CType(responce, HttpWebResponse)
+                Dim datastream As Stream = response.GetResponseStream()
+                Using reader As New StreamReader(datastream)
+                    Result = reader.ReadToEnd()
+                    Complete = True
+                    datastream.Close()
+                    reader.Close()
+                    response.Close()
+                End Using
+            End Using
             Call Utility.CallOnUiThread(AddressOf sync)
         Catch
             Complete = False
