@@ -43,11 +43,12 @@ Public Class AnimationClickSequence
     ''' time.
     ''' </summary>
     Private Sub _Children_PreInsertItem(ByVal sender As Object, ByVal index As Integer, ByVal item As AnimationEffect, ByRef insert As Boolean) Handles _Children.PreInsertItem
-        If item.Parent IsNot Nothing Then
+        If item.Parent IsNot Nothing AndAlso item.Parent IsNot Me Then
             insert = False
             Throw New Exception("Unable to set 'Parent'.")
         End If
         AddHandler item.OnFirstComplete, AddressOf FirstComplete
+        item.SetParent(Me)
     End Sub
     ''' <summary>
     ''' Runs each time a child raises OnFirstComplete, but only advances while moving forward
@@ -137,22 +138,22 @@ Public Class AnimationClickSequence
         If index <= -1 Then Exit Sub
         If _CurrentIndex = index Then
             For j As Integer = _CurrentIndex To index Step -1
-                GroupAnimation(j).Abort()
-                GroupAnimation(j).GoToStart()
+                _Children(j).Abort()
+                _Children(j).GoToStart()
             Next
         ElseIf _CurrentIndex > index Then
             For i As Integer = GroupAnimation.Count - 1 To 0 Step -1
                 GroupAnimation(i).Abort()
                 GroupAnimation(i).GoToStart()
             Next
-            For j As Integer = _CurrentIndex To index Step -1
-                GroupAnimation(j).Abort()
-                GroupAnimation(j).GoToStart()
+            For j As Integer = Math.Min(_CurrentIndex, _Children.Count - 1) To index Step -1
+                _Children(j).Abort()
+                _Children(j).GoToStart()
             Next
         ElseIf _CurrentIndex < index Then
-            For j As Integer = index To _CurrentIndex
-                GroupAnimation(j).Abort()
-                GroupAnimation(j).GoToEnd()
+            For j As Integer = Math.Max(0, _CurrentIndex) To index
+                _Children(j).Abort()
+                _Children(j).GoToEnd()
             Next
             For i As Integer = 0 To GroupAnimation.Count - 1
                 GroupAnimation(i).Abort()
@@ -168,6 +169,7 @@ Public Class AnimationClickSequence
             End If
         Next
         'Exit for: that mean cant find it , it's at the end
+        Return _Children.Count
     End Function
     ''' <summary>
     ''' The group is the child at the current index, whatever its start mode, plus the
@@ -355,6 +357,7 @@ Public Class AnimationClickSequence
             RaiseEvent OnReachComplete(Me, Nothing)
             SetState(SequenceAnimationState.Completed)
             _CurrentIndex = -1
+            GroupAnimation.Clear()
         End If
         ' After a ClickBack, _IsClickNext is False, so the next click replays the group at the
         ' current index instead of skipping past it.
