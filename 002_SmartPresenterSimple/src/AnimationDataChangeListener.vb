@@ -104,13 +104,15 @@ Public Class AnimationDataChangeListener
         If _Carriers Is Nothing OrElse _Carriers.Count = 0 Then Return False
         Dim result As Boolean = True
         Dim first As AnimationEffectGetter = Nothing
+        Dim hasFirst As Boolean = False
         For i As Integer = 0 To _Carriers.Count - 1
             ' Every carrier must also implement IAnimationPanelItem. Trigger items are left out of
             ' the comparison.
             If DirectCast(_Carriers(i), IAnimationPanelItem).PanelType <> AnimationPanelItemType.Trigger Then
                 If result Then
-                    If first Is Nothing Then
+                    If Not hasFirst Then
                         first = _Carriers(i).Data.Getter
+                        hasFirst = True
                     Else
                         If Not ReferenceEquals(first, _Carriers(i).Data.Getter) Then
                             result = False
