@@ -68,10 +68,14 @@ Public MustInherit Class AnimationEffect
             Exit Sub
         End If
         ' Jumps past all cycles and evaluates once with Tick(0), so the target gets its final
-        ' value before the stop events. A paused effect skips that evaluation because Tick ignores
-        ' Paused.
+        ' value before the stop events. If that tick completes the effect, its completion events
+        ' take the place of the stop events. A paused effect skips that evaluation because Tick
+        ' ignores Paused.
         CurrentTime = Calculate_CompleteTicks()
         Tick(0)
+        If State = AnimState.Stopped Then
+            Exit Sub
+        End If
         Set_State(AnimState.Stopped)
         RaiseEvent OnStop(Me, Nothing)
         ' AnimationPlayProperties is a structure, so this resets it to zeros. OnStop handlers
@@ -171,8 +175,8 @@ Public MustInherit Class AnimationEffect
         ElseIf State = AnimState.Running Then
             Return False
         ElseIf State = AnimState.Paused Then
-            ' A paused effect counts as delayed only while it is paused before BeginTimeTicks.
-            If CurrentTime < Me.AnimationPlayProperties.BeginTimeTicks Then
+            ' A paused effect counts as delayed only while it is paused at or before BeginTimeTicks.
+            If CurrentTime <= Me.AnimationPlayProperties.BeginTimeTicks Then
                 Return True
             Else
                 Return False
