@@ -55,11 +55,14 @@ Public Class AnimationFrames
 
     End Sub
     ''' <summary>
-    ''' CurrentFrameIndex is not reset here, so it can point past the end of a shorter new array.
+    ''' CurrentFrameIndex is not reset here, but it is pulled back to the last frame of a shorter new array.
     ''' </summary>
     Public Sub setFrames(ByVal frmaes As AnimationFrame())
         Anim.Stop()
         Frames = frmaes
+        If Frames IsNot Nothing AndAlso _CurrentFrameIndex > Frames.Length - 1 Then
+            _CurrentFrameIndex = Math.Max(0, Frames.Length - 1)
+        End If
     End Sub
     Public Sub AStarted()
 
