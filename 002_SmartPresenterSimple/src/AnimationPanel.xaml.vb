@@ -346,7 +346,9 @@ Public Class AnimationPanel
             If _ls.Count = 0 Then
                 _item.SetSelected(False, False)
             ElseIf i = _ls(0).Key Then
-                _ls.RemoveAt(0)
+                Do While _ls.Count > 0 AndAlso _ls(0).Key = i
+                    _ls.RemoveAt(0)
+                Loop
                 _item.SetSelected(True, False)
             Else
                 _item.SetSelected(False, False)
