@@ -81,7 +81,7 @@ Public Class AnimationStory
     Private Sub tim_Tick(sender As Object, e As EventArgs) Handles tim.Tick
         Dim t = Environment.TickCount
         ' Milliseconds since the previous tick, or since Start.
-        Dim dt = t - _LastTime
+        Dim dt = CInt((CLng(t) - _LastTime) And &H7FFFFFFFL)
         _LastTime = t
         Tick(dt)
     End Sub
