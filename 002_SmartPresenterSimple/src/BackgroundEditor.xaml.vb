@@ -92,6 +92,11 @@ Public Class BackgroundEditor
         ' editor must be assigned before Sound is clicked.
         editor.DropDown.Hide()
         Dim B As New BackSoundWin(editor)
+        ' The window only hides itself on OK, so close it once it is no longer visible. A window
+        ' closed by the user has no source left and is not closed again.
+        AddHandler B.IsVisibleChanged, Sub(s, a)
+                                           If Not B.IsVisible Then B.Dispatcher.BeginInvoke(New Action(Sub() If Windows.PresentationSource.FromVisual(B) IsNot Nothing Then B.Close()))
+                                       End Sub
         B.Show()
 
     End Sub
