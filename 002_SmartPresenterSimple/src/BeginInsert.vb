@@ -296,7 +296,7 @@ Public Class BeginInsert
         ProcessAddTransition(Editor, shape, changes)
         Editor.ChangeManager.AddDone(changes)
         shape.UpdateLayout()
-        Editor.Selection.ClearSelection()
+        Editor.Selection.SetSelection(shape)
 
     End Sub
 
