@@ -79,6 +79,7 @@ Public Class CapsDrop
         _MultiValue = False
         If Selector.SetCap(value) Then
             RefImage()
+            Return True
         End If
     End Function
     Friend _MultiValue As Boolean
