@@ -31,7 +31,7 @@ Public Class ChangeManager
         Do While Me.ChangeList.Count > Me._MaxRetainedChangeCount - 1
             Dim DontRemoveMe As ChangeCollection = ChangeList.Item(0)
             For i = 0 To DontRemoveMe.Count - 1
-                DontRemoveMe.ReleaseData()
+                DontRemoveMe(i).ReleaseData()
             Next
             Me.ChangeList.RemoveAt(0)
         Loop
@@ -86,6 +86,9 @@ Public Class ChangeManager
             If Me.ChangeList.Count >= Me._MaxRetainedChangeCount Then
                 ' Drops the oldest entries down to the new limit. For example, 30 held and a limit
                 ' of 10 removes the first 20.
+                For i = 0 To Me.ChangeList.Count - Me._MaxRetainedChangeCount - 1
+                    Me.ChangeList(i).ReleaseData()
+                Next
                 Me.ChangeList.RemoveRange(0, Me.ChangeList.Count - Me._MaxRetainedChangeCount)
             End If
         End Set
