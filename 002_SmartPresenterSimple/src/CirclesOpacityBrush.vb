@@ -26,9 +26,9 @@ Public Class CirclesOpacityBrush : Inherits OpacityBrush
         Set(value As Point)
             Me.B.GradientOrigin = value
             ' Assumes RelativeTransform is still the ScaleTransform set in New. The point's X and
-            ' Y become its scale factors.
-            CType(Me.B.RelativeTransform, ScaleTransform).ScaleX = value.X
-            CType(Me.B.RelativeTransform, ScaleTransform).ScaleY = value.Y
+            ' Y become its scale center.
+            CType(Me.B.RelativeTransform, ScaleTransform).CenterX = value.X
+            CType(Me.B.RelativeTransform, ScaleTransform).CenterY = value.Y
         End Set
     End Property
     Friend Overrides Sub PositionChanged()
