@@ -153,7 +153,7 @@ Partial Public Class ColorPallete
         If _SelectionX > 15 Then
             _SelectionX = 15
         End If
-        If Not _SelectionX = value Then
+        If _SelectionX = value Then
 
             Return False
 
@@ -189,7 +189,7 @@ Partial Public Class ColorPallete
     Function SetSelectionY(ByVal value As Integer) As Boolean
 
 
-        If Not _SelectionY = value Then
+        If _SelectionY = value Then
 
             Return False
 
