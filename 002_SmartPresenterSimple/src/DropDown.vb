@@ -30,7 +30,6 @@ Public Class DropDown : Inherits Popup
         ' StaysOpen is True so the Popup never closes itself; every close goes through the
         ' handlers below.
         StaysOpen = True
-        AddHandler Application.Current.Deactivated, AddressOf App_Deactivated
     End Sub
     Private Sub Editor_PreviewMouseMove(sender As System.Object, e As System.Windows.Input.MouseEventArgs) Handles Editor.PreviewMouseMove
         If IsOpen AndAlso Not HavePermission() Then e.Handled = True
@@ -188,9 +187,11 @@ Public Class DropDown : Inherits Popup
     ''' </summary>
     Private Sub DropDown_IsOpenChanged(sender As Object, e As System.EventArgs) Handles Me.IsOpenChanged
         If Not IsOpen Then
+            RemoveHandler Application.Current.Deactivated, AddressOf App_Deactivated
             _LastChild = Child
             Tim.Stop() : Tim.Start()
         Else
+            AddHandler Application.Current.Deactivated, AddressOf App_Deactivated
             Tim.Stop()
         End If
     End Sub
