@@ -42,9 +42,9 @@ Public Class EditBackground
                 _Editor.Editor.BackgroundDrawing.Children.Clear()
             End If
             _Editor = value
+            DEditor = If(_Editor IsNot Nothing, _Editor.Editor, Nothing)
             RefreshEditorSize()
 
-            If _Editor IsNot Nothing Then DEditor = _Editor.Editor
             Refresh()
         End If
     End Sub
@@ -157,7 +157,7 @@ Public Class EditBackground
             ' refreshes.
             If _ApplyFullTransform = value Then Return
             _ApplyFullTransform = value
-            RefreshTransform()
+            Refresh()
         End Set
     End Property
     Friend _Size As Double = 0.5
