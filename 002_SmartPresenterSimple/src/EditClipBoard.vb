@@ -26,9 +26,9 @@ Public Class EditClipBoard
             Next
         End If
 
-        ' itemIndices stays Nothing when nothing visible was selected, and that case still returns
-        ' True; only an empty list returns False.
-        If itemIndices IsNot Nothing AndAlso itemIndices.Count <= 0 Then
+        ' itemIndices stays Nothing when nothing visible was selected, and that case returns
+        ' False, as does an empty list.
+        If itemIndices Is Nothing OrElse itemIndices.Count <= 0 Then
             Return False
         Else
             Return True
@@ -39,7 +39,7 @@ Public Class EditClipBoard
         Dim itemIndices As List(Of Integer) = Nothing ' stores all EditItem Children in pEditor.Children, if selection objects are copited to clip boards 
         SetDataToClipBoard(itemIndices)
 
-        If itemIndices IsNot Nothing AndAlso itemIndices.Count <= 0 Then
+        If itemIndices Is Nothing OrElse itemIndices.Count <= 0 Then
             Return False
         Else
             Return True
