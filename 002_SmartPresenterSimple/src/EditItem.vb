@@ -439,7 +439,7 @@ Public MustInherit Class EditItem
     ''' get data to be runned in player
     ''' </summary>
     Public Overridable Function GetRuntimeData() As EditToRunData Implements IVisual.GetRuntimeData
-        Return New Object
+        Return Nothing
     End Function
     ''' <summary>
     ''' write data for paste,duplicate,save options
@@ -452,7 +452,7 @@ Public MustInherit Class EditItem
     ''' get data object array to transfer to gui
     ''' </summary>
     Public Overridable Function GetEditData() As Object() Implements IVisual.GetEditData
-        Return New Object
+        Return New Object() {}
     End Function
 
     ''' <summary>
