@@ -143,15 +143,6 @@ Public Class EditRect
     Private Sub EditRect_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseUp
         If e.ChangedButton = Windows.Input.MouseButton.Left AndAlso Me.IsMouseCaptured Then
             Me.ReleaseMouseCapture()
-            If Moved = False Then
-                ' Without movement, Ctrl toggles this item in the selection and a plain click
-                ' replaces the selection.
-                If IsCtrlPressed() Then 'Reverse--- Multibleselect
-                    Me.GetEditorParent.Editor.Selection.ReverseItemSelection(Me)
-                Else
-                    Me.GetEditorParent.Editor.Selection.SetSelection(Me)
-                End If
-            End If
             e.Handled = True
         End If
     End Sub
