@@ -60,7 +60,7 @@ Public Class EditText
         Dim Height As Double = RTB.GetHeight
         Me.Height = Height
         ' The selection frame is refreshed so it tracks the new height.
-        If IsSelected = SelectionState.OnlySelected AndAlso Editing Then
+        If IsSelected = SelectionState.OnlySelected AndAlso Not Editing Then
             GetEditorParent.Editor.Selection.RefreshSelection()
         End If
     End Sub
