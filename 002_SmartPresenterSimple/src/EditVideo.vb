@@ -392,11 +392,11 @@ Public Class EditVideo
         ecs = GetCapExtent(ec, ecs) * 2
 
 
-        sc = scs * th
-        ec = ecs * th
-        If sc = 0 Then sc = 0.5
-        If ec = 0 Then ec = 0.5
-        Return Math.Max(Math.Max(sc, ec), th)
+        scs = scs * th
+        ecs = ecs * th
+        If scs = 0 Then scs = 0.5
+        If ecs = 0 Then ecs = 0.5
+        Return Math.Max(Math.Max(scs, ecs), th)
     End Function
     Friend Shared Function GetCapExtent(_cap As CapType, _size As Double) As Double
         Dim metrics As CapMetrics = CapsManager.GetCapMetrics(_cap, _size)
