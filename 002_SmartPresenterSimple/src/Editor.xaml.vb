@@ -893,9 +893,9 @@ Partial Public Class Editor
             Dim oldframe = If(IsPreviewRendererActive, PRenderer.GetCurrentFrame(), Editor.GetcurrentFrame())
             Dim maxScale As Double = If(IsPreviewRendererActive, PRenderer.MaxScale, Editor.MaxScale)
 
-            Dim p = Mouse.GetPosition(Editor.Renderer)
+            Dim p = Mouse.GetPosition(targetItem)
 
-            Dim pDrag = Mouse.GetPosition(Editor.Back)
+            Dim pDrag = Mouse.GetPosition(b)
 
             If Increase Then
                 ' Zooming in divides by 0.9 (about ×1.111) and zooming out multiplies by 0.9. The
