@@ -34,7 +34,7 @@ Partial Public Class EditorOverView
             ' The renderer keeps its aspect ratio in the preview; UpdateOverview maps the marker
             ' with the same uniform fit.
             OverviewBrush.Stretch = Stretch.Uniform
-            SetVisual()
+            If _Editor IsNot Nothing Then SetVisual()
         End Set
     End Property
     ''' <summary>
