@@ -92,8 +92,8 @@ Public Structure EditorSettings
                 ' position is ignored. For example, an area of 1920x1040 and a size of 1200x800
                 ' give Left 360 and Top 120. Math.Max turns a negative size, such as the infinite
                 ' width of Rect.Empty, into 0.
-                MainWindowManager.Current.Window.Left = (My.Computer.Screen.WorkingArea.Width / 2) - (Math.Max(0, settings.LastWindowRect.Width) / 2)
-                MainWindowManager.Current.Window.Top = (My.Computer.Screen.WorkingArea.Height / 2) - (Math.Max(0, settings.LastWindowRect.Height) / 2)
+                MainWindowManager.Current.Window.Left = (Windows.SystemParameters.WorkArea.Width / 2) - (Math.Max(0, settings.LastWindowRect.Width) / 2)
+                MainWindowManager.Current.Window.Top = (Windows.SystemParameters.WorkArea.Height / 2) - (Math.Max(0, settings.LastWindowRect.Height) / 2)
                 MainWindowManager.Current.Window.Width = Math.Max(0, settings.LastWindowRect.Width)
                 MainWindowManager.Current.Window.Height = Math.Max(0, settings.LastWindowRect.Height)
             End If
