@@ -58,13 +58,12 @@ Public Class ExportVideo
             ConfigureWindow()
             ConfigureVRenderer()
 
-            Me.RTB.Render(V)
-
             ' V is one rectangle painted with a brush of VRenderer. Every later render of V
             ' therefore captures the renderer's current state at the chosen resolution.
             Dim DC As DrawingContext = V.RenderOpen()
             DC.DrawRectangle(VB, Nothing, New Rect(0, 0, Me.RTB.Width, Me.RTB.Height))
             DC.Close()
+            Me.RTB.Render(V)
 
             Dim firstFrame As System.Drawing.Bitmap = Utility.BitmapSourceToBitmap(Me.RTB, Bitmap)
             Try
@@ -72,8 +71,11 @@ Public Class ExportVideo
                 ' step per recorded frame.
                 aviStream = aviManager.AddVideoStream(True, False, 30, firstFrame)
             Catch ex As Exception
+                aviManager.Close()
+                aviManager = Nothing
                 MsgBox("Unable To Create Compressed video.")
                 Me.Close()
+                Return
             End Try
 
             ' If stream creation failed and the window closed, stop before hooking completion or
@@ -83,6 +85,8 @@ Public Class ExportVideo
             AddHandler VRenderer.AnimationSeq.OnReachComplete, AddressOf RecordComplete
 
         Catch ex As Exception
+            If aviManager IsNot Nothing Then aviManager.Close()
+            aviManager = Nothing
             MsgBox("Unable to Initailize video recording.")
             Me.Close()
             Return
@@ -119,6 +123,7 @@ Public Class ExportVideo
 
         Catch ex As Exception
             Tim.Stop()
+            aviManager.Close()
             Me.Close()
             MsgBox("An error occured while recording video.")
 
