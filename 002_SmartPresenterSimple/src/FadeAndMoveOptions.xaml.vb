@@ -168,9 +168,9 @@ Public Class FadeAndMoveEnteranceEffect
         Dim Item As RunItem = CType(obj, RunItem)
         RemoveEffect(Item, eff)
         Item.ItemOpacity.OpacityProp.SetValue(1)
-        Item.Transform.ScaleProp.SetValue(CType(eff, FadeAndMoveEnteranceAnimation).TranslationPoint)
+        Item.Transform.ScaleProp.SetValue(New Point(1, 1))
         Item.Transform.RotationProp.SetValue(0)
-        Item.Transform.TranslationProp.SetValue(New Point(0, 0))
+        Item.Transform.TranslationProp.SetValue(CType(eff, FadeAndMoveEnteranceAnimation).TranslationPoint)
     End Sub
 
     Public Overrides Function GetEffect(data As AnimationEffectData, forVideo As Boolean) As AnimationEffect
