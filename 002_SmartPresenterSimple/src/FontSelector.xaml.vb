@@ -134,7 +134,8 @@ Partial Public Class FontSelector
     Sub ListSelectFont(value As String)
         If value = Nothing Or value = "" Then
             For n = 0 To LFonts.Children.Count - 1
-                CType(LFonts.Children(n), CheckButton).SetChecked(False)
+                Dim cb As CheckButton = TryCast(LFonts.Children(n), CheckButton)
+                If cb IsNot Nothing Then cb.SetChecked(False)
             Next
         End If
     End Sub
