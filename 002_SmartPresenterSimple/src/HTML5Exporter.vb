@@ -4,6 +4,7 @@ Imports System.Windows.Media
 Imports System.Windows
 Imports System.IO
 Imports System.Net
+Imports System.Globalization
 
 Public Class HTML5Exporter
 
@@ -119,8 +120,8 @@ Public Class HTML5Exporter
         If Not BVal Is Nothing Then
             ' Colour bytes go into rgba with alpha scaled to 0-1. For example, A=255 gives 1 and
             ' A=128 gives about 0.502.
-            Dim c1 As String = "rgba(" & BVal.BackColor1.R & ", " & BVal.BackColor1.G & ", " & BVal.BackColor1.B & ", " & BVal.BackColor1.A / 255 & ")"
-            Dim c2 As String = "rgba(" & BVal.BackColor2.R & ", " & BVal.BackColor2.G & ", " & BVal.BackColor2.B & ", " & BVal.BackColor2.A / 255 & ")"
+            Dim c1 As String = "rgba(" & BVal.BackColor1.R & ", " & BVal.BackColor1.G & ", " & BVal.BackColor1.B & ", " & (BVal.BackColor1.A / 255).ToString(CultureInfo.InvariantCulture) & ")"
+            Dim c2 As String = "rgba(" & BVal.BackColor2.R & ", " & BVal.BackColor2.G & ", " & BVal.BackColor2.B & ", " & (BVal.BackColor2.A / 255).ToString(CultureInfo.InvariantCulture) & ")"
             ' Only the radial case uses the second colour; a flat background uses BackColor1
             ' alone.
             If BVal.UseRadial Then
@@ -163,8 +164,15 @@ Public Class HTML5Exporter
         writer.Write("<div id='rr' class='cntr'>")
 
         ' Items keep editor child order, so later children stack above earlier ones when no
-        ' z-index is set.
-        WriteItems(editor, writer, embedImages, currnetDir)
+        ' z-index is set. Their numbers go into CSS and SVG text, which needs a decimal point
+        ' whatever the user's culture.
+        Dim userCulture = System.Threading.Thread.CurrentThread.CurrentCulture
+        System.Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+        Try
+            WriteItems(editor, writer, embedImages, currnetDir)
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = userCulture
+        End Try
 
         ' These close rr and br. The control panels below stay inside bk.
         writer.Write(" </div>")
@@ -219,12 +227,12 @@ Public Class HTML5Exporter
         ' above.
         If editor.CurrentBackground Is Nothing OrElse editor.CurrentBackground.Image.OriginalImage Is Nothing Then
         Else
-            writer.Write("cr.bkg.sz = " & BVal._Size & ";")
-            If Not BVal.Image.OriginalImage Is Nothing Then
+            writer.Write("cr.bkg.sz = " & BVal._Size.ToString(CultureInfo.InvariantCulture) & ";")
+            If BVal.Image.OriginalImage Is Nothing Then
                 writer.Write("cr.bkg.imgsz = {w:" & 1 & ", h: " & 1 & "};")
 
             Else
-                writer.Write("cr.bkg.imgsz = {w:" & BVal.Image.OriginalImage.Width & ", h: " & BVal.Image.OriginalImage.Height & ";")
+                writer.Write("cr.bkg.imgsz = {w:" & BVal.Image.OriginalImage.Width.ToString(CultureInfo.InvariantCulture) & ", h: " & BVal.Image.OriginalImage.Height.ToString(CultureInfo.InvariantCulture) & "};")
 
             End If
 
@@ -406,7 +414,7 @@ Public Class HTML5Exporter
 
         cutgeoStr = ShapeManager.GetSVGGeometryString(CType(strokeGeometry, PathGeometry))
 
-        brushRect = New Rect(strokeout / 2, strokeout / 2, item.ActualWidth - strokeout, item.ActualHeight - strokeout)
+        brushRect = New Rect(strokeout / 2, strokeout / 2, Math.Max(0, item.ActualWidth - strokeout), Math.Max(0, item.ActualHeight - strokeout))
         ' For image fills this name is also the clipPath id, so it must be unique in the page; the
         ' child index makes it so.
         Dim fillName As String = "fill" & index
@@ -579,7 +587,7 @@ Public Class HTML5Exporter
         ' The video is shown as its poster image clipped to a rectangle. The media itself is only
         ' referenced through data-src.
         shapeStr = ShapeManager.GetSVGGeometryString(shape, changeTransform)
-        brushRect = New Rect(strokeout / 2, strokeout / 2, item.ActualWidth - strokeout, item.ActualHeight - strokeout)
+        brushRect = New Rect(strokeout / 2, strokeout / 2, Math.Max(0, item.ActualWidth - strokeout), Math.Max(0, item.ActualHeight - strokeout))
 
         Dim fillName As String = "fill" & index
         If embedImages Then
