@@ -27,7 +27,8 @@ Public Class Image_Brush
         If CRecolor.Checked <> None OrElse CBC.Checked <> None Then
             ' When an option is off, 3 is passed in place of its slider value. Slider values are
             ' divided by 100, so a saturation of 150 is passed as 1.5.
-            Dim result = ImageEnhancer.EnhanceImage(_Bitmap, SColor.Color, If(CRecolor.Checked <> None, SSat.Value / 100, 3), If(CBC.Checked <> None, SContrast.Value / 100, 3), SBrightness.Value / 100)
+            Dim source As BitmapSource = If(_Bitmap Is Nothing OrElse _Bitmap.Format = PixelFormats.Bgra32 OrElse _Bitmap.Format = PixelFormats.Pbgra32, _Bitmap, New FormatConvertedBitmap(_Bitmap, PixelFormats.Bgra32, Nothing, 0))
+            Dim result = ImageEnhancer.EnhanceImage(source, SColor.Color, If(CRecolor.Checked <> None, SSat.Value / 100, 3), If(CBC.Checked <> None, SContrast.Value / 100, 3), SBrightness.Value / 100)
             _EditedBitmap = result
         Else
             _EditedBitmap = Nothing
@@ -162,8 +163,9 @@ Public Class Image_Brush
             If fd.ShowDialog = False Then Exit Sub
         Catch ex As Exception
             Exit Sub
+        Finally
+            RaiseEvent AfterCloseDialog(Me, Nothing)
         End Try
-        RaiseEvent AfterCloseDialog(Me, Nothing)
         Dim bmp As BitmapImage
         Try
             ' If the file cannot be loaded, a message is shown and the current image and settings
