@@ -53,6 +53,13 @@ Public Class IndexIndicator
                 Me.Text = _Number
 
             End If
+            If Me.Text.Length = 1 Then
+                Me.FontSize = 14
+            ElseIf Me.Text.Length = 2 Then
+                Me.FontSize = 12
+            ElseIf Me.Text.Length = 3 Then
+                Me.FontSize = 10
+            End If
             ' Higher numbers draw above lower ones.
             Panel.SetZIndex(Me, _Number)
         End Set
@@ -63,7 +70,7 @@ Public Class IndexIndicator
         Adder.Tag = Me
         Me.Width = 22
         Me.Height = 22
-        ' Font sizing runs only here, so setting Number later does not change the font size.
+        ' Initial font sizing from the starting text; setting Number resizes it again.
         If Not Me.Text Is Nothing Then
             If Me.Text.Length = 0 Then
                 Me.FontSize = 10
