@@ -159,8 +159,11 @@ Public Class ItemMenu
         ' FileMode.Open requires the file to exist. The stream is closed as soon as PresentZPPFile
         ' returns, so that call must have finished reading it by then.
         Dim fs As New System.IO.FileStream(CurrentItem.Data.Source, IO.FileMode.Open)
-        MainWindowManager.Current.PresentZPPFile(fs)
-        fs.Close()
+        Try
+            MainWindowManager.Current.PresentZPPFile(fs)
+        Finally
+            fs.Close()
+        End Try
     End Sub
 
     Private Sub BRemove_Click(sender As Object, e As EventArgs) Handles BRemove.Click
