@@ -55,6 +55,9 @@ Public Class LinearFadeOpacityMaslBrush : Inherits OpacityBrush
 
     Public Sub New()
         MyBase.New(New LinearGradientBrush)
+        CType(Me.Brush, LinearGradientBrush).GradientStops.Add(New GradientStop(Colors.Black, -0.1))
+        CType(Me.Brush, LinearGradientBrush).GradientStops.Add(New GradientStop(Colors.Transparent, 0))
+        Me.SetDirection()
     End Sub
 
     Public Property direction As Integer
