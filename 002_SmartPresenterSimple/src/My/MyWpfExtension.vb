@@ -330,8 +330,12 @@ Namespace My
                     ' Add would throw for an existing key, but the check above has already thrown
                     ' in that case.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    ' The new window is not shown; callers call Show or ShowDialog themselves.
-                    Return New T()
+                    Try
+                        ' The new window is not shown; callers call Show or ShowDialog themselves.
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
