@@ -186,6 +186,11 @@ Partial Public Class PathEditor
     Friend Sub SetPoints(ByVal value As List(Of PathNode))
         _Points.Clear()
         If value Is Nothing Then
+            PrePoints.Children.Clear()
+            PostPoints.Children.Clear()
+            PointsLevel.Children.Clear()
+            _Geometry.Clear()
+            DG.Children.Clear()
             Exit Sub
         End If
         _Points.AddRange(value)
@@ -344,7 +349,7 @@ Partial Public Class PathEditor
             point = .Transform(pt)
             ' pt is stored in renderer coordinates with both handles on the point. Only the handle
             ' visuals use the transformed position.
-            _Points.Insert(index, New PathNode(pt, pt, pt))
+            _Points.Insert(index, New PathNode(pt, pt, pt, type))
             pa = New PathNode(point, point, point, type)
             PrePoints.Children.Insert(index, GetPreEllipse(pa.PrePoint))
             PostPoints.Children.Insert(index, GetPostEllipse(pa.PostPoint))
@@ -737,6 +742,8 @@ Partial Public Class PathEditor
 
                 RemovePoint(dex)
             End If
+            RefreshVisuals()
+            RefreshGeometry()
         End If
     End Sub
 
