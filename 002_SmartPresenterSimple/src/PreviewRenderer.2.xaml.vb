@@ -261,6 +261,8 @@ Partial Public Class RunLine
 
     Public Point1, Point2, ControlPoint As Point
     Public IsCircular As Boolean
+    Private PenRelativeBrush As Brush
+    Private PenRelativeTransform As Transform
     Friend EditPen As New Pen
     Friend StartCap, EndCap As CapType
     Friend StartCapSize As Double = 1.0
@@ -306,7 +308,11 @@ Partial Public Class RunLine
             gb.MappingMode = BrushMappingMode.Absolute
             gb.Transform = t1.Clone
             If TypeOf gb Is RadialGradientBrush Then
-                CType(gb.Transform, TransformGroup).Children.Insert(0, gb.RelativeTransform)
+                If gb IsNot PenRelativeBrush OrElse gb.RelativeTransform IsNot Nothing Then
+                    PenRelativeBrush = gb
+                    PenRelativeTransform = gb.RelativeTransform
+                End If
+                If PenRelativeTransform IsNot Nothing Then CType(gb.Transform, TransformGroup).Children.Insert(0, PenRelativeTransform)
                 gb.RelativeTransform = Nothing
             End If
         End If
