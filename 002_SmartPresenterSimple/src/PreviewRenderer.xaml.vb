@@ -987,7 +987,7 @@ Partial Public Class PreviewRenderer
         Dim SS1 As Double = StartFrame.Scale
         scaleprog = WPFControls.Math2D.BezierInterPolate4(SS1, SMin, SMin, ST, animProgress)
 
-        rcprog = WPFControls.Math2D.BezierInterPolate3(SceneCenter, WPFControls.Math2D.GetPointAt(SceneCenter, targetCenter, MaxS), targetCenter, animProgress)
+        rcprog = WPFControls.Math2D.BezierInterPolate3(SceneCenter, WPFControls.Math2D.GetPointAt(SceneCenter, targetCenter, speedup), targetCenter, animProgress)
 
         fr.Scale = scaleprog
         Dim tr As Point
@@ -1159,6 +1159,7 @@ Partial Public Class PreviewRenderer
         SCALED /= 250
         progping = p.X
         progping /= ddist
+        If Double.IsNaN(progping) Then progping = 0
 
         Dim f As AnimationFrame
         f.Scale = SCALED
@@ -1273,9 +1274,9 @@ Partial Public Class PreviewRenderer
 
     Public Function GetAbsolutePointFromFrame(ByVal frame As AnimationFrame, ByVal rendererPoint As Windows.Point) As Windows.Point Implements IRunRenderer.GetAbsolutePointFromFrame
         Dim abs As TransformGroup = New TransformGroup
+        abs.Children.Add(New ScaleTransform(frame.Scale, frame.Scale))
         abs.Children.Add(New RotateTransform(frame.Rotation))
         abs.Children.Add(New TranslateTransform(frame.TransX, frame.TransY))
-        abs.Children.Add(New ScaleTransform(frame.Scale, frame.Scale))
         rendererPoint = abs.Transform(rendererPoint)
         Return rendererPoint
     End Function
