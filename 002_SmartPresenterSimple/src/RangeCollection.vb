@@ -172,7 +172,7 @@ Public Class RangeCollection(Of TValue)
             If _fromOffset < offset Then
                 ' Splits so removal starts on a run boundary. _from stays on the kept head.
                 SplitRangeAt(CUInt(_from), CUInt(offset - _fromOffset))
-            ElseIf _fromOffset = offset Then
+            ElseIf _fromOffset = offset AndAlso _from < _Ranges.Count Then
                 length -= _Ranges(_from).Length
                 _Ranges.RemoveAt(_from)
                 _from -= 1
@@ -192,7 +192,7 @@ Public Class RangeCollection(Of TValue)
         If _from > -1 AndAlso _from < _Ranges.Count Then
             ' merge later ranges
             If _from + 1 < _Ranges.Count Then
-                If Comparer(_Ranges(_from).Value, _Ranges(_from + 1).Value) Then
+                If Comparer IsNot Nothing AndAlso Comparer(_Ranges(_from).Value, _Ranges(_from + 1).Value) Then
                     x = _Ranges(_from)
                     x.Length += _Ranges(_from + 1).Length
                     _Ranges.RemoveAt(_from + 1)
@@ -225,6 +225,7 @@ Public Class RangeCollection(Of TValue)
                 i += (endIndex - i)
             Else
                 c = CInt(baseOffset + Ranges(index).Length - i)
+                If c <= 0 Then Exit Do
                 collection.InsertRange(CUInt(Fix(i - startIndex)), CUInt(Fix(c)), Ranges(index).Value)
                 i += c
             End If
