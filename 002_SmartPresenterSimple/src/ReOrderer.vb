@@ -201,7 +201,7 @@ Public Class ReOrderer
 		' release.
 		newFriends.AddRange(item.Friends)
 		For i As Integer = 0 To newFriends.Count - 1
-			Editor.Editor.RemoveFriendParent(newFriends(newFriends.Count - 1), changes)
+			Editor.Editor.RemoveFriendParent(newFriends(i), changes)
 		Next
 	End Sub
 
@@ -222,7 +222,7 @@ Public Class ReOrderer
 				End If
 			Next
 			For i As Integer = 0 To newFriends.Count - 1
-				Editor.Editor.RemoveFriendParent(newFriends(newFriends.Count - 1), changes)
+				Editor.Editor.RemoveFriendParent(newFriends(i), changes)
 			Next
 		End If
 	End Sub
@@ -244,7 +244,7 @@ Public Class ReOrderer
 				End If
 			Next
 			For i As Integer = 0 To newFriends.Count - 1
-				Editor.Editor.RemoveFriendParent(newFriends(newFriends.Count - 1), changes)
+				Editor.Editor.RemoveFriendParent(newFriends(i), changes)
 			Next
 		Else
 			' A locked item moves one step up as a block with its requiring friends, keeping their
@@ -304,7 +304,7 @@ Public Class ReOrderer
 				End If
 			Next
 			For i As Integer = 0 To newFriends.Count - 1
-				Editor.Editor.RemoveFriendParent(newFriends(newFriends.Count - 1), changes)
+				Editor.Editor.RemoveFriendParent(newFriends(i), changes)
 			Next
 		End If
 	End Sub
