@@ -17,7 +17,7 @@ Public Class RecentColorsManager
         Me.Colors = New List(Of Color)(max)
         Dim cmax = colors.Count
         If colors.Count > max Then cmax = max
-        For i = 0 To cmax - 1
+        For i = colors.Count - cmax To colors.Count - 1
             Me.Colors.Add(Color.FromArgb(255, colors(i).R, colors(i).G, colors(i).B))
         Next
     End Sub
