@@ -67,9 +67,9 @@ Public Class RectsOpacityMask : Inherits OpacityBrush
                 ' Position 1. Each square ramps over 5/9 of that, so the first is done at Position
                 ' 5/13 while later ones are still coming in.
                 Dim m = If(_Overlap, (Position * ((9 + spread * 2) / 9) - b1), (Position - b1))
-                m -= l * spread
+                If _Overlap Then m -= l * spread
 
-                ' Without overlap, the ramp is one step l wide and starts l * spread after b1.
+                ' Without overlap, the ramp is one step l wide and starts at b1.
                 If m > If(_Overlap, l + l * spread, l) Then
                     Brush.Color = Color.FromArgb(255, 0, 0, 0)
                     G.Rect = New Rect((j) / 5, (i) / 5, 0.205, 0.205)
