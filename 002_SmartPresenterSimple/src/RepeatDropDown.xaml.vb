@@ -29,8 +29,10 @@ Public Class RepeatDropDown
         If Double.IsInfinity(_Repeat) = False AndAlso Double.IsNaN(_Repeat) = False Then _Repeat = Fix(_Repeat)
         ' An explicit value ends the mixed state.
         Selector.MultiValue = False
-        If MultiValue = False AndAlso Double.IsInfinity(_Repeat) = False AndAlso Double.IsNaN(_Repeat) = False Then Value = Fix(Value)
-        If _Repeat = Value Then Return False
+        If MultiValue = False AndAlso Double.IsInfinity(Value) = False AndAlso Double.IsNaN(Value) = False Then Value = Fix(Value)
+        ' The selector clears the shared mixed state before a pick reaches here, so the shown state
+        ' decides.
+        If _Repeat = Value AndAlso _ShownMulti = False Then Return False
         _Repeat = Value
         Refresh()
         Return True
@@ -39,6 +41,7 @@ Public Class RepeatDropDown
     Public Sub Refresh()
         ' Stops the Txt.Text writes below from re-entering Repeat through TextChanged.
         PreventText = True
+        _ShownMulti = MultiValue
         If MultiValue = True Then
             Txt.Text = ""
             Label.Content = ""
@@ -76,6 +79,7 @@ Public Class RepeatDropDown
     End Sub
 
     Friend PreventText As Boolean
+    Friend _ShownMulti As Boolean
     Private Sub Txt_TextChanged(sender As Object, e As TextChangedEventArgs) Handles Txt.TextChanged
         If PreventText = True Then Exit Sub
         Repeat = Val(Txt.Text)
