@@ -52,7 +52,7 @@ Partial Public Class Ribbon
     ''' the flash begins two minutes after the first unsaved edit.
     ''' </summary>
     Public Sub ChangeManagerChanged(sender As Object, e As EventArgs)
-        If Not Savtim.IsEnabled Then
+        If _Saved Then
             _Saved = False
             Savtim.Start()
         End If
