@@ -190,7 +190,7 @@ Public Class RunBackground
         Set(value As Boolean)
             If _ApplyFullTransform = value Then Exit Property
             _ApplyFullTransform = value
-            RefreshTransform()
+            Refresh()
         End Set
     End Property
     Friend _Size As Double = 0.5
