@@ -130,10 +130,11 @@ Public Class RunLayout
         PngBitmapEncoder.Frames.Add(BitmapFrame.Create(RTB))
         ' OpenOrCreate does not truncate, so SetLength(0) clears an existing file; otherwise a
         ' shorter PNG would leave old bytes at the end.
-        Dim filestream As New System.IO.FileStream(fsave.FileName, System.IO.FileMode.OpenOrCreate)
-        filestream.SetLength(0)
-        PngBitmapEncoder.Save(filestream)
-        filestream.Close()
+        Using filestream As New System.IO.FileStream(fsave.FileName, System.IO.FileMode.OpenOrCreate)
+            filestream.SetLength(0)
+            PngBitmapEncoder.Save(filestream)
+            filestream.Close()
+        End Using
         GC.Collect()
     End Sub
 
