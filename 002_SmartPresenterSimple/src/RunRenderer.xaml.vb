@@ -869,7 +869,7 @@ Partial Public Class RunRenderer
         newS = WPFControls.Math2D.BezierInterPolate4(startS, Mid1, Mid1, targetS, animProgress)
 
         Dim pt As Point
-        pt = WPFControls.Math2D.BezierInterPolate3(cp, WPFControls.Math2D.GetPointAt(cp, ep, Mid1), ep, animProgress)
+        pt = WPFControls.Math2D.BezierInterPolate3(cp, WPFControls.Math2D.GetPointAt(cp, ep, Mid2), ep, animProgress)
         cframe.Scale = newS
 
 
@@ -1060,6 +1060,7 @@ Partial Public Class RunRenderer
         newScale = newScale / 250
         Dim newmid As Double = ptG.X
         newmid = newmid / mid5
+        If Double.IsNaN(newmid) Then newmid = 0
 
         Dim cframe As New AnimationFrame
         cframe.Scale = newScale
@@ -1205,9 +1206,9 @@ Partial Public Class RunRenderer
     Public Function GetAbsolutePointFromFrame(frame As AnimationFrame, rendererPoint As Point) As Point Implements IRunRenderer.GetAbsolutePointFromFrame
 
         Dim frameTransform As New TransformGroup
+        frameTransform.Children.Add(New ScaleTransform(frame.Scale, frame.Scale))
         frameTransform.Children.Add(New RotateTransform(frame.Rotation))
         frameTransform.Children.Add(New TranslateTransform(frame.TransX, frame.TransY))
-        frameTransform.Children.Add(New ScaleTransform(frame.Scale, frame.Scale))
         rendererPoint = frameTransform.Transform(rendererPoint)
         Return rendererPoint
 
