@@ -752,7 +752,8 @@ Namespace SPTBox
                 Dim index As Integer = Lines.IndexOf(caret.Line)
                 If index < Lines.Count - 1 Then
                     newCaret = caret
-                    Lines(index + 1).GetCaretAtLastSubline(CInt(TempX), newCaret)
+                    Dim tl As TextLine = Lines(index + 1)
+                    newCaret = tl.GetCaretAtPoint(New Point(Me.TransformToVisual(tl.TextRenderer).Transform(New Point(TempX, 0)).X, 0))
                     caret = newCaret
                     Return True
                 End If
@@ -847,6 +848,7 @@ Namespace SPTBox
         Friend d_text As String
         Friend d_format As TextFormatting
         Friend d_caret As Caret
+        Private isDragSource As Boolean
 
         Private Sub Document_DragEnter(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs) Handles Me.DragEnter
             Dim caret As Caret = GetCaretAtPoint(e.GetPosition(Me))
@@ -896,7 +898,7 @@ Namespace SPTBox
             ' caret is cleared.
             If e.AllowedEffects = DragDropEffects.Copy OrElse
                e.AllowedEffects = DragDropEffects.Move OrElse
-               e.AllowedEffects = DragDropEffects.Copy Or DragDropEffects.Move OrElse
+               e.AllowedEffects = (DragDropEffects.Copy Or DragDropEffects.Move) OrElse
                e.AllowedEffects = DragDropEffects.All Then
             Else
                 SetIsDragOver(False)
@@ -941,10 +943,15 @@ Namespace SPTBox
 
                     ' The target is adjusted before RemoveText. Once the selected text is gone,
                     ' the raw index would point past the intended spot.
-                    caret = ModifyCaret(SelectionCaret, Me.Caret, caret)
+                    If isDragSource Then
+                        caret = ModifyCaret(SelectionCaret, Me.Caret, caret)
 
-                    If SelectionCaret.IsSet Then
-                        RemoveText(SelectionCaret, Me.Caret, True)
+                        If SelectionCaret.IsSet Then
+                            RemoveText(SelectionCaret, Me.Caret, True)
+                            If Not Lines.Contains(caret.Line) Then
+                                caret = Me.Caret.Line.GetCaretFromCharIndex(Me.Caret.CharacterIndex + caret.CharacterIndex, caret.IsCaretBefore)
+                            End If
+                        End If
                     End If
                     If e.AllowedEffects <> DragDropEffects.Move Then
                         InsertText(caret, text, fmt, True)
@@ -1287,7 +1294,9 @@ Namespace SPTBox
                         Dim c2 As Caret = caret
                         ' DoDragDrop blocks until the drop ends and offers Copy only. A drop onto
                         ' this document removes the selection itself in HandleDrop.
+                        isDragSource = True
                         Dim result As DragDropEffects = DragDrop.DoDragDrop(Me, da, DragDropEffects.Copy)
+                        isDragSource = False
                         HandleDragRes(c1, c2, result)
                         UpdateCaretPosition(True)
 
@@ -1491,9 +1500,9 @@ Namespace SPTBox
                         Dim C As Caret = tl.GetCaretFromCharIndex(text.Length, True)
                         Dim m_IsEmpty As Boolean = tl.GetText.Length = 0
                         If m_IsEmpty Then
-                            C = caret.Line.GetCaretFromCharIndex(Math.Max(0, text.Length - 1))
+                            C = tl.GetCaretFromCharIndex(Math.Max(0, text.Length - 1))
                         Else
-                            C = caret.Line.GetCaretFromCharIndex(text.Length, caret.IsCaretBefore)
+                            C = tl.GetCaretFromCharIndex(text.Length, True)
 
                         End If
 
@@ -1565,9 +1574,9 @@ Namespace SPTBox
                         Dim C As Caret = tl.GetCaretFromCharIndex(text.Length, True)
                         Dim m_IsEmpty As Boolean = tl.GetText.Length = 0
                         If m_IsEmpty Then
-                            C = caret.Line.GetCaretFromCharIndex(Math.Max(0, text.Length - 1))
+                            C = tl.GetCaretFromCharIndex(Math.Max(0, text.Length - 1))
                         Else
-                            C = caret.Line.GetCaretFromCharIndex(text.Length, caret.IsCaretBefore)
+                            C = tl.GetCaretFromCharIndex(text.Length, True)
                         End If
 
                         If updateCaret Then
@@ -1603,11 +1612,9 @@ Namespace SPTBox
             i = 0
 
             t.Add(formatting.GetFormatting(i, txts(0).Length))
-            i = txts(0).Length
             For j = 1 To txts.Length - 1
-                i += txts(j - 1).Length
-                t.Add(formatting.GetFormatting(i, txts(0).Length))
-                i = txts(j).Length
+                i += txts(j - 1).Length + separators(j - 1).Length
+                t.Add(formatting.GetFormatting(i, txts(j).Length))
             Next
 
             Return t.ToArray
@@ -1730,6 +1737,14 @@ Namespace SPTBox
                     caret.Line.Remove(caret.CharacterIndex, 1)
                     SetCaret(caret.Line.GetCaretFromCharIndex(Math.Max(0, caret.Line.GetText.Length - 1), False))
                 End If
+            ElseIf caret.CharacterIndex = caret.Line.GetText.Length Then
+                If i < Lines.Count - 1 Then
+                    Dim tl As TextLine = Lines(i)
+                    Dim ci As Integer = tl.GetText.Length
+
+                    JoinNext(tl, False)
+                    SetCaret(tl.GetCaretFromCharIndex(ci, True))
+                End If
             Else
 
                 ' "after i" deletes i + 1 and "before i" deletes i. Either way the caret keeps its
@@ -1838,7 +1853,7 @@ Namespace SPTBox
             End If
             ' Only a caret with characters after it moves text to the new line. Otherwise an empty
             ' line is added below.
-            If splitCaret.Line.GetText.Length - 1 > splitCaret.CharacterIndex Then
+            If splitCaret.Line.GetText.Length > splitCaret.CharacterIndex + If(splitCaret.IsCaretBefore, 0, 1) Then
                 Dim begIndex As Integer = splitCaret.CharacterIndex + If(splitCaret.IsCaretBefore, 0, 1)
                 Dim endIndex As Integer = splitCaret.Line.GetText.Length
                 Dim length As Integer = endIndex - begIndex
@@ -2334,7 +2349,7 @@ Namespace SPTBox
         ''' Without a valid caret the result is False.
         ''' </summary>
         Public Function GetSelectionBold() As Boolean
-            Dim c As Caret = SelectionCaret
+            Dim c As Caret = caret
             If IsValidCaret(SelectionCaret) Then
                 Dim c1 As Caret = SelectionCaret
                 Dim c2 As Caret = caret
@@ -2343,21 +2358,21 @@ Namespace SPTBox
             End If
             If IsValidCaret(c) Then
                 Dim index As Integer = c.CharacterIndex
-                If Not caret.IsCaretBefore Then index += 1
-                If index > caret.Line.GetText.Length - 1 Then
-                    index = caret.Line.GetText.Length - 1
+                If Not c.IsCaretBefore Then index += 1
+                If index > c.Line.GetText.Length - 1 Then
+                    index = c.Line.GetText.Length - 1
                 End If
                 If index < 0 Then
-                    Return caret.Line.TextFormatting.GetLineStartFormat().Bold
+                    Return c.Line.TextFormatting.GetLineStartFormat().Bold
                 Else
-                    Return caret.Line.TextFormatting.Bold(CUInt(index))
+                    Return c.Line.TextFormatting.Bold(CUInt(index))
                 End If
             End If
             Return False
         End Function
 
         Public Function GetSelectionItalic() As Boolean
-            Dim c As Caret = SelectionCaret
+            Dim c As Caret = caret
             If IsValidCaret(SelectionCaret) Then
                 Dim c1 As Caret = SelectionCaret
                 Dim c2 As Caret = caret
@@ -2366,21 +2381,21 @@ Namespace SPTBox
             End If
             If IsValidCaret(c) Then
                 Dim index As Integer = c.CharacterIndex
-                If Not caret.IsCaretBefore Then index += 1
-                If index > caret.Line.GetText.Length - 1 Then
-                    index = caret.Line.GetText.Length - 1
+                If Not c.IsCaretBefore Then index += 1
+                If index > c.Line.GetText.Length - 1 Then
+                    index = c.Line.GetText.Length - 1
                 End If
                 If index < 0 Then
-                    Return caret.Line.TextFormatting.GetLineStartFormat().Italic
+                    Return c.Line.TextFormatting.GetLineStartFormat().Italic
                 Else
-                    Return caret.Line.TextFormatting.Italic(CUInt(index))
+                    Return c.Line.TextFormatting.Italic(CUInt(index))
                 End If
             End If
             Return False
         End Function
 
         Public Function GetSelectionUnderLine() As Boolean
-            Dim c As Caret = SelectionCaret
+            Dim c As Caret = caret
             If IsValidCaret(SelectionCaret) Then
                 Dim c1 As Caret = SelectionCaret
                 Dim c2 As Caret = caret
@@ -2389,21 +2404,21 @@ Namespace SPTBox
             End If
             If IsValidCaret(c) Then
                 Dim index As Integer = c.CharacterIndex
-                If Not caret.IsCaretBefore Then index += 1
-                If index > caret.Line.GetText.Length - 1 Then
-                    index = caret.Line.GetText.Length - 1
+                If Not c.IsCaretBefore Then index += 1
+                If index > c.Line.GetText.Length - 1 Then
+                    index = c.Line.GetText.Length - 1
                 End If
                 If index < 0 Then
-                    Return caret.Line.TextFormatting.GetLineStartFormat().Underline
+                    Return c.Line.TextFormatting.GetLineStartFormat().Underline
                 Else
-                    Return caret.Line.TextFormatting.UnderLine(CUInt(index))
+                    Return c.Line.TextFormatting.UnderLine(CUInt(index))
                 End If
             End If
             Return False
         End Function
 
         Public Function GetSelectionFamily() As String
-            Dim c As Caret = SelectionCaret
+            Dim c As Caret = caret
             If IsValidCaret(SelectionCaret) Then
                 Dim c1 As Caret = SelectionCaret
                 Dim c2 As Caret = caret
@@ -2412,21 +2427,21 @@ Namespace SPTBox
             End If
             If IsValidCaret(c) Then
                 Dim index As Integer = c.CharacterIndex
-                If Not caret.IsCaretBefore Then index += 1
-                If index > caret.Line.GetText.Length - 1 Then
-                    index = caret.Line.GetText.Length - 1
+                If Not c.IsCaretBefore Then index += 1
+                If index > c.Line.GetText.Length - 1 Then
+                    index = c.Line.GetText.Length - 1
                 End If
                 If index < 0 Then
-                    Return caret.Line.TextFormatting.GetLineStartFormat().Family
+                    Return c.Line.TextFormatting.GetLineStartFormat().Family
                 Else
-                    Return caret.Line.TextFormatting.Family(CUInt(index))
+                    Return c.Line.TextFormatting.Family(CUInt(index))
                 End If
             End If
             Return Nothing
         End Function
 
         Public Function GetSelectionForground() As Brush
-            Dim c As Caret = SelectionCaret
+            Dim c As Caret = caret
             If IsValidCaret(SelectionCaret) Then
                 Dim c1 As Caret = SelectionCaret
                 Dim c2 As Caret = caret
@@ -2435,14 +2450,14 @@ Namespace SPTBox
             End If
             If IsValidCaret(c) Then
                 Dim index As Integer = c.CharacterIndex
-                If Not caret.IsCaretBefore Then index += 1
-                If index > caret.Line.GetText.Length - 1 Then
-                    index = caret.Line.GetText.Length - 1
+                If Not c.IsCaretBefore Then index += 1
+                If index > c.Line.GetText.Length - 1 Then
+                    index = c.Line.GetText.Length - 1
                 End If
                 If index < 0 Then
-                    Return caret.Line.TextFormatting.GetLineStartFormat().Foreground
+                    Return c.Line.TextFormatting.GetLineStartFormat().Foreground
                 Else
-                    Return caret.Line.TextFormatting.Foreground(CUInt(index))
+                    Return c.Line.TextFormatting.Foreground(CUInt(index))
                 End If
             End If
             Return Nothing
@@ -2452,7 +2467,7 @@ Namespace SPTBox
         ''' Same rules as GetSelectionBold; without a valid caret the result is 0.
         ''' </summary>
         Public Function GetSelectionSize() As Double
-            Dim c As Caret = SelectionCaret
+            Dim c As Caret = caret
             If IsValidCaret(SelectionCaret) Then
                 Dim c1 As Caret = SelectionCaret
                 Dim c2 As Caret = caret
@@ -2461,14 +2476,14 @@ Namespace SPTBox
             End If
             If IsValidCaret(c) Then
                 Dim index As Integer = c.CharacterIndex
-                If Not caret.IsCaretBefore Then index += 1
-                If index > caret.Line.GetText.Length - 1 Then
-                    index = caret.Line.GetText.Length - 1
+                If Not c.IsCaretBefore Then index += 1
+                If index > c.Line.GetText.Length - 1 Then
+                    index = c.Line.GetText.Length - 1
                 End If
                 If index < 0 Then
-                    Return caret.Line.TextFormatting.GetLineStartFormat().Size
+                    Return c.Line.TextFormatting.GetLineStartFormat().Size
                 Else
-                    Return caret.Line.TextFormatting.Size(CUInt(index))
+                    Return c.Line.TextFormatting.Size(CUInt(index))
                 End If
             End If
             Return 0
