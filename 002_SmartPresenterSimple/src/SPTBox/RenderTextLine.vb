@@ -122,6 +122,7 @@ Partial Public Class RenderTextLine
 
         ' Set colors and other shiz
         If _Text Is Nothing OrElse _Text.Length = 0 Then
+            TextRenderer.Inlines.Clear()
             ' Set same formatting for the whole line.
             TextRenderer.FontFamily = New FontFamily(charatpos0.Family)
             TextRenderer.FontSize = charatpos0.Size
@@ -153,7 +154,7 @@ Partial Public Class RenderTextLine
 
         With Properties
             Dim tmpint, i, itmp2, itmp3, i4, i5, i6 As Integer
-            If .IsRightToLeft Then FrameworkElement.SetFlowDirection(TextRenderer, FlowDirection.RightToLeft)
+            FrameworkElement.SetFlowDirection(TextRenderer, If(.IsRightToLeft, FlowDirection.RightToLeft, FlowDirection.LeftToRight))
 
             ' Collects the start offset of every range of every attribute. Contains keeps offsets
             ' shared by several attributes from producing empty runs. For example, Family lengths
