@@ -151,7 +151,7 @@ Public Class TextFormatting
         Italic.Clear()
         UnderLine.Clear()
 
-        Insert(TextFormatting, 0, CBool(length))
+        Insert(TextFormatting, 0, 0, length, False)
 
         If raiseChanged Then RaiseEvent Changed(Me, Nothing)
 
@@ -256,7 +256,7 @@ Public Class TextFormatting
 
             If offset <= varindex Then
 
-                If Me.Size.Ranges(index).Length >= endIndex - varindex Then
+                If offset + Me.Size.Ranges(index).Length >= endIndex Then
 
                     Me.Size.SetRange(CUInt(varindex), CUInt(endIndex - varindex), Me.Size.Ranges(index).Value + deltaSize)
                     varindex += endIndex - varindex
@@ -301,7 +301,7 @@ Public Class TextFormatting
 
             If offset <= varindex Then
 
-                If Me.Size.Ranges(index).Length >= endIndex - varindex Then
+                If offset + Me.Size.Ranges(index).Length >= endIndex Then
 
                     ' Sizes are floored at 2, so shrinking never reaches zero or below. Example: a
                     ' size of 3 with deltaSize 2 gives 2, not 1.
