@@ -97,7 +97,7 @@ Namespace SPTBox
             TextFormatting.Reset(TextFormatting.GetDefaultFormatting(), _Text.Length, raiseChanged)
         End Sub
         Public Sub SetText(text As String, formatting As TextFormatting, raiseChanged As Boolean)
-            If Not TextFormatting.Count = text.Length Then Throw New Exception()
+            If Not formatting.Count = text.Length Then Throw New Exception()
             If InternalSetText(text) = False Then Throw New Exception()
             TextFormatting.Clear()
             TextFormatting.Insert(formatting, 0, raiseChanged)
@@ -315,7 +315,7 @@ Namespace SPTBox
             Return GetCaretFromCharIndex(Me.Ft, Me.FTdg, index, Nothing, forceBefore)
         End Function
         Public Function GetCaretFromCharIndex(ByVal ft As FormattedText, dg As DrawingGroup, ByVal index As Integer, ByRef glyph As GlyphRun, forceBefore As Boolean) As Caret
-            If index > GetText.Length Then index = Math.Max(index, GetText.Length)
+            If index > GetText.Length Then index = Math.Min(index, GetText.Length)
 
             ' Empty text has no glyph runs, so the caret is placed from alignment alone. x is
             ' taken from the text renderer's origin in Document coordinates. Right-to-left flips
