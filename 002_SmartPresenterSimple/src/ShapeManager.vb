@@ -157,15 +157,15 @@ Public Class ShapeManager
                     ' The points are read in pairs. Points.Count must be even, or p + 1 runs past
                     ' the end.
                     For p As Integer = 0 To ls.Points.Count - 1 Step 2
-                        ret &= " C" & ls.Points(p).X & "," & ls.Points(p).Y & " " &
+                        ret &= " Q" & ls.Points(p).X & "," & ls.Points(p).Y & " " &
                                       ls.Points(p + 1).X & "," & ls.Points(p + 1).Y & " "
                     Next
                 ElseIf TypeOf (data.Figures(f).Segments(s)) Is ArcSegment Then
                     Dim ls = DirectCast(data.Figures(f).Segments(s), ArcSegment)
 
-                    ret &= " A" & ls.Size.Width / 2 & "," & ls.Size.Height / 2 & " " & ls.RotationAngle & " " &
+                    ret &= " A" & ls.Size.Width & "," & ls.Size.Height & " " & ls.RotationAngle & " " &
                                   If(ls.IsLargeArc, "1", "0") & " " &
-                                  If(ls.SweepDirection = SweepDirection.Clockwise, "0", "1") & " " &
+                                  If(ls.SweepDirection = SweepDirection.Clockwise, "1", "0") & " " &
                                   ls.Point.X & "," & ls.Point.Y & " "
                 End If
             Next
