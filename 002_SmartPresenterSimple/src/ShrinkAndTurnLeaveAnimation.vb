@@ -27,7 +27,7 @@ Public Class ShrinkAndTurnLeaveAnimation
         ' rotation 90.
         Values(0).SetValue(1 - r)
         Values(1).SetValue(New Point(1 - r, 1 - r))
-        Values(2).SetValue(180 * (1 - r))
+        Values(2).SetValue(180 * r)
     End Sub
     Private Sub FadeAndMoveLeaveAnimation_OnStart(sender As Object, e As EventArgs) Handles Me.OnStart
         Dim item As RunItem
