@@ -567,11 +567,11 @@ Public Class SingleItemSelection
         ORect.Height = VRect.ActualHeight + sf * 2
     End Sub
 
-    Private Sub VBottom_MouseEnter(sender As Object, e As MouseEventArgs) Handles VBottom.MouseEnter, VLeft.MouseEnter, VRight.MouseEnter
+    Private Sub VBottom_MouseEnter(sender As Object, e As MouseEventArgs) Handles VBottom.MouseEnter, VLeft.MouseEnter, VRight.MouseEnter, VTop.MouseEnter
         DirectCast(sender, Border).Opacity = 1
     End Sub
 
-    Private Sub VBottom_MouseLeave(sender As Object, e As MouseEventArgs) Handles VBottom.MouseLeave, VLeft.MouseLeave, VRight.MouseLeave
+    Private Sub VBottom_MouseLeave(sender As Object, e As MouseEventArgs) Handles VBottom.MouseLeave, VLeft.MouseLeave, VRight.MouseLeave, VTop.MouseLeave
         DirectCast(sender, Border).Opacity = 0.1
     End Sub
 
@@ -639,6 +639,8 @@ Public Class SingleItemSelection
               ((sender Is TLeft OrElse TRight Is sender)) Then
             e.Handled = True
             sender.Cursor = Cursors.Arrow
+        Else
+            sender.Cursor = If(sender Is TTop OrElse TBottom Is sender, Cursors.SizeNS, Cursors.SizeWE)
         End If
     End Sub
 
