@@ -58,7 +58,7 @@ Public Class StartItem
             End If
 
         Else
-            _UseToolTip = False
+            Me.ToolTip = Nothing
         End If
 
 
@@ -101,7 +101,7 @@ Public Class StartItem
 
     Public Sub RefreshVisual()
         ' The pressed colour is checked first, so it wins over the hover and focus colour.
-        If Me.IsMouseCaptured Then
+        If Me.IsMouseCaptured OrElse _IsSpacePressed Then
             Back.Background = New SolidColorBrush(Color.FromArgb(255, 79, 150, 221))
         Else
             If Me.IsKeyboardFocused OrElse Me.IsMouseOver Then
