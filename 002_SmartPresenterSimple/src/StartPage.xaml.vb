@@ -158,8 +158,8 @@ Class StartPage
     Friend _LastFile As Boolean = True
     ''' <summary>
     ''' Loads at most one thumbnail per call, alternating between the file and template lists so
-    ''' neither waits for the other. A False from the first loader, whether nothing is left there or
-    ''' its load failed, moves on to the other list in the same call.
+    ''' neither waits for the other. A False from the first loader, meaning nothing is left there,
+    ''' moves on to the other list in the same call.
     ''' </summary>
     Function LoadNextTemplateOrFile() As Boolean
         If _LastFile Then
@@ -182,11 +182,11 @@ Class StartPage
         Try
 
 
-            Dim x As New IO.FileStream(visual.Data.Source, IO.FileMode.Open)
-            Dim head As ZPPHeader = FileZPP.LoadHeader(x)
-            visual.Data.Data = head
-            visual.Data.Image = head.Thumbnail
-            x.Close()
+            Using x As New IO.FileStream(visual.Data.Source, IO.FileMode.Open)
+                Dim head As ZPPHeader = FileZPP.LoadHeader(x)
+                visual.Data.Data = head
+                visual.Data.Image = head.Thumbnail
+            End Using
             visual.Data.LoadState = LoadState.Loaded
             visual.Data.OnChanged()
         Catch ex As Exception
@@ -203,7 +203,8 @@ Class StartPage
     Function LoadNextTemplate() As Boolean
         For n = 0 To Templates.Count - 1
             If Templates(n).Data.LoadState = LoadState.NotLoaded Then
-                Return LoadData(Templates(n))
+                LoadData(Templates(n))
+                Return True
             End If
         Next n
         Return False
@@ -211,7 +212,8 @@ Class StartPage
     Function loadNextFile() As Boolean
         For n = 0 To Files.Count - 1
             If Files(n).Data.LoadState = LoadState.NotLoaded Then
-                Return LoadData(Files(n))
+                LoadData(Files(n))
+                Return True
             End If
         Next n
         Return False
@@ -409,6 +411,7 @@ Class StartPage
 
             End If
         End If
+        Return True
     End Function
     Public Sub RemoveFile(ByVal item As StartItem)
         Files.Remove(item)
@@ -465,9 +468,12 @@ Class StartPage
         ' The shared item menu is closed first, as this can also be reached from it.
         MainWindowManager.Current.StartPage.DropDown.IsOpen = False
         Dim fs As New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read)
-        MainWindowManager.Current.PresentZPPFFile(fs, file)
-        ' The stream stays open only while PresentZPPFFile runs.
-        fs.Close()
+        Try
+            MainWindowManager.Current.PresentZPPFFile(fs, file)
+        Finally
+            ' The stream stays open only while PresentZPPFFile runs.
+            fs.Close()
+        End Try
     End Sub
 
     Private Sub Grid5_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Grid5.MouseDown
