@@ -48,7 +48,7 @@ Partial Public Class StrokeStyleSelector
     End Function
     Public Function GetStartCapSize() As Double
         If BSCapSize.MultiValue Then Throw New Exception
-        Return BSCapSize.Value
+        Return BSCapSize.Value / 10
     End Function
     Public Function GetEndCap() As CapType
         If BECap.MultiValue Then Throw New Exception
@@ -56,7 +56,7 @@ Partial Public Class StrokeStyleSelector
     End Function
     Public Function GetEndCapSize() As Double
         If BECapSize.MultiValue Then Throw New Exception
-        Return BECapSize.Value
+        Return BECapSize.Value / 10
     End Function
     ''' <summary>
     ''' An unsupported flag reads as False instead of throwing.
