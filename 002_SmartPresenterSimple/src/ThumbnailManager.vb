@@ -15,7 +15,6 @@ Public Class ThumbnailManager
     ''' </summary>
     Public ItemImageCapturer As New VisualBrush
     Public Function GetImage(frame As CustomTransitionFrame, size As Size) As BitmapSource
-        Dim bmp As New RenderTargetBitmap(size.Width, size.Height, 96, 96, PixelFormats.Pbgra32)
         ItemImageCapturer.ViewboxUnits = BrushMappingMode.Absolute
 
         ' Frame scale times editor zoom gives the frame's on-screen size.
@@ -26,6 +25,7 @@ Public Class ThumbnailManager
         If linkSize.Width = 0 OrElse linkSize.Height = 0 Then
             Return Nothing
         End If
+        Dim bmp As New RenderTargetBitmap(size.Width, size.Height, 96, 96, PixelFormats.Pbgra32)
         Dim newItemSize As New Size(itemSize.Width * scale, itemSize.Height * scale)
         Dim limb As Double = CalculateLimb(newItemSize, linkSize)
         Dim itemCenter As Point = Editor.Editor.Renderer.TransformToVisual(Editor.Editor.Back).Transform(frame.Center)
@@ -59,7 +59,6 @@ Public Class ThumbnailManager
         Return bmp
     End Function
     Public Function GetItemImage(index As Integer, size As Size) As BitmapSource
-        Dim bmp As New RenderTargetBitmap(size.Width, size.Height, 96, 96, PixelFormats.Pbgra32)
         ItemImageCapturer.ViewboxUnits = BrushMappingMode.Absolute
 
         Dim item As EditItem
@@ -72,6 +71,7 @@ Public Class ThumbnailManager
         If linkSize.Width = 0 OrElse linkSize.Height = 0 Then
             Return Nothing
         End If
+        Dim bmp As New RenderTargetBitmap(size.Width, size.Height, 96, 96, PixelFormats.Pbgra32)
         Dim newItemSize As New Size(itemSize.Width * scale, itemSize.Height * scale)
         Dim limb As Double = CalculateLimb(newItemSize, linkSize)
         Dim itemCenter As Point = item.TransformToVisual(Editor.Editor.Back).Transform(New Point(itemSize.Width / 2, itemSize.Height / 2))
