@@ -55,7 +55,7 @@ Partial Public Class TransitionEditor
             End If
             ' Assigning Play through the WithEvents field is what connects Play_Transformed to the
             ' editor's Transformed event.
-            CurrentEffect = _Editor.EffectsManager.TransitionEffects("Zooom")
+            If _Editor IsNot Nothing Then CurrentEffect = _Editor.EffectsManager.TransitionEffects("Zooom")
         End Set
     End Property
     Public Property CurrentEffect As AnimationEffectGetter
@@ -159,7 +159,7 @@ Partial Public Class TransitionEditor
 
     Private Sub AssociationGrid_MouseMove(sender As Object, e As System.Windows.Input.MouseEventArgs) Handles AssociationGrid.MouseMove
         If e.LeftButton = Input.MouseButtonState.Pressed AndAlso AssociationGrid.IsMouseCaptured Then
-            Dim T As Point = e.GetPosition(Me)
+            Dim T As Point = e.GetPosition(AssociationGrid)
             ' A move of more than 3 px from the press point turns the click into a drag. With a
             ' press at (100,100), reaching (104,100) drags and (103,100) does not. Capture then
             ' passes to the editor, seeded with P, so it continues the drag as its own.
