@@ -26,6 +26,11 @@ Partial Public Class VAddInvisible : Inherits UserControl : Implements IAdd
             AddHandler Editor.Editor.Transformed, AddressOf ME_EditorTransformed
         End If
     End Sub
+    Private Sub UserControl1_Unloaded(sender As Object, e As RoutedEventArgs) Handles UserControl1.Unloaded
+        If Editor IsNot Nothing Then
+            RemoveHandler Editor.Editor.Transformed, AddressOf ME_EditorTransformed
+        End If
+    End Sub
     Public Sub ME_EditorTransformed(sender As Object, e As EventArgs)
         ' Only after a rectangle has been set; before that there is nothing to look up.
         If lastGeometry IsNot Nothing Then
@@ -35,6 +40,7 @@ Partial Public Class VAddInvisible : Inherits UserControl : Implements IAdd
     End Sub
     Public Sub PrepareToNewAdd()
         lastfriend = Nothing
+        lastGeometry = Nothing
         p = Nothing
         Path.Data = Nothing
         lastfriend = Nothing
