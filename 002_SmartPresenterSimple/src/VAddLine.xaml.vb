@@ -48,6 +48,12 @@ Public Class VAddLine
         End If
     End Sub
 
+    Private Sub UserControl1_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        If Editor IsNot Nothing Then
+            RemoveHandler Editor.Editor.Transformed, AddressOf ME_EditorTransformed
+        End If
+    End Sub
+
     Public Sub ME_EditorTransformed(sender As Object, e As EventArgs)
         If Not Me.IsVisible Then
             Exit Sub
@@ -71,6 +77,7 @@ Public Class VAddLine
         Point2 = Nothing
         Path.Data = Nothing
         lastfriend = Nothing
+        lastGeometry = Nothing
         ResetGeometry()
         Dg.Children.Clear()
         Editor.Editor.CacheGeometries(Nothing)
@@ -157,11 +164,14 @@ Public Class VAddLine
             t2.Children.Add(s)
             Dim gbr As GradientBrush = _Pen.Brush
             gbr.MappingMode = BrushMappingMode.Absolute
+            Dim prev As TransformGroup = TryCast(gbr.Transform, TransformGroup)
             gbr.Transform = t2.Clone()
             If TypeOf gbr Is RadialGradientBrush Then
                 ' Put first in the group so the radial brush's relative transform runs in unit
                 ' space before the scale.
-                CType(gbr.Transform, TransformGroup).Children.Insert(0, gbr.RelativeTransform)
+                Dim rt As Transform = gbr.RelativeTransform
+                If rt Is Nothing AndAlso prev IsNot Nothing AndAlso prev.Children.Count > 1 Then rt = prev.Children(0)
+                If rt IsNot Nothing Then CType(gbr.Transform, TransformGroup).Children.Insert(0, rt)
                 gbr.RelativeTransform = Nothing
             End If
         End If
