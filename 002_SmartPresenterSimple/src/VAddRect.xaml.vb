@@ -31,6 +31,12 @@ Public Class VAddRect : Inherits UserControl : Implements IAdd
 		End If
 	End Sub
 
+	Private Sub UserControl1_Unloaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles UserControl1.Unloaded
+		If Editor IsNot Nothing Then
+			RemoveHandler Editor.Editor.Transformed, AddressOf ME_EditorTransformed
+		End If
+	End Sub
+
 	Public Sub ME_EditorTransformed(ByVal sender As Object, ByVal e As System.EventArgs)
 		If lastGeometry IsNot Nothing Then
 			Editor.Editor.CacheGeometries(Nothing)
@@ -44,6 +50,7 @@ Public Class VAddRect : Inherits UserControl : Implements IAdd
 		lastfriend = Nothing
 		'set path to nothing
 		p = Nothing
+		lastGeometry = Nothing
 		Path.Data = Nothing
 		lastfriend = Nothing
 		ResetGeometry()
