@@ -32,7 +32,13 @@ Public Class VAddTextArea : Inherits UserControl : Implements IAdd
 		End If
 	End Sub
 
-	Public Sub ME_EditorTransformed()
+	Private Sub UserControl1_Unloaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+		If Editor IsNot Nothing Then
+			RemoveHandler Editor.Editor.Transformed, AddressOf ME_EditorTransformed
+		End If
+	End Sub
+
+	Public Sub ME_EditorTransformed(ByVal sender As Object, ByVal e As System.EventArgs)
 		' Transforms are ignored while hidden, and GetFriend also needs a rect from SetRect first.
 		If Me.IsVisible Then
 			If lastGeometry IsNot Nothing Then
@@ -51,6 +57,7 @@ Public Class VAddTextArea : Inherits UserControl : Implements IAdd
 		p = Nothing
 		Path.Data = Nothing
 		lastfriend = Nothing
+		lastGeometry = Nothing
 		ResetGeometry()
 		Dg.Children.Clear()
 
