@@ -35,7 +35,6 @@ Public Class Zip
 
             Using fileStream As Stream = stream
                 Using dest As Stream = part.GetStream()
-                    MsgBox(fileStream.Length)
                     CopyStream(fileStream, dest)
                 End Using
             End Using
