@@ -282,7 +282,7 @@ Public Class ZooomTransitionAnimation
             s = 1.1 ^ s
             s = s / 250
             Dim ZZP = CP.X
-            ZZP /= MDX
+            If MDX <> 0 Then ZZP /= MDX
 
             AF.Scale = s
             Dim FF = ctrop + (c - ctrop) * ZZP
@@ -302,6 +302,8 @@ Public Class ZooomTransitionAnimation
         Dim BT = WPFControls.Math2D.BezierInterPolate4(0, 0, 1, 1, CurrentRatio)
         Dim STA = StartFrame.Rotation
         Dim EndAngle = TargetFrame.Rotation
+        STA = STA Mod 360
+        EndAngle = EndAngle Mod 360
         'rotating negative to positive
         STA = (STA + 360) Mod 360
         EndAngle = (EndAngle + 360) Mod 360
