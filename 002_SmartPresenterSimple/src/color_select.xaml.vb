@@ -91,6 +91,7 @@ Public Class Color_Select
     Private Sub VCustomColor_ColorChanged(sender As Object, e As System.EventArgs) Handles VCustomColor.ColorChanged
         _LastChanger = 1
         Me.Color = VCustomColor.Color
+        _LastChanger = 0
     End Sub
 
     Private Sub VPallette_BrushChanged(sender As Object, e As System.EventArgs) Handles VPallette.BrushChanged
@@ -123,8 +124,8 @@ Public Class Color_Select
     End Sub
 
     Private Sub VPallette_TransparentSelected(sender As Object, e As System.EventArgs) Handles VPallette.TransparentSelected
-        ' LastChanger keeps its previous value here, so the previous source decides whether the
-        ' custom chooser is synced.
+        ' A transparent pick counts as a palette pick, so the custom chooser is synced.
+        _LastChanger = 0
         Me.Color = Color.FromArgb(0, 0, 0, 0)
     End Sub
 End Class
