@@ -6,6 +6,7 @@ Public Class RVideo
     Friend source As String
     Friend imgsource As System.Windows.Media.Imaging.BitmapSource
     Friend _pen As Pen
+    Private ticking As Boolean
     ''' <summary>
     ''' Tim copies the playback position into the slider every half second. MouseTim hides the
     ''' controls after five seconds without mouse movement.
@@ -52,10 +53,10 @@ Public Class RVideo
     End Sub
 
     ''' <summary>
-    ''' Values set by Tim_Tick also arrive here and set Position to the value just read.
+    ''' Values set by Tim_Tick are skipped here, so only other changes set Position.
     ''' </summary>
     Private Sub mProgress_ValueChanged(sender As Object, e As System.EventArgs) Handles mProgress.ValueChanged
-        If mProgress.Maximum > 0 Then
+        If mProgress.Maximum > 0 AndAlso Not ticking Then
             Media.Position = TimeSpan.FromMilliseconds((mProgress.Value))
             Tim.Start()
         End If
@@ -100,7 +101,11 @@ Public Class RVideo
         If mProgress.Maximum > 0 Then
             ' Polling is skipped while the slider has mouse capture, so a drag is not overwritten.
             If Not mProgress.IsMouseCaptureWithin Then
-                If Media.NaturalDuration.HasTimeSpan Then mProgress.Value = ((Media.Position.TotalMilliseconds))
+                If Media.NaturalDuration.HasTimeSpan Then
+                    ticking = True
+                    mProgress.Value = ((Media.Position.TotalMilliseconds))
+                    ticking = False
+                End If
             End If
         End If
 
