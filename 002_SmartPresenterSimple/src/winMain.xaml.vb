@@ -146,17 +146,28 @@ Partial Public Class WinMain
     ''' </summary>
     Public Shared Sub SetAssociation(ByVal Extension As String, ByVal KeyName As String, ByVal OpenWith As String, ByVal FileDescription As String)
         Dim BaseKey As RegistryKey = Registry.ClassesRoot.CreateSubKey(Extension)
-        BaseKey.SetValue("", KeyName)
         Dim CurrentUser As RegistryKey
-        Dim OpenMethod As RegistryKey = Registry.ClassesRoot.CreateSubKey(KeyName)
-        OpenMethod.SetValue("", FileDescription)
-        OpenMethod.CreateSubKey("DefaultIcon").SetValue("", """" & OpenWith & """,0")
-        Dim Shell As RegistryKey = OpenMethod.CreateSubKey("Shell")
-        Shell.CreateSubKey("edit").CreateSubKey("command").SetValue("", """" & OpenWith & """ ""%1""")
-        Shell.CreateSubKey("open").CreateSubKey("command").SetValue("", """" & OpenWith & """ ""%1""")
-        BaseKey.Close()
-        OpenMethod.Close()
-        Shell.Close()
+        Dim OpenMethod As RegistryKey = Nothing
+        Dim Shell As RegistryKey = Nothing
+        Try
+            BaseKey.SetValue("", KeyName)
+            OpenMethod = Registry.ClassesRoot.CreateSubKey(KeyName)
+            OpenMethod.SetValue("", FileDescription)
+            Using IconKey As RegistryKey = OpenMethod.CreateSubKey("DefaultIcon")
+                IconKey.SetValue("", """" & OpenWith & """,0")
+            End Using
+            Shell = OpenMethod.CreateSubKey("Shell")
+            Using EditKey As RegistryKey = Shell.CreateSubKey("edit"), EditCommand As RegistryKey = EditKey.CreateSubKey("command")
+                EditCommand.SetValue("", """" & OpenWith & """ ""%1""")
+            End Using
+            Using OpenKey As RegistryKey = Shell.CreateSubKey("open"), OpenCommand As RegistryKey = OpenKey.CreateSubKey("command")
+                OpenCommand.SetValue("", """" & OpenWith & """ ""%1""")
+            End Using
+        Finally
+            BaseKey.Close()
+            If Shell IsNot Nothing Then Shell.Close()
+            If OpenMethod IsNot Nothing Then OpenMethod.Close()
+        End Try
         ' Deleting the per-user UserChoice key stops an earlier Explorer choice from overriding
         ' the new ProgId. False means a missing key raises no error.
         CurrentUser = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\FileExts\" & Extension, True)
