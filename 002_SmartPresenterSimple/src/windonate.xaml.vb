@@ -41,7 +41,7 @@ Partial Public Class winDonate
     End Sub
 
     Function GetUrl() As String
-        Return "online.php?version=" & Utility.Version & "&mail=" & LogWindow.GetMail() & "&user=" & LogWindow.GetUser()
+        Return "online.php?version=" & Utility.Version & "&mail=" & Uri.EscapeDataString(LogWindow.GetMail()) & "&user=" & Uri.EscapeDataString(LogWindow.GetUser())
     End Function
 
     Private Sub winDonate_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
