@@ -108,6 +108,19 @@ Public Class AnimationTimingTests
     End Sub
 
     <Fact>
+    Public Sub AnEffectJoinsOnlyOneSequence()
+        Dim e As New PlainEffect
+        Dim first As New AnimationClickSequence
+        first.Children.Add(e)
+        Assert.Same(first, e.Parent)
+        Assert.ThrowsAny(Of Exception)(Sub() Call New AnimationClickSequence().Children.Add(e))
+        Dim second As New AnimationClickSequence
+        e.Parent = second
+        Assert.Same(second, e.Parent)
+        Assert.Empty(first.Children)
+    End Sub
+
+    <Fact>
     Public Sub NewEffectSettingsGiveAOneSecondSinglePlay()
         Dim data As New AnimationEffectData(Nothing)
         Dim e As New PlainEffect
