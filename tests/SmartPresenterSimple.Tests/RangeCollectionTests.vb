@@ -64,6 +64,20 @@ Public Class RangeCollectionTests
     End Sub
 
     <Fact>
+    Public Sub SlicePastTheEndStopsAtTheLastRun()
+        Dim slice = Threading.Tasks.Task.Run(Function() Text(Runs("A3 B5").GetRanges(6, 4)))
+        Assert.True(slice.Wait(5000))
+        Assert.Equal("B2", slice.Result)
+    End Sub
+
+    <Fact>
+    Public Sub RemoveFromAnEmptyCollectionDoesNothing()
+        Dim c As New RangeCollection(Of String)("default", Function(a, b) a = b)
+        c.RemoveRange(0, 2UI)
+        Assert.Equal(0UI, c.GetLength())
+    End Sub
+
+    <Fact>
     Public Sub LookUpFindsTheCoveringRunAndClampsPastTheEnd()
         Dim c = Runs("A3 B5")
         Assert.Equal("A", c(2UI))
