@@ -84,6 +84,20 @@ Public Class ChangeManagerTests
     End Sub
 
     <Fact>
+    Public Sub EveryDroppedChangeIsReleasedOnce()
+        Dim log As New List(Of String)
+        Dim manager As New ChangeManager
+        manager.MaxRetainedChangeCount = 2
+        manager.AddDone(New ChangeCollection From {New RecordedChange("a", log), New RecordedChange("b", log)})
+        manager.AddDone(New RecordedChange("c", log))
+        manager.AddDone(New RecordedChange("d", log))
+        Assert.Equal({"release a", "release b"}, log)
+
+        manager.MaxRetainedChangeCount = 1
+        Assert.Equal({"release a", "release b", "release c"}, log)
+    End Sub
+
+    <Fact>
     Public Sub EveryStepRaisesChangedAndUndoOrRedoTellsWhich()
         Dim events As New List(Of String)
         Dim manager As New ChangeManager
