@@ -50,6 +50,12 @@ Public Class VAddPresetShape
         End If
     End Sub
 
+    Private Sub UserControl1_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+        If Editor IsNot Nothing Then
+            RemoveHandler Editor.Editor.Transformed, AddressOf ME_EditorTransformed
+        End If
+    End Sub
+
     Public Sub ME_EditorTransformed(sender As Object, e As EventArgs)
         If Not Me.IsVisible Then
             Exit Sub
@@ -64,6 +70,7 @@ Public Class VAddPresetShape
 
     Public Sub PrepareToNewAdd(ByVal newShapeData As ShapeData)
         lastfriend = Nothing
+        lastGeometry = Nothing
         p = Nothing
         Path.Data = Nothing
         lastfriend = Nothing
@@ -77,6 +84,7 @@ Public Class VAddPresetShape
 
     Public Sub PrepareToNewAdd(ByVal newSpecialShape As Integer)
         lastfriend = Nothing
+        lastGeometry = Nothing
         p = Nothing
         Path.Data = Nothing
         lastfriend = Nothing
