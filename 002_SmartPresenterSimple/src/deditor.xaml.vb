@@ -635,7 +635,7 @@ Partial Public Class RR
 
         ' Progress advances by elapsed TickCount milliseconds divided by Anim.Speed, then is
         ' capped at 1, so the move lasts about Speed ms whatever the tick rate.
-        animProgress += (Environment.TickCount - _StartTime) / Anim.Speed
+        animProgress += ((CLng(Environment.TickCount) - _StartTime) And &H7FFFFFFFL) / Anim.Speed
         _StartTime = Environment.TickCount
         animProgress = Math.Min(animProgress, 1)
         Dim cProgress As Double = WPFControls.Math2D.BezierInterPolate4(0, 1, 1, 1, animProgress)
@@ -1334,14 +1334,13 @@ Partial Public Class RR
 
 
     ''' <summary>
-    ''' Applies rotate, then translate, then scale. GetRelativePointToFrame's group is scale,
-    ''' rotate, translate.
+    ''' Applies scale, then rotate, then translate, the group that GetRelativePointToFrame inverts.
     ''' </summary>
     Public Function GetAbsolutePointFromFrame(frame As AnimationFrame, rendererPoint As Point) As Point
         Dim t As New TransformGroup
+        t.Children.Add(New ScaleTransform(frame.Scale, frame.Scale))
         t.Children.Add(New RotateTransform(frame.Rotation))
         t.Children.Add(New TranslateTransform(frame.TransX, frame.TransY))
-        t.Children.Add(New ScaleTransform(frame.Scale, frame.Scale))
         rendererPoint = t.Transform(rendererPoint)
         Return rendererPoint
     End Function
