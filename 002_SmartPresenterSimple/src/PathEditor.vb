@@ -593,7 +593,7 @@ Partial Public Class PathEditor
                 If dex = Points.Count - 1 Then
                     ' Environment.TickCount is in milliseconds. A second click on the last node
                     ' within 200 of _LastClickTime ends editing instead of starting a drag.
-                    If (Environment.TickCount - _LastClickTime) < 200 Then
+                    If ((CLng(Environment.TickCount) - _LastClickTime) And &H7FFFFFFFL) < 200 Then
                         e.Handled = True
                         CompleteEditing()
                         Exit Sub
