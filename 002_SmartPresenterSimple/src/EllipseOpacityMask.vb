@@ -57,7 +57,7 @@ Public Class EllipseOpacityMask : Inherits OpacityBrush
                 ' With overlap, progress is stretched by 10/9 and each circle ramps over 2/9. The
                 ' last diagonal, at 8/9, therefore completes at Position 1.
                 Dim m = If(_Overlap, (Position * (1 + 1 / 9) - b1), (Position - b1))
-                m -= l * 0.5
+                If _Overlap Then m -= l * 0.5
 
                 Dim r As Rect
 
