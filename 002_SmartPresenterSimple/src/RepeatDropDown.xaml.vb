@@ -34,6 +34,8 @@ Public Class RepeatDropDown
         ' decides.
         If _Repeat = Value AndAlso _ShownMulti = False Then Return False
         _Repeat = Value
+        ' The list then sees a later pick of its old value as a change.
+        Selector.SetRepeat(Value)
         Refresh()
         Return True
     End Function
