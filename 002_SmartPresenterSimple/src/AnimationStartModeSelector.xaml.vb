@@ -22,6 +22,7 @@ Public Class AnimationStartModeSelector
     End Property
 
     Public Function SetAnimationStartMode(ByVal value As AnimationStartMode) As Boolean
+        Dim wasMulti As Boolean = _MultiValue
         _MultiValue = False
         ' While the "with previous" button is hidden, WithPrevious is stored as OnClick, so the
         ' hidden button is never the checked one.
@@ -29,8 +30,9 @@ Public Class AnimationStartModeSelector
             value = AnimationStartMode.OnClick
         End If
 
-        ' Returns True only when the stored mode actually changed.
-        If _AnimationStartMode = value Then Return False
+        ' Returns True when the stored mode changed or the mixed state ended, which the buttons must
+        ' show.
+        If _AnimationStartMode = value AndAlso Not wasMulti Then Return False
         _AnimationStartMode = value
         Refresh()
         Return True
