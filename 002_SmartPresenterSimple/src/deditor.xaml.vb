@@ -102,7 +102,7 @@ Partial Public Class RR
             ' a virtual-file is being dragged out of ThunderBird or from IE, 
             ' an outlook attachment for example
 
-            Dim memStream As IO.MemoryStream = e.Data.GetData("FileGroupDescriptorW")
+            Dim memStream As IO.MemoryStream = e.Data.GetData("FileContents")
 
             ' retrive the actual image data from the drop object
             If memStream Is Nothing Then
@@ -110,12 +110,12 @@ Partial Public Class RR
             End If
             Try
                 Dim bit As New BitmapImage
-                bit.Freeze()
                 bit.BeginInit()
 
                 bit.StreamSource = memStream
                 bit.CacheOption = BitmapCacheOption.OnLoad
                 bit.EndInit()
+                bit.Freeze()
                 memStream.Close()
 
                 Me.AddDragBitmap(bit, changes)
