@@ -84,6 +84,8 @@ Public Class Utility
         Dim pixels2 As Byte() = New Byte(obj2.PixelWidth * obj2.PixelHeight * 4 - 1) {}
 
         Dim stride As Integer = obj1.PixelWidth * 4
+        Call New FormatConvertedBitmap(obj1, PixelFormats.Bgra32, Nothing, 0).CopyPixels(pixels1, stride, 0)
+        Call New FormatConvertedBitmap(obj2, PixelFormats.Bgra32, Nothing, 0).CopyPixels(pixels2, stride, 0)
 
         If fast Then
             For i As Integer = 0 To 9
@@ -253,7 +255,7 @@ Public Class Utility
 
     Public Shared Function GetMatrixString(ByVal m As Matrix) As String
         ' The order matches SVG matrix(a,b,c,d,e,f), so the identity gives "matrix(1,0,0,1,0,0)".
-        Return "matrix(" & m.M11 & "," & m.M12 & "," & m.M21 & "," & m.M22 & "," & m.OffsetX & "," & m.OffsetY & ")"
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "matrix({0},{1},{2},{3},{4},{5})", m.M11, m.M12, m.M21, m.M22, m.OffsetX, m.OffsetY)
     End Function
 
     Public Shared Function ImageToBase64String(image As BitmapSource) As String

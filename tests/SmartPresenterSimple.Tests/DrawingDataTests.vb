@@ -28,4 +28,15 @@ Public Class DrawingDataTests
         Assert.Equal("FF", Utility.ByteToHex(255))
         Assert.Equal("00", Utility.ByteToHex(0))
     End Sub
+
+    <Fact>
+    Public Sub MatrixTextKeepsDecimalPointsUnderACommaCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("matrix(1.5,0,0,1,2.25,0)", Utility.GetMatrixString(New Windows.Media.Matrix(1.5, 0, 0, 1, 2.25, 0)))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
 End Class
